@@ -59,7 +59,7 @@ Public Class EContractProcess
             Dim bodyStr = body.ToString()
             request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
-            Dim rsString = Util.retString(response.Content)
+            Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "EContractProcess/GetXML_ToSign", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)
             ' A transport failure that leaves no content also lands here, with no separate code.
             If String.IsNullOrWhiteSpace(rsString) Then
@@ -76,16 +76,16 @@ Public Class EContractProcess
             ' Runs before isSuccess is read, so extended data is taken from failure replies too.
             ExtractExtendData(joRS)
 
-            Dim isSuccess As Boolean = Util.retBoolean(joRS.GetValue("isSuccess"))
+            Dim isSuccess As Boolean = Funtion.retBoolean(joRS.GetValue("isSuccess"))
 
             If isSuccess Then
                 Dim joData As JObject = joRS.GetValue("data")
-                Dim xmlContentBase64 As String = Util.retString(joData.GetValue("xmlContentBase64"))
+                Dim xmlContentBase64 As String = Funtion.retString(joData.GetValue("xmlContentBase64"))
 
                 If party = "a" Then
-                    isSignedA = Util.retBoolean(joData.GetValue("party_a_signed"))
+                    isSignedA = Funtion.retBoolean(joData.GetValue("party_a_signed"))
                 Else
-                    isSignedA = Util.retBoolean(joData.GetValue("party_b_signed"))
+                    isSignedA = Funtion.retBoolean(joData.GetValue("party_b_signed"))
                 End If
 
                 xmlHDon = Util.DecodeBase64(xmlContentBase64)
@@ -96,7 +96,7 @@ Public Class EContractProcess
                 }
 
             Else
-                _errorMessage = Util.retString(joRS.GetValue("errorMessage"))
+                _errorMessage = Funtion.retString(joRS.GetValue("errorMessage"))
                 Return New W_API_Result(False, _errorMessage, "ERROR")
             End If
 
@@ -300,7 +300,7 @@ Public Class EContractProcess
             Dim bodyStr = body.ToString()
             request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
-            Dim rsString = Util.retString(response.Content)
+            Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "EContractProcess/SignNPostXML", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)
             If String.IsNullOrWhiteSpace(rsString) Then
                 _errorMessage = "Rs EMPTY"
@@ -315,12 +315,12 @@ Public Class EContractProcess
 
             ExtractExtendData(joRS)
 
-            Dim isSuccess As Boolean = Util.retBoolean(joRS.GetValue("isSuccess"))
+            Dim isSuccess As Boolean = Funtion.retBoolean(joRS.GetValue("isSuccess"))
 
             If Not isSuccess Then
                 ' The server's message goes only into the result; _errorMessage stays empty on
                 ' this path.
-                Return New W_API_Result(False, Util.retString(joRS.GetValue("errorMessage")), "API RS FAIL")
+                Return New W_API_Result(False, Funtion.retString(joRS.GetValue("errorMessage")), "API RS FAIL")
             End If
 
         Catch ex As Exception

@@ -69,12 +69,12 @@ Partial Public Class EInvoiceEx
             If isNewTaxTemplate = True And isTT78 = True Then
                 Norvaria_InvcDate = data("Invc_signedDate")
             End If
-            Norvaria_InvoiceHtml = Util.retString(data("InvcHtml"))
-            Norvaria_InvoiceXslt = Util.retString(data("InvcXslt"))
-            Norvaria_InvoiceXml = Util.retString(data("InvcXml"))
+            Norvaria_InvoiceHtml = Funtion.retString(data("InvcHtml"))
+            Norvaria_InvoiceXslt = Funtion.retString(data("InvcXslt"))
+            Norvaria_InvoiceXml = Funtion.retString(data("InvcXml"))
             Norvaria_PdfToView = ""
             Norvaria_InvcContent = data("InvcContent")
-            Norvaria_FileNameHtml = Util.retString(data("LinkView_HD"))
+            Norvaria_FileNameHtml = Funtion.retString(data("LinkView_HD"))
             Norvaria_invoiceAppRecordId = data("OID").ToString
             ' All three display dates come from InvcDate, not from the TT78 signed-date override
             ' above.
@@ -124,8 +124,8 @@ Partial Public Class EInvoiceEx
             Catch ex As Exception
                 Norvaria_originalInvoiceSample = ""
             End Try
-            Norvaria_MoneyType = Util.retString(data("MoneyType"))
-            Norvaria_MoneyTypeNote = Util.retString(data("MoneyTypeNote"))
+            Norvaria_MoneyType = Funtion.retString(data("MoneyType"))
+            Norvaria_MoneyTypeNote = Funtion.retString(data("MoneyTypeNote"))
             ' An empty currency means VND with rate 1, no decimal places and unit "đồng".
             If Norvaria_MoneyType = "" Then
                 Norvaria_MoneyType = "VND"
@@ -134,10 +134,10 @@ Partial Public Class EInvoiceEx
                 Norvaria_MoneySubUnit = ""
                 Norvaria_MoneyUnit = "đồng"
             Else
-                Norvaria_MoneyRate = Util.retNumericToString(data("MoneyRate"))
+                Norvaria_MoneyRate = Funtion.retNumericToString(data("MoneyRate"))
                 Norvaria_MoneyDecimalNo = data("MoneySubUnitRate")
-                Norvaria_MoneySubUnit = Util.retString(data("MoneySubUnitName"))
-                Norvaria_MoneyUnit = Util.retString(data("MoneyUnit"))
+                Norvaria_MoneySubUnit = Funtion.retString(data("MoneySubUnitName"))
+                Norvaria_MoneyUnit = Funtion.retString(data("MoneyUnit"))
             End If
 
             Norvaria_InvcTotal = ""
@@ -523,7 +523,7 @@ Partial Public Class EInvoiceEx
             End If
             vatNone = data("VAT_None")
             If tblInvoice.Columns.Contains("IsTeleSale") Then
-                isTeleSale = Util.retBoolean(data("IsTeleSale"))
+                isTeleSale = Funtion.retBoolean(data("IsTeleSale"))
             Else
                 isTeleSale = False
             End If

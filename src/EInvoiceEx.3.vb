@@ -342,7 +342,7 @@ Partial Public Class EInvoiceEx
             Baonhieu = Math.Abs(Baonhieu)
         End If
 
-        Dim str As String = Util.retNumericToString(Baonhieu)
+        Dim str As String = Funtion.retNumericToString(Baonhieu)
         Dim i As Byte
         Dim str_So_Ba_Chu_So As String
         Dim str_Hang As String

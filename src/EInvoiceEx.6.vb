@@ -165,7 +165,7 @@ Partial Public Class EInvoiceEx
 
             sData = sData.Replace("@invoiceIssuedDate", xmlInner(invoiceIssuedDate, False))
             sData = sData.Replace("@signedDate", xmlInner(invoiceIssuedDate, False))
-            Norvaria_invoiceIssuedDate = Util.retString(invoiceIssuedDate)
+            Norvaria_invoiceIssuedDate = Funtion.retString(invoiceIssuedDate)
 
             ' For CONVERTED the submitted date is today, unless the invoice date is later. For
             ' example, an invoice dated 15/03 with dateNow 10/03 keeps 15/03. Every other status

@@ -53,8 +53,8 @@ Public Class FTVAN
         Dim dtCfg = db.SelectQuery("Select * from Cfg_ConnTVANInfo where IDName='FPT'", Nothing, CommandType.Text).Tables(0)
         If dtCfg.Rows.Count = 0 Then Throw New Exception("No config for FPT.TVAN found")
         _baseURL = dtCfg.Rows(0)("BaseLink")
-        _userName = Funtion.DecryptNORSAVAN(dtCfg.Rows(0)("UserName"))
-        _password = Funtion.DecryptNORSAVAN(dtCfg.Rows(0)("Password"))
+        _userName = Util.DecryptNORSAVAN(dtCfg.Rows(0)("UserName"))
+        _password = Util.DecryptNORSAVAN(dtCfg.Rows(0)("Password"))
         ' If any of the three values is empty, this throws and no client is built.
         If String.IsNullOrEmpty(_baseURL) Or String.IsNullOrEmpty(_userName) Or String.IsNullOrEmpty(_password) Then Throw New Exception("Missing config for FPT.TVAN: baselink, connect info...")
 

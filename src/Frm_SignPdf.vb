@@ -120,7 +120,7 @@ Public Class Frm_SignPdf
 
             Return
         End If
-        Dim sign_token = New GarlaRen.SignTokenEx()
+        Dim sign_token = New SignTokenEx()
         sign_token.GetToken_BySerialNumber(Funtion.selectedTokenSerialNumber, sign_token.GetAllTokenOfMerchant("", True), String.Empty, False)
         Dim path_pdf_file_dest = _filePath.Replace(".pdf", "_" & Util.RandomString(5, True) & ".pdf")
         Cursor.Current = Cursors.Default
@@ -136,7 +136,7 @@ Public Class Frm_SignPdf
 
             Return
         End If
-        Dim sign_token = New GarlaRen.SignTokenEx()
+        Dim sign_token = New SignTokenEx()
         Dim flagSuccessGetToken = sign_token.GetToken_BySerialNumber(Funtion.selectedTokenSerialNumber, sign_token.GetAllTokenOfMerchant("", True), String.Empty, False)
         ' "C:\a\b.pdf" becomes "C:\a\b_XXXXX.pdf" with five random characters, so the input file
         ' is never overwritten.
@@ -190,12 +190,12 @@ Public Class Frm_SignPdf
             ' in a file chosen with "Sử dụng file đã ký" stay valid.
             stProper.UseAppendMode()
             ' FileMode.Create truncates any existing file at the destination path.
-            Dim ps As PdfSigner = New PdfSigner(rdr, New FileStream(path_pdf_file_dest, FileMode.Create), stProper)
+            Dim ps As iText.Signatures.PdfSigner = New iText.Signatures.PdfSigner(rdr, New FileStream(path_pdf_file_dest, FileMode.Create), stProper)
 
 
             ' An approval signature, not a certification, so the document stays open to further
             ' signatures.
-            ps.SetCertificationLevel(PdfSigner.NOT_CERTIFIED)
+            ps.SetCertificationLevel(iText.Signatures.PdfSigner.NOT_CERTIFIED)
 
 
             Dim appearance As PdfSignatureAppearance = ps.GetSignatureAppearance()
@@ -291,7 +291,7 @@ Public Class Frm_SignPdf
             ' No CRL, OCSP or timestamp is added. Estimated size 0 lets iText size the signature
             ' container itself.
             ps.SignDetached(pks, chains, Nothing, Nothing, Nothing, 0,
-                    PdfSigner.CryptoStandard.CMS)
+                    iText.Signatures.PdfSigner.CryptoStandard.CMS)
 
             webViewer.Navigate(path_pdf_file_dest)
             ' When checked, the next signing starts from this signed output, so signatures

@@ -588,7 +588,10 @@ Public NotInheritable Class GarlaRen
     End Sub
 
     Private Sub mnuKyFilePDF_Click(sender As Object, e As EventArgs) Handles mnuKyFilePDF.Click
-
+        Dim frm As New Frm_SignPdf
+        frm.WindowState = FormWindowState.Maximized
+        frm.ShowDialog()
+        frm = Nothing
     End Sub
     Private Sub Button1_Click(sender As Object, e As EventArgs)
 

@@ -47,7 +47,7 @@ Public Class KTT_TNCNProcess
             Dim bodyStr = body.ToString()
             request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
-            Dim rsString = Util.retString(response.Content)
+            Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "KTT_TNCNProcess/GetXML_ToSign", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)
             If String.IsNullOrWhiteSpace(rsString) Then
                 _errorMessage = "Rs EMPTY"
@@ -61,18 +61,18 @@ Public Class KTT_TNCNProcess
 
             ExtractExtendData(joRS)
 
-            Dim isSuccess As Boolean = Util.retBoolean(joRS.GetValue("isSuccess"))
+            Dim isSuccess As Boolean = Funtion.retBoolean(joRS.GetValue("isSuccess"))
             
             If isSuccess Then
                 Dim joData As JObject = joRS.GetValue("data")
-                Dim xmlContentBase64 As String = Util.retString(joData.GetValue("xmlContentBase64"))
+                Dim xmlContentBase64 As String = Funtion.retString(joData.GetValue("xmlContentBase64"))
                 ' One flag covers the whole voucher; there is no per-party choice as in
                 ' EContractProcess.
-                isSignedA = Util.retBoolean(joData.GetValue("signed"))
+                isSignedA = Funtion.retBoolean(joData.GetValue("signed"))
 
                 xmlHDon = Util.DecodeBase64(xmlContentBase64)
             Else
-                _errorMessage = Util.retString(joRS.GetValue("errorMessage"))
+                _errorMessage = Funtion.retString(joRS.GetValue("errorMessage"))
                 Return New W_API_Result(False, _errorMessage, "ERROR")
             End If
 
@@ -131,7 +131,7 @@ Public Class KTT_TNCNProcess
             Dim bodyStr = body.ToString()
             request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
-            Dim rsString = Util.retString(response.Content)
+            Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "KTT_TNCNProcess/SignNPostXML", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)
             If String.IsNullOrWhiteSpace(rsString) Then
                 _errorMessage = "Rs EMPTY"
@@ -145,10 +145,10 @@ Public Class KTT_TNCNProcess
 
             ExtractExtendData(joRS)
 
-            Dim isSuccess As Boolean = Util.retBoolean(joRS.GetValue("isSuccess"))
+            Dim isSuccess As Boolean = Funtion.retBoolean(joRS.GetValue("isSuccess"))
 
             If Not isSuccess Then
-                Return New W_API_Result(False, Util.retString(joRS.GetValue("errorMessage")), "API RS FAIL")
+                Return New W_API_Result(False, Funtion.retString(joRS.GetValue("errorMessage")), "API RS FAIL")
             End If
 
         Catch ex As Exception

@@ -747,7 +747,7 @@ Public Class SignInvoice
     ''' table has rows, nothing is queued. If only the second has rows, only Valu 2 is queued.
     ''' Otherwise any Valu is queued.
     ''' </summary>
-    Private Sub RequestToServer(ByVal OID As String, ByVal Valu As Integer, Optional IsSignAll As Boolean = False, Optional ByVal CmpnID As String = "", Optional ByVal SampleID As String = "", Optional Crt_User As String = "")
+    Public Sub RequestToServer(ByVal OID As String, ByVal Valu As Integer, Optional IsSignAll As Boolean = False, Optional ByVal CmpnID As String = "", Optional ByVal SampleID As String = "", Optional Crt_User As String = "")
         Dim db As DBHelpEx = New DBHelpEx(norvariaConnectionStr, 36000, True)
         Dim sqlQuery = "EXEC getinfo_Request_Server '" & Replace(OID, "'", "''") & "', '" & Valu & "'"
         Dim ds As DataSet = db.SelectQuery(sqlQuery, Nothing)

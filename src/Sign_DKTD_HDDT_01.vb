@@ -212,7 +212,7 @@ Module Sign_DKTD_HDDT_01
             Dim tvanCodeName As String = ""
             Dim GTGT_NAME As String = ""
 
-            Dim isAllowPost As Boolean = AllowPostToTCT(strMST)
+            Dim isAllowPost As Boolean = New TVANTranfer().AllowPostToTCT(strMST)
 
 
             If isAllowPost Then

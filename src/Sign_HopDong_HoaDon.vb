@@ -307,7 +307,7 @@ Public Class Sign_HopDong_HoaDon
 
         ' Logs the serial number of the selected certificate before signing.
         Util.WriteLogs(True, "SignXml_ECtr", "CHECKPOINT1:" & _signerToken.GetSerialNumber, Util.CreateLogFile(Util.LogType.INFO), False)
-        _signerToken.SignXmlFile(xmlDoc, signID, True, GarlaRen.Util.ymdTodmy(invDate))
+        _signerToken.SignXmlFile(xmlDoc, signID, True, Util.ymdTodmy(invDate))
 
         Dim tblRequestSign As DataTable = Nothing
         ' Apostrophes are doubled so each value stays inside its SQL string literal.

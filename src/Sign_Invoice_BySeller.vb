@@ -444,7 +444,7 @@ Public Class Sign_Invoice_BySeller
                 ' DLHDon.
                 Dim tmpHDon As XmlElement = xDoc.SelectSingleNode("//HDon/DLHDon")
                 Dim _docIdAttr As XmlAttribute = xDoc.CreateAttribute("Id")
-                _docIdAttr.Value = ("hd-" & norvaria_SampleName & "-" & Util.retNumeric(m_Inv.Norvaria_InvcCode)).ToLower
+                _docIdAttr.Value = ("hd-" & norvaria_SampleName & "-" & Funtion.retNumeric(m_Inv.Norvaria_InvcCode)).ToLower
                 tmpHDon.Attributes.RemoveAll()
                 tmpHDon.Attributes.Append(_docIdAttr)
                 _signerToken.RemoveEmptyXMLTag(xDoc, True)

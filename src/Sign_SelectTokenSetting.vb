@@ -104,8 +104,8 @@ Public Class Sign_SelectTokenSetting
             Exit Sub
         End If
 
-        Dim _currTaxCode As String = Util.retString(dt.Rows(0).Item("TaxNumber"))
-        Dim _currCompanyName = Util.retString(dt.Rows(0).Item("MerchantName"))
+        Dim _currTaxCode As String = Funtion.retString(dt.Rows(0).Item("TaxNumber"))
+        Dim _currCompanyName = Funtion.retString(dt.Rows(0).Item("MerchantName"))
         Dim objSignToken As New SignTokenEx
         ' The certificates are loaded before the dialog, and the chosen serial is checked against
         ' this set. A serial that is not in it counts as no selection.

@@ -318,7 +318,7 @@ Module Sign_TNCN
             ' signing still counts as done.
             If IsValidEmailAddress(buyerEmail) Then
                 NORVARIA_WriteSQLLogs(-1, "SignTNCN", merchantID, "INS SEND MAIL REQUEST", oid)
-                RequestToServer(oid, 22, True, merchantID, SendId, "APPCLIENT")
+                Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(oid, 22, True, merchantID, SendId, "APPCLIENT")
             End If
 
             ' SIGNED is sent only after publishing and mail queuing have returned without

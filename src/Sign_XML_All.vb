@@ -63,7 +63,7 @@ Public Class Sign_XML_All
             'b. check registed token
             Dim objInvoiceProcess = New InvoiceProcess(objRequestFileData.BaseURL, objRequestFileData.APIUser, objRequestFileData.APIPass)
 
-            Dim tokenLst = objInvoiceProcess.GetRegistedTokenLst()
+            Dim tokenLst = objInvoiceProcess.GetRegisToken()
 
             If tokenLst Is Nothing OrElse tokenLst.Count = 0 Then
                 Util.ReportSignStatus(objRequestFileData.KeyID, objRequestFileData.BaseURL, objRequestFileData.ChangeStatusAction, objRequestFileData.KeyID, "ERROR", objInvoiceProcess.GetMessage, "")

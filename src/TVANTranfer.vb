@@ -205,15 +205,15 @@ Public Class TVANTranfer
         Dim ds As DataSet = db.SelectQuery(sqlCmd, Nothing, CommandType.Text)
         If (ds IsNot Nothing AndAlso ds.Tables.Count <> 0 AndAlso ds.Tables(0).Rows.Count <> 0) Then
             Dim dr As DataRow = ds.Tables(0).Rows(0)
-            TvanCode = Util.retString(dr("TvanCode")).ToUpper
-            GvanSiteID = Util.retString(dr("GvanSiteID"))
-            GvanTaxCode = Util.retString(dr("GvanTaxCode"))
-            TvanTaxCode = Util.retString(dr("TvanTaxCode"))
-            dbTVANConnStr = Util.retString(dr("BaseDbCn"))
-            baseURL = Util.retString(dr("BaseLink"))
-            BaseLinkPortList = Util.retString(dr("BaseLinkPortList"))
-            MTT_BaseLink = Util.retString(dr("MTT_BaseLink"))
-            MTT_PortList = Util.retString(dr("MTT_PortList"))
+            TvanCode = Funtion.retString(dr("TvanCode")).ToUpper
+            GvanSiteID = Funtion.retString(dr("GvanSiteID"))
+            GvanTaxCode = Funtion.retString(dr("GvanTaxCode"))
+            TvanTaxCode = Funtion.retString(dr("TvanTaxCode"))
+            dbTVANConnStr = Funtion.retString(dr("BaseDbCn"))
+            baseURL = Funtion.retString(dr("BaseLink"))
+            BaseLinkPortList = Funtion.retString(dr("BaseLinkPortList"))
+            MTT_BaseLink = Funtion.retString(dr("MTT_BaseLink"))
+            MTT_PortList = Funtion.retString(dr("MTT_PortList"))
         Else
             Me._errorMessage = "SYS_ERROR.TVAN CONFIG Not FOUND>CmpnID:" & merchantID
             WriteLogs(False, "InsTVANRequest", Me._errorMessage, CreateLogFile(LogType.ERROR), False)
@@ -365,7 +365,7 @@ Public Class TVANTranfer
                     Return Nothing
                 End Try
 
-                If Util.retString(invContentDataBase64) = "" Then
+                If Funtion.retString(invContentDataBase64) = "" Then
                     _errorMessage = info & ":EncodeBase64 empty"
                     WriteLogs(False, "EncodeBase64", Me._errorMessage, CreateLogFile(LogType.ERROR), False)
                     Return Nothing

@@ -6,9 +6,31 @@ Imports RestSharp
 Public Class InvoiceProcess
     Inherits W_API
     Private _signerToken As New SignTokenEx
+    Private _reponseJWT As String = ""
+    Private _reponseAPIInfo As String() = Nothing
     Sub New(pBaseURL As String, pAPIUser As String, pAPIPass As String)
         MyBase.New(pBaseURL, pAPIUser, pAPIPass)
     End Sub
+    Sub New(pBaseURL As String, basicAuthen As RestSharp.Authenticators.HttpBasicAuthenticator)
+        MyBase.New(pBaseURL, basicAuthen)
+    End Sub
+    ''' <summary>
+    ''' Has the API check the request JWT; on success keeps the JWT and the API user/password it returns.
+    ''' </summary>
+    Public Function ValidJWT(jwt As String, isGetNewJWT As Boolean, isGetAPIInfo As Boolean) As Boolean
+        Dim rootObj As JObject = PostAPI("/api/signapp/valid_jwt", New JObject From {{"jwt", jwt}, {"getNewJWT", isGetNewJWT}, {"getAPIInfo", isGetAPIInfo}})
+        Dim tempObj As JObject = If(rootObj Is Nothing, Nothing, TryCast(rootObj.GetValue("data"), JObject))
+        If tempObj Is Nothing Then Return False
+        _reponseJWT = Funtion.retString(tempObj.GetValue("jwt"))
+        _reponseAPIInfo = {Funtion.retString(tempObj.GetValue("apiUser")), Funtion.retString(tempObj.GetValue("apiPass"))}
+        Return True
+    End Function
+    Public Function GetReponseJWT() As String
+        Return _reponseJWT
+    End Function
+    Public Function GetReponseAPIInfo() As String()
+        Return _reponseAPIInfo
+    End Function
     Public Function CheckSignDigital()
         Return _signerToken.CheckSignDigital(RandomString(32, True))
     End Function
@@ -22,7 +44,7 @@ Public Class InvoiceProcess
             Dim bodyStr As String = jbody.ToString
             request.AddParameter("application/json; charset=utf-8", bodyStr, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
-            Dim rsContent As String = Util.retString(RsC.Content)
+            Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/GetOIDToSign", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
             If String.IsNullOrWhiteSpace(rsContent) Then
                 _errorMessage = "Rs EMPTY"
@@ -58,7 +80,7 @@ Public Class InvoiceProcess
             Dim strPram = otherParam.ToString
             request.AddParameter("application/json; charset=utf-8", strPram, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
-            Dim rsContent As String = Util.retString(RsC.Content)
+            Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/GetXML_ToSign", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
             If String.IsNullOrWhiteSpace(rsContent) Then
                 _errorMessage = "Rs EMPTY"
@@ -72,11 +94,11 @@ Public Class InvoiceProcess
             'IsSuccess
             If retBoolean(rootObj.GetValue("isSuccess")) Then
                 Dim tempObj As JObject = rootObj.GetValue("data")
-                Dim xmlContentBase64 As String = Util.retString(tempObj.GetValue("xmlContentBase64"))
+                Dim xmlContentBase64 As String = Funtion.retString(tempObj.GetValue("xmlContentBase64"))
                 signed = retBoolean(tempObj.GetValue("signed"))
                 xmlContent = DecodeBase64(xmlContentBase64)
                 Try
-                    Dim returnDateStr As String = Util.retString(rootObj.GetValue("returnDate"))
+                    Dim returnDateStr As String = Funtion.retString(rootObj.GetValue("returnDate"))
                     returnDate = DateTime.Parse(returnDateStr)
                 Catch ex As Exception
                 End Try
@@ -125,7 +147,7 @@ Public Class InvoiceProcess
             Dim strPram = otherParam.ToString
             request.AddParameter("application/json; charset=utf-8", strPram, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
-            Dim rsContent As String = Util.retString(RsC.Content)
+            Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/SignNPostXML", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
             If String.IsNullOrWhiteSpace(rsContent) Then
                 _errorMessage = "Rs EMPTY"
@@ -138,7 +160,7 @@ Public Class InvoiceProcess
             End If
             'IsSuccess
             If retBoolean(rootObj.GetValue("isSuccess")) = False Then
-                Return New W_API_Result(False, Util.retString(rootObj.GetValue("errorMessage")), "API RS FAIL")
+                Return New W_API_Result(False, Funtion.retString(rootObj.GetValue("errorMessage")), "API RS FAIL")
             End If
         Catch ex As Exception
             Return New W_API_Result(False, GetExMsg(ex), "Exception")
@@ -226,7 +248,7 @@ Public Class InvoiceProcess
             Dim bodyStr As String = jbody.ToString
             request.AddParameter("application/json; charset=utf-8", bodyStr, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
-            Dim rsContent As String = Util.retString(RsC.Content)
+            Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/GetRegisToken", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
             If String.IsNullOrWhiteSpace(rsContent) Then
                 _errorMessage = "Rs EMPTY"
@@ -240,7 +262,7 @@ Public Class InvoiceProcess
             End If
             'IsSuccess
             If retBoolean(rootObj.GetValue("isSuccess")) = False Then
-                _errorMessage = "API ERR:" & Util.retString(rootObj.GetValue("errorMessage"))
+                _errorMessage = "API ERR:" & Funtion.retString(rootObj.GetValue("errorMessage"))
                 Return Nothing
             End If
             Dim RsDate As JArray = rootObj.GetValue("data")
@@ -274,8 +296,15 @@ Public Class W_API
     Dim _apiPass As String = ""
     Protected _restClient As RestSharp.RestClient
     Protected _errorMessage As String = ""
+    ''' <summary>
+    ''' Server time from the last reply (returnDate); the local time until a reply carries one.
+    ''' </summary>
+    Protected _dateNow As DateTime = Now
     Public Function GetMessage() As String
         Return _errorMessage
+    End Function
+    Public Function GetDateNow() As DateTime
+        Return _dateNow
     End Function
     Sub New()
     End Sub
@@ -286,6 +315,72 @@ Public Class W_API
         _restClient = New RestSharp.RestClient(_baseURL)
         _restClient.Authenticator = New RestSharp.Authenticators.HttpBasicAuthenticator(_apiUser, _apiPass)
     End Sub
+    Sub New(pBaseURL As String, basicAuthen As RestSharp.Authenticators.HttpBasicAuthenticator)
+        _baseURL = pBaseURL
+        _restClient = New RestSharp.RestClient(_baseURL)
+        _restClient.Authenticator = basicAuthen
+    End Sub
+    ''' <summary>
+    ''' Reads the extended fields a reply may carry (returnDate -> _dateNow); a missing or unreadable value keeps the old one.
+    ''' </summary>
+    Protected Sub ExtractExtendData(rs As JObject)
+        Try
+            If rs.ContainsKey("returnDate") Then _dateNow = DateTime.Parse(Funtion.retString(rs.GetValue("returnDate")))
+        Catch ex As Exception
+        End Try
+    End Sub
+    ''' <summary>
+    ''' Posts body as JSON to action; returns the reply when isSuccess is true, else Nothing with _errorMessage set.
+    ''' </summary>
+    Protected Function PostAPI(action As String, body As JObject) As JObject
+        _action = action
+        Try
+            Dim request As New RestSharp.RestRequest With {.Method = RestSharp.Method.POST, .Resource = _action, .RequestFormat = RestSharp.DataFormat.Json}
+            request.AddParameter("application/json; charset=utf-8", body.ToString, ParameterType.RequestBody)
+            Dim rsContent As String = Funtion.retString(_restClient.Execute(request).Content)
+            WriteLogs(True, "W_API" & _action, "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
+            If String.IsNullOrWhiteSpace(rsContent) Then
+                _errorMessage = "Rs EMPTY"
+                Return Nothing
+            End If
+            Dim rootObj As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(rsContent)
+            If Not rootObj.ContainsKey("isSuccess") Then
+                _errorMessage = "Rs INVALID"
+                Return Nothing
+            End If
+            ExtractExtendData(rootObj)
+            If Not retBoolean(rootObj.GetValue("isSuccess")) Then
+                _errorMessage = "API ERR:" & Funtion.retString(rootObj.GetValue("errorMessage"))
+                Return Nothing
+            End If
+            Return rootObj
+        Catch ex As Exception
+            _errorMessage = "Exception:" & GetExMsg(ex)
+            Return Nothing
+        End Try
+    End Function
+    ''' <summary>
+    ''' Item ids of an xml_all sign request; Nothing when there is none.
+    ''' </summary>
+    Public Function GetRequestSignData(keyID As String) As List(Of String)
+        Dim rootObj As JObject = PostAPI("/api/xml_all/get_request", New JObject From {{"keyID", keyID}})
+        Dim items As JArray = If(rootObj Is Nothing, Nothing, TryCast(rootObj.GetValue("data"), JArray))
+        If items Is Nothing Then Return Nothing
+        Return items.Select(Function(t) Funtion.retString(t)).ToList()
+    End Function
+    ''' <summary>
+    ''' exJData: the data object of the reply (XMLSignRequest fields), Nothing when absent.
+    ''' </summary>
+    Public Function GetXMLToSign(itemId As String, objType As String) As W_API_Result
+        Dim rootObj As JObject = PostAPI("/api/xml_all/get_xml", New JObject From {{"oid", itemId}, {"objType", objType}})
+        If rootObj Is Nothing Then Return New W_API_Result(False, _errorMessage, "ERROR", DateTime.MinValue, Nothing)
+        Return New W_API_Result(True, "", "", _dateNow, TryCast(rootObj.GetValue("data"), JObject))
+    End Function
+    Public Function SetXMLAll(itemId As String, objType As String, xmlBase64 As String, tokenSerial As String) As W_API_Result
+        Dim rootObj As JObject = PostAPI("/api/xml_all/set_xml", New JObject From {{"oid", itemId}, {"objType", objType}, {"xmlContentBase64", xmlBase64}, {"tokenSerial", tokenSerial}})
+        If rootObj Is Nothing Then Return New W_API_Result(False, _errorMessage, "ERROR", DateTime.MinValue, Nothing)
+        Return New W_API_Result(True, "OK", "", _dateNow, Nothing)
+    End Function
     ''' <summary>
     ''' isSuccess: True/False, dataStr, rawResponse: Toàn bộ RS, returnDate
     ''' </summary>
@@ -294,13 +389,15 @@ Public Class W_API
         Public dataStr As String = ""
         Public rawResponse As String = ""
         Public returnDate As DateTime
+        Public exJData As JToken
         Sub New()
         End Sub
-        Sub New(p_isSuccess As Boolean, Optional p_dataStr As String = "", Optional p_rawResponse As String = "", Optional p_Date As DateTime = Nothing)
+        Sub New(p_isSuccess As Boolean, Optional p_dataStr As String = "", Optional p_rawResponse As String = "", Optional p_Date As DateTime = Nothing, Optional p_exJData As JToken = Nothing)
             isSuccess = p_isSuccess
             dataStr = p_dataStr
             rawResponse = p_rawResponse
             returnDate = p_Date
+            exJData = p_exJData
         End Sub
     End Class
 End Class

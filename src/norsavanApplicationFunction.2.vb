@@ -33,14 +33,14 @@ Partial Module norsavanApplicationFunction
     ''' whatever it held before.
     ''' </summary>
     Sub NORVARIA_TemplateExecute(ByRef invoice As EInvoiceEx, ByVal pXslfile As String)
-        Dim tem As String = Util.retString(invoice.Norvaria_InvoiceXslt)
-        Dim IMAGE_BACKGROUND As String = Util.retString(invoice.Norvaria_BackgroundBase64)
-        Dim COMPANY_LOGO As String = Util.retString(invoice.Norvaria_LogoBase64)
+        Dim tem As String = Funtion.retString(invoice.Norvaria_InvoiceXslt)
+        Dim IMAGE_BACKGROUND As String = Funtion.retString(invoice.Norvaria_BackgroundBase64)
+        Dim COMPANY_LOGO As String = Funtion.retString(invoice.Norvaria_LogoBase64)
         If tem <> "" Then
             ' Single quotes are doubled so the SampleID stays inside the SQL literal. A result of
             ' 0 means no Norvaria_Sample_Content row exists yet for this sample, so the template data
             ' is stored first.
-            If Util.retNumeric(dbGetValue_BySQLcommand("if exists(select 1 from Norvaria_Sample_Content with(nolock) where SampleID='" & Replace(invoice.Norvaria_SampleID, "'", "''") & "') select 1 as Valu else select 0 as Valu", strCn_PVAT)) = 0 Then
+            If Funtion.retNumeric(dbGetValue_BySQLcommand("if exists(select 1 from Norvaria_Sample_Content with(nolock) where SampleID='" & Replace(invoice.Norvaria_SampleID, "'", "''") & "') select 1 as Valu else select 0 as Valu", strCn_PVAT)) = 0 Then
                 ' chưa có xslt data -> update mới xslt data
                 NORVARIA_TemplateDataUpdate(invoice, "")
             End If
@@ -55,7 +55,7 @@ Partial Module norsavanApplicationFunction
             File.WriteAllText(pXslfile, tem)
         Else
             Dim pFolderTemplate = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\NORVARIA\Template"
-            Dim pXslt = Util.retString(invoice.Norvaria_XsltFile)
+            Dim pXslt = Funtion.retString(invoice.Norvaria_XsltFile)
             If Not File.Exists(pFolderTemplate & "\" & pXslt) Then
                 ' get template trong thư mục merchant
                 Dim strUpload As String = UrlCombineLib.UrlCombine.Combine(invoice.ftpConfig.Norvaria_UploadAddress, invoice.MerchantInfo.Norvaria_MerchantID, "Template")
@@ -181,17 +181,17 @@ Partial Module norsavanApplicationFunction
         Dim _dsInforAtt As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT '" & _OID.Replace("'", "''") & "'", pStrCn_NORVARIA, True)
         ' The stored procedure must return at least one row. Only the first row is read.
         If _dsInforAtt Is Nothing OrElse _dsInforAtt.Tables.Count = 0 OrElse _dsInforAtt.Tables(0).Rows.Count = 0 Then Return False
-        SampleID = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("SampleID"))
-        invcCode = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("invcCode"))
-        invcSign = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("InvcSign"))
-        CourseType = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("CourseType"))
-        CmpnId = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("CmpnID"))
-        PaymObjcName = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("PaymObjcName"))
+        SampleID = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("SampleID"))
+        invcCode = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("invcCode"))
+        invcSign = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("InvcSign"))
+        CourseType = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("CourseType"))
+        CmpnId = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("CmpnID"))
+        PaymObjcName = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("PaymObjcName"))
         ' The signed flag is kept in shared module state and read again below. It is overwritten
         ' on every call.
-        Funtion.Norvaria_IsSigned = Util.retBoolean(_dsInforAtt.Tables(0).Rows(0).Item("Invc_signed"))
-        Funtion.Norvaria_MerchantName = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("MerchantName"))
-        norvariaAddress = Util.retString(_dsInforAtt.Tables(0).Rows(0).Item("Title"))
+        Funtion.Norvaria_IsSigned = Funtion.retBoolean(_dsInforAtt.Tables(0).Rows(0).Item("Invc_signed"))
+        Funtion.Norvaria_MerchantName = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("MerchantName"))
+        norvariaAddress = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("Title"))
         Dim rootStoreFolder As String = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "NORVARIA", CmpnId, SampleID)
         Dim invoice As New EInvoiceEx
         invoice.LoadInvoice(_dsInforAtt)
@@ -220,7 +220,7 @@ Partial Module norsavanApplicationFunction
                 End If
 
                 If invoice.Norvaria_InvoiceHtml <> "" AndAlso invoice.Norvaria_InvoiceXml <> "" Then
-                    Dim pStrTitleInvoice = Util.retString(norvariaAddress)
+                    Dim pStrTitleInvoice = Funtion.retString(norvariaAddress)
 
                     pStrTitleInvoice = pStrTitleInvoice.ToString.Replace("@Cong_ty_Ban", invoice.MerchantInfo.Norvaria_MerchantName)
                     pStrTitleInvoice = pStrTitleInvoice.ToString.Replace("@So_Hoa_Don", invoice.Norvaria_InvcCode)

@@ -100,7 +100,7 @@ Partial Module norsavanApplicationFunction
                 ' When posting is turned off this still returns True, with errMessage holding the
                 ' note and the saved file path, so callers treat the message as sent. The path is
                 ' empty unless the message is a signed 206.
-                If Not AllowPostToTCT(MST) Then
+                If Not New TVANTranfer().AllowPostToTCT(MST) Then
                     errMessage = "NO PostToTCT By Config >>" & MST & ">>FileData: " & pathfile
                     Return True
                 End If

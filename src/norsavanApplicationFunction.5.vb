@@ -74,17 +74,17 @@ Partial Module norsavanApplicationFunction
                 EInvoice.rootStoreFolder = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "NORVARIA")
                 cmpnID_SELLER = dtbNewInv.Tables(0).Rows(0).Item("CmpnID")
                 Norvaria_SampleID = dtbNewInv.Tables(0).Rows(0).Item("sampleID")
-                Dim IsInvoiceTypeToken As Boolean = Util.retString(dtbNewInv.Tables(0).Rows(0).Item("TypeToken")).ToLower <> "default"
+                Dim IsInvoiceTypeToken As Boolean = Funtion.retString(dtbNewInv.Tables(0).Rows(0).Item("TypeToken")).ToLower <> "default"
                 Dim isDateTest As Boolean = False
                 ' One sample table is re-filtered for each invoice. The flags declared before the
                 ' loop are always rewritten here before use, because an unmatched sample skips the
                 ' invoice.
                 dtbInfoSample.DefaultView.RowFilter = "SampleID = '" & Norvaria_SampleID & "'"
                 If dtbInfoSample.DefaultView.Count > 0 Then
-                    IsSignServer = Util.retBoolean(dtbInfoSample.DefaultView(0)("IsSignServer"))
-                    IsMailServer = Util.retBoolean(dtbInfoSample.DefaultView(0)("IsMailServer"))
-                    IsPriceBeforeVAT = Util.retBoolean(dtbInfoSample.DefaultView(0)("IsPriceBeforVAT"))
-                    IsGetCodeAfter = Util.retBoolean(dtbInfoSample.DefaultView(0)("IsGetCodeAfter"))
+                    IsSignServer = Funtion.retBoolean(dtbInfoSample.DefaultView(0)("IsSignServer"))
+                    IsMailServer = Funtion.retBoolean(dtbInfoSample.DefaultView(0)("IsMailServer"))
+                    IsPriceBeforeVAT = Funtion.retBoolean(dtbInfoSample.DefaultView(0)("IsPriceBeforVAT"))
+                    IsGetCodeAfter = Funtion.retBoolean(dtbInfoSample.DefaultView(0)("IsGetCodeAfter"))
                     ' This is True only while Now is inside the test window, both ends inclusive.
                     ' IIf evaluates both comparisons.
                     isDateTest = IIf(dtbInfoSample.DefaultView(0)("SystemTest_Frm") <= Now And Now <= dtbInfoSample.DefaultView(0)("SystemTest_End"), True, False)
@@ -93,7 +93,7 @@ Partial Module norsavanApplicationFunction
                     Continue For
                 End If
                 If IsSignServer Then
-                    RequestToServer(newOID, 44, True, cmpnID_SELLER, Norvaria_SampleID, "21025")
+                    Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(newOID, 44, True, cmpnID_SELLER, Norvaria_SampleID, "21025")
                 Else
                     Norvaria_TaxNumber = EInvoice.MerchantInfo.Norvaria_TaxNumber
                     Dim newd As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "NORVARIA", "Template")
@@ -233,7 +233,7 @@ Partial Module norsavanApplicationFunction
             ' _strSql is reassigned, so the caller's prefix is not run against the PVAT database.
             _strSql = " exec [InsertNorvariaPulic_v22] @CustomerID='" & Replace(Norvaria_buyerTaxCode, "'", "''") & "',"
             _strSql &= vbNewLine & "@CmpnKey=N'" & Replace(Norvaria_CmpnKey, "'", "''") & "',@CmpnID='" & Replace(Norvaria_MerchantID, "'", "''") & "', "
-            _strSql &= vbNewLine & "@CsName=N'" & Util.retString(Norvaria_buyerDisplayName).ToString.Replace("'", "''") & "', "
+            _strSql &= vbNewLine & "@CsName=N'" & Funtion.retString(Norvaria_buyerDisplayName).ToString.Replace("'", "''") & "', "
             _strSql &= vbNewLine & "@InvcDate='" & Format(Norvaria_InvcDate, "yyyy-MM-dd") & "',@InvcSign='" & Replace(Norvaria_InvcSign, "'", "''") & "', "
             _strSql &= vbNewLine & "@InvcCode='" & Replace(Norvaria_InvcCode, "'", "''") & "',@LinkHtml=N'', "
             _strSql &= vbNewLine & "@PrivateCode='" & Replace(PrivateCode, "'", "''") & "',"
@@ -284,7 +284,7 @@ Partial Module norsavanApplicationFunction
         Try
             _strSql = " exec [InsertNorvariaPulic] @CustomerID='" & Replace(invoice.Norvaria_buyerTaxCode, "'", "''") & "',"
             _strSql &= vbNewLine & "@CmpnKey=N'" & Replace(invoice.MerchantInfo.Norvaria_CmpnKey, "'", "''") & "',@CmpnID='" & Replace(invoice.MerchantInfo.Norvaria_MerchantID, "'", "''") & "', "
-            _strSql &= vbNewLine & "@CsName=N'" & Util.retString(invoice.Norvaria_buyerDisplayName).ToString.Replace("'", "''") & "', "
+            _strSql &= vbNewLine & "@CsName=N'" & Funtion.retString(invoice.Norvaria_buyerDisplayName).ToString.Replace("'", "''") & "', "
             _strSql &= vbNewLine & "@InvcDate='" & Format(invoice.Norvaria_InvcDate, "yyyy-MM-dd") & "',@InvcSign='" & Replace(invoice.Norvaria_InvcSign, "'", "''") & "', "
             _strSql &= vbNewLine & "@InvcCode='" & Replace(invoice.Norvaria_InvcCode, "'", "''") & "',@LinkHtml=N'" & Replace(invoice.Norvaria_FileNameHtml, "'", "''") & "', "
             _strSql &= vbNewLine & "@PrivateCode='" & Replace(invoice.PrivateCode, "'", "''") & "',"
@@ -380,10 +380,10 @@ Partial Module norsavanApplicationFunction
                 If _dtbRow.Item(pstrMatchColmName).Equals(pstrMatchCellValue) = False Then
                     GoTo lblNextRow
                 Else
-                    _sngReturn += Util.retNumeric(_dtbRow.Item(pstrColmName))
+                    _sngReturn += Funtion.retNumeric(_dtbRow.Item(pstrColmName))
                 End If
             Else
-                _sngReturn += Util.retNumeric(_dtbRow.Item(pstrColmName))
+                _sngReturn += Funtion.retNumeric(_dtbRow.Item(pstrColmName))
             End If
 lblNextRow:
         Next

@@ -7,13 +7,13 @@ Imports System.Security.Cryptography
 
 Module norsavanApplicationFunction
     '08/07/2015: BEGIN
-    Public Sub sysCalc_SplitVATofItem(ByVal pdbl_ItemQtty, _
-                                        ByRef pdbl_ItemPrice, _
-                                        ByRef pdbl_ItemVATrate, _
-                                        ByRef pdbl_ItemPrice_befVAT, _
-                                        ByRef pdbl_ItemAmnt, _
-                                        ByRef pdbl_ItemAmnt_befVAT, _
-                                        ByRef pdbl_VAT_Amnt, _
+    Public Sub sysCalc_SplitVATofItem(ByVal pdbl_ItemQtty As Double, _
+                                        ByRef pdbl_ItemPrice As Double, _
+                                        ByRef pdbl_ItemVATrate As Double, _
+                                        ByRef pdbl_ItemPrice_befVAT As Double, _
+                                        ByRef pdbl_ItemAmnt As Double, _
+                                        ByRef pdbl_ItemAmnt_befVAT As Double, _
+                                        ByRef pdbl_VAT_Amnt As Double, _
                                         Optional ByVal IsPrice_withoutVAT As Boolean = True, _
                                         Optional ByVal HasVAT_AMNT As Boolean = False)
         'bat loi tinh toan 06/01/2014

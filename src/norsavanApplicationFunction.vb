@@ -287,10 +287,10 @@ Partial Module norsavanApplicationFunction
         Dim dsInfo As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT_Basic '" & Replace(_OID, "'", "''") & "'", strCn_NORVARIA, True)
         If dsInfo Is Nothing OrElse dsInfo.Tables.Count = 0 Then Return False
 
-        _SampleID = Util.retString(dsInfo.Tables(0).Rows(0)("SampleID"))
-        _Invc_Code = Util.retString(dsInfo.Tables(0).Rows(0)("InvcCode"))
+        _SampleID = Funtion.retString(dsInfo.Tables(0).Rows(0)("SampleID"))
+        _Invc_Code = Funtion.retString(dsInfo.Tables(0).Rows(0)("InvcCode"))
         _Invc_Date = dsInfo.Tables(0).Rows(0)("InvcDate")
-        _CompanyID = Util.retString(dsInfo.Tables(0).Rows(0)("CmpnID"))
+        _CompanyID = Funtion.retString(dsInfo.Tables(0).Rows(0)("CmpnID"))
         If NORVARIA_ReSign(_OID, _businessID, _Merchant_AppID, _CusMST, 5, descripChange, signerToken:=signerToken, htmlFileSigned:=htmlFileSigned) Then
             Sql = "  Update  Norvaria_Sample_Range set SampleActive = 1, Invc_IsConvert = 1, Invc_DescripConvert = N'" & Replace(descripChange, "'", "''") & "' where SampleID = '" & Replace(_SampleID, "'", "''") & "' and SampleNo = '" & Replace(_Invc_Code, "'", "''") & "'" & vbCr
             Sql &= " Update  Norvaria_Invoices set Invc_Convert = 1, Invc_ConvertDate=getdate() where OID = '" & Replace(_OID, "'", "''") & "'"
@@ -363,10 +363,10 @@ Partial Module norsavanApplicationFunction
             If dtInfo Is Nothing Then Return False
             dtInfo.DefaultView.RowFilter = "SampleID = '" & sampleID & "'"
             If dtInfo.DefaultView.Count > 0 Then
-                IsSignCloud = Util.retBoolean(dtInfo.DefaultView.Item(0)("IsSignServer"))
-                IsSendMail = Util.retBoolean(dtInfo.DefaultView.Item(0)("IsMailServer"))
-                IsPriceBeforVAT = Util.retBoolean((dtInfo.DefaultView.Item(0)("IsPriceBeforVAT")))
-                IsGetCodeAfter = Util.retBoolean((dtInfo.DefaultView.Item(0)("IsGetCodeAfter")))
+                IsSignCloud = Funtion.retBoolean(dtInfo.DefaultView.Item(0)("IsSignServer"))
+                IsSendMail = Funtion.retBoolean(dtInfo.DefaultView.Item(0)("IsMailServer"))
+                IsPriceBeforVAT = Funtion.retBoolean((dtInfo.DefaultView.Item(0)("IsPriceBeforVAT")))
+                IsGetCodeAfter = Funtion.retBoolean((dtInfo.DefaultView.Item(0)("IsGetCodeAfter")))
                 IsTestCA = IIf(dtInfo.DefaultView.Item(0)("SystemTest_Frm") <= Now And Now <= dtInfo.DefaultView.Item(0)("SystemTest_End"), True, False)
             Else : Return False
             End If
@@ -417,7 +417,7 @@ Partial Module norsavanApplicationFunction
                 End Try
 
                 NORVARIA_ContentPublic(eInvoice, Sql, ContentPublic, invSignType)
-                If IsValidEmailAddress(eInvoice.Norvaria_buyerEmail) Then RequestToServer(oid, 2, True, CmpnID, sampleID, "")
+                If IsValidEmailAddress(eInvoice.Norvaria_buyerEmail) Then Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(oid, 2, True, CmpnID, sampleID, "")
                 Try
                     IO.File.Delete(htmlFileSigned.Replace("signed.html", ".html"))
                     IO.File.Delete(invcSignedXsltFile.Replace("signed.xslt", ".xslt"))

@@ -1,0 +1,56 @@
+#!/bin/bash
+# Stand-in for the user's USB signing token: makes a software test certificate (RSA 2048,
+# subject CN=<name>, UID=MST:<taxcode>, valid from yesterday for one year, key usage
+# digitalSignature + nonRepudiation) with openssl, packs it with its key into a PFX, and imports
+# both into Mono's CurrentUser\My store, where SignTokenEx finds it through X509Store.
+# Usage: stubs/make-cert.sh <taxcode> <CN> [output dir]   (PFX password: env CERT_PWD, default 123456)
+set -e
+TAX="$1"; CN="$2"; OUT="${3:-.}"; PWD_PFX="${CERT_PWD:-123456}"
+if [ -z "$TAX" ] || [ -z "$CN" ]; then echo "usage: $0 <taxcode> <CN> [output dir]" >&2; exit 1; fi
+mkdir -p "$OUT"
+BASE="$OUT/token_$TAX"
+CONF="$BASE.cnf"
+cat > "$CONF" <<CNF
+[req]
+distinguished_name = dn
+prompt = no
+string_mask = utf8only
+[dn]
+CN = $CN
+UID = MST:$TAX
+[ext]
+basicConstraints = critical, CA:FALSE
+keyUsage = critical, digitalSignature, nonRepudiation
+subjectKeyIdentifier = hash
+CNF
+openssl genrsa -out "$BASE.key" 2048 2>/dev/null
+openssl req -new -utf8 -key "$BASE.key" -config "$CONF" -out "$BASE.csr"
+# "openssl ca" (throwaway database) because it takes explicit start/end dates: yesterday .. +1 year
+D=$(mktemp -d); touch "$D/index.txt"; openssl rand -hex 16 | sed 's/^[89a-f]/5/' > "$D/serial"
+cat > "$D/ca.cnf" <<CA
+[ca]
+default_ca = c
+[c]
+database = $D/index.txt
+serial = $D/serial
+new_certs_dir = $D
+default_md = sha256
+policy = p
+unique_subject = no
+[p]
+CN = supplied
+UID = supplied
+CA
+openssl ca -batch -selfsign -config "$D/ca.cnf" -keyfile "$BASE.key" -in "$BASE.csr" -utf8 -preserveDN -notext \
+  -startdate "$(date -u -d '1 day ago' +%Y%m%d%H%M%SZ)" -enddate "$(date -u -d '1 year' +%Y%m%d%H%M%SZ)" \
+  -extfile "$CONF" -extensions ext -out "$BASE.crt" 2>"$D/err" || { cat "$D/err" >&2; exit 1; }
+rm -rf "$D"
+# classic PKCS#12 ciphers (3DES/SHA1) for Mono; -add puts the certificate into My, -importKey its key into
+# Mono's keypair store, so X509Store-loaded certificates have HasPrivateKey = True
+openssl pkcs12 -export -in "$BASE.crt" -inkey "$BASE.key" -name "$CN" -passout "pass:$PWD_PFX" \
+  -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1 -out "$BASE.pfx" 2>/dev/null \
+  || openssl pkcs12 -export -legacy -in "$BASE.crt" -inkey "$BASE.key" -name "$CN" -passout "pass:$PWD_PFX" -out "$BASE.pfx"
+certmgr -add -c -p "$PWD_PFX" My "$BASE.pfx" >/dev/null
+certmgr -importKey -p "$PWD_PFX" My "$BASE.pfx" >/dev/null
+rm -f "$BASE.csr" "$CONF"
+echo "serial=$(openssl x509 -in "$BASE.crt" -noout -serial | cut -d= -f2) pfx=$BASE.pfx"
