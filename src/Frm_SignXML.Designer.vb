@@ -135,7 +135,7 @@ Partial Class Frm_SignXML
         Me.btnSign.Size = New System.Drawing.Size(107, 23)
         Me.btnSign.TabIndex = 1
         Me.btnSign.Text = "Ký số"
-        Me.btnSign.UseVisualStyleBackColor = True
+        Me.btnSign.BackColor = System.Drawing.SystemColors.Control
         '
         'btnOpenFile
         '
@@ -144,7 +144,7 @@ Partial Class Frm_SignXML
         Me.btnOpenFile.Size = New System.Drawing.Size(107, 23)
         Me.btnOpenFile.TabIndex = 0
         Me.btnOpenFile.Text = "Chọn File XML"
-        Me.btnOpenFile.UseVisualStyleBackColor = True
+        Me.btnOpenFile.BackColor = System.Drawing.SystemColors.Control
         '
         'Frm_SignXML
         '

@@ -1013,7 +1013,7 @@ Public Class Norvaria_Check
         request.RequestFormat = DataFormat.Json
         request.AddParameter("application/json; charset=utf-8", requestStr, ParameterType.RequestBody)
 
-        Dim client As New RestClient(New Uri("http://203.0.113.10:8196"))
+        Dim client As New RestClient(New Uri(iniCfg.GetKeyValue("checkEinvoice", "pdfURL")))
         'Lưu ý token sẽ bị hết hạn
         client.Authenticator = New Authenticators.JwtAuthenticator("YOUR_API_TOKEN")
         Dim response As IRestResponse = client.Execute(request)

@@ -46,7 +46,7 @@ Partial Class Norvaria_TokenSelect
         Me.lvToken.Location = New System.Drawing.Point(0, 0)
         Me.lvToken.MultiSelect = False
         Me.lvToken.Name = "lvToken"
-        Me.lvToken.Size = New System.Drawing.Size(784, 219)
+        Me.lvToken.Size = New System.Drawing.Size(860, 219)
         Me.lvToken.TabIndex = 0
         Me.lvToken.UseCompatibleStateImageBehavior = False
         Me.lvToken.View = System.Windows.Forms.View.Details
@@ -54,7 +54,7 @@ Partial Class Norvaria_TokenSelect
         'colName
         '
         Me.colName.Text = "Chủ thể (CN)"
-        Me.colName.Width = 200
+        Me.colName.Width = 180
         '
         'colMST
         '
@@ -64,7 +64,7 @@ Partial Class Norvaria_TokenSelect
         'colIssuer
         '
         Me.colIssuer.Text = "Nhà cung cấp"
-        Me.colIssuer.Width = 160
+        Me.colIssuer.Width = 150
         '
         'colFrom
         '
@@ -79,7 +79,7 @@ Partial Class Norvaria_TokenSelect
         'colSerial
         '
         Me.colSerial.Text = "Serial"
-        Me.colSerial.Width = 160
+        Me.colSerial.Width = 240
         '
         'PanelBottom
         '
@@ -90,7 +90,7 @@ Partial Class Norvaria_TokenSelect
         Me.PanelBottom.Dock = System.Windows.Forms.DockStyle.Bottom
         Me.PanelBottom.Location = New System.Drawing.Point(0, 219)
         Me.PanelBottom.Name = "PanelBottom"
-        Me.PanelBottom.Size = New System.Drawing.Size(784, 42)
+        Me.PanelBottom.Size = New System.Drawing.Size(860, 42)
         Me.PanelBottom.TabIndex = 1
         '
         'lblTaxCode
@@ -105,7 +105,7 @@ Partial Class Norvaria_TokenSelect
         'btnCancel
         '
         Me.btnCancel.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.btnCancel.Location = New System.Drawing.Point(675, 10)
+        Me.btnCancel.Location = New System.Drawing.Point(751, 10)
         Me.btnCancel.Name = "btnCancel"
         Me.btnCancel.Size = New System.Drawing.Size(97, 23)
         Me.btnCancel.TabIndex = 1
@@ -116,7 +116,7 @@ Partial Class Norvaria_TokenSelect
         '
         Me.btnOK.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.btnOK.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.btnOK.Location = New System.Drawing.Point(572, 10)
+        Me.btnOK.Location = New System.Drawing.Point(648, 10)
         Me.btnOK.Name = "btnOK"
         Me.btnOK.Size = New System.Drawing.Size(97, 23)
         Me.btnOK.TabIndex = 0
@@ -129,7 +129,7 @@ Partial Class Norvaria_TokenSelect
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.CancelButton = Me.btnCancel
-        Me.ClientSize = New System.Drawing.Size(784, 261)
+        Me.ClientSize = New System.Drawing.Size(860, 261)
         Me.Controls.Add(Me.lvToken)
         Me.Controls.Add(Me.PanelBottom)
         Me.MaximizeBox = False

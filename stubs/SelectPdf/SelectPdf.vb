@@ -74,7 +74,7 @@ Namespace SelectPdf
                         gfx = XGraphics.FromPdfPage(page)
                         y = Options.MarginTop
                     End If
-                    gfx.DrawString(line, font, XBrushes.Black, New XPoint(Options.MarginLeft, y + font.GetHeight() * 0.8))
+                    gfx.DrawString(line, font, XBrushes.Black, New XPoint(Options.MarginLeft, y + lineHeight * 0.8))
                     y += lineHeight
                 Next
             Next
@@ -114,7 +114,7 @@ Namespace SelectPdf
     End Class
 
     Public Class PdfDocument
-        Private _doc As PdfSharp.Pdf.PdfDocument
+        Private ReadOnly _doc As PdfSharp.Pdf.PdfDocument
         Private ReadOnly _imported As Boolean
 
         Public Sub New()

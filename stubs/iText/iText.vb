@@ -1,6 +1,6 @@
-' Stand-in for iText 7 (packages itext7 / itext7.bouncy-castle-adapter: namespaces iText.IO.Image, iText.Kernel.*,
-' iText.Layout.*, iText.Signatures), which no registry here serves. It holds only the names the program uses
-' (Frm_SignPdf.Sign_T2 and SignEContractService_PDF.GetPDFTotalPage) and hands the work on to served packages:
+' Stand-in for iText 7 (the itext7 package, 7.2 API: namespaces iText.IO.Image, iText.Kernel.*, iText.Layout.*,
+' iText.Signatures), which no registry here serves. It holds only the names the program uses (Frm_SignPdf.Sign_T2,
+' the PdfSigner form, SignEContractService_PDF.GetPDFTotalPage) and hands the work on to served packages:
 ' PDFsharp 6.2.4 counts pages; iTextSharp.LGPLv2.Core 3.8.1 signs: PdfSigner.SignDetached adds a visible signature
 ' field (in append mode when asked) whose layer-2 appearance holds what the layout calls drew (text and images),
 ' and embeds a detached CMS (PKCS#7) signature made by the IExternalSignature with the certificate's private key
@@ -217,8 +217,7 @@ Namespace iText.Layout
         End Sub
 
         Public Function Add(div As iText.Layout.Element.Div) As Canvas
-            Dim a = _area
-            _canvas.XObject.Draws.Add(Sub(cb) DrawDiv(cb, div, a))
+            _canvas.XObject.Draws.Add(Sub(cb) DrawDiv(cb, div, _area))
             Return Me
         End Function
 
