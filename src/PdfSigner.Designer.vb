@@ -23,7 +23,6 @@ Partial Class PdfSigner
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
         Me.lblStatus = New System.Windows.Forms.Label()
-        Me.progressBar = New System.Windows.Forms.ProgressBar()
         Me.SuspendLayout()
         '
         'lblStatus
@@ -35,22 +34,12 @@ Partial Class PdfSigner
         Me.lblStatus.TabIndex = 0
         Me.lblStatus.Text = "Đang ký hợp đồng..."
         '
-        'progressBar
-        '
-        Me.progressBar.Location = New System.Drawing.Point(12, 50)
-        Me.progressBar.MarqueeAnimationSpeed = 30
-        Me.progressBar.Name = "progressBar"
-        Me.progressBar.Size = New System.Drawing.Size(436, 18)
-        Me.progressBar.Style = System.Windows.Forms.ProgressBarStyle.Marquee
-        Me.progressBar.TabIndex = 1
-        '
         'PdfSigner
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(460, 80)
+        Me.ClientSize = New System.Drawing.Size(460, 54)
         Me.ControlBox = False
-        Me.Controls.Add(Me.progressBar)
         Me.Controls.Add(Me.lblStatus)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Name = "PdfSigner"
@@ -61,5 +50,4 @@ Partial Class PdfSigner
 
     End Sub
     Friend WithEvents lblStatus As Label
-    Friend WithEvents progressBar As ProgressBar
 End Class

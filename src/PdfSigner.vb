@@ -45,6 +45,11 @@ Public Class PdfSigner
             Util.WriteLogs(False, "PdfSigner", "Not a local certificate: " & dataPart(2), Util.CreateLogFile(Util.LogType.ERROR), True)
             Exit Sub
         End If
+        Dim sign_token = New SignTokenEx()
+        If Not sign_token.SelectTokenForMerchant(objTaxcode, "", False, "") Then
+            Util.WriteLogs(False, "PdfSigner", "Không xác định CKS: <" & objTaxcode & "> " & sign_token.message, Util.CreateLogFile(Util.LogType.ERROR), True)
+            Exit Sub
+        End If
         Dim iniFile As New MyINI.IniFile
         iniFile.Load(Path.Combine(appDirectory, "app.ini"))
         Dim client = New RestClient(iniFile.GetKeyValue("api", "baseURL"))
@@ -59,11 +64,6 @@ Public Class PdfSigner
         Dim wc = New System.Net.WebClient()
         wc.DownloadFile(New Uri(str_url_file), filePath)
 
-        Dim sign_token = New SignTokenEx()
-        If Not sign_token.SelectTokenForMerchant(objTaxcode, "", False, "") Then
-            Util.WriteLogs(False, "PdfSigner", "Không xác định CKS: <" & objTaxcode & "> " & sign_token.message, Util.CreateLogFile(Util.LogType.ERROR), True)
-            Exit Sub
-        End If
         Dim path_pdf_file_dest = Path.ChangeExtension(filePath, Nothing) & String.Concat("_", Util.RandomString(5, True), ".pdf")
         ' Party "a" takes the left field, any other party the next field to the right.
         SignPdf(filePath, path_pdf_file_dest, sign_token, IIf(dataPart(1).Substring(0, 1).ToLower = "a", 0, 1))
