@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Builds the program, its stand-ins and the tests, puts the test certificates into a store of
 # their own, and runs the tests under Mono (the stand-ins start inside the test process).
+# Extra arguments go to the xunit runner, e.g. -class GarlaRen.Tests.InvoiceSigningTests
 set -euo pipefail
 cd "$(dirname "$0")/.."
 dotnet build tests/GarlaRen.Tests/GarlaRen.Tests.vbproj -v q -nologo
@@ -14,7 +15,7 @@ bash stubs/make-cert.sh 0100000001 "CONG TY BAN HANG THU NGHIEM" "$XDG_CONFIG_HO
 bash stubs/make-cert.sh 0100000002 "NGUOI MUA THU NGHIEM" "$XDG_CONFIG_HOME/tokens" >/dev/null
 export MONO_IOMAP=all
 set +e
-xvfb-run -a mono "$out"/xunit.console.exe "$out"/GarlaRen.Tests.dll -noshadow -parallel none -xml "$out"/result.xml
+xvfb-run -a mono "$out"/xunit.console.exe "$out"/GarlaRen.Tests.dll -noshadow -parallel none -xml "$out"/result.xml "$@"
 rc=$?
 set -e
 python3 - "$out"/result.xml <<'PY'
