@@ -35,6 +35,13 @@ Public Class Server
         SyncLock _conns
             For Each c In _conns.ToList() : c.Close() : Next
         End SyncLock
+        ' The sessions close their SQLite files as their threads end.
+        For i = 1 To 250
+            SyncLock _conns
+                If _conns.Count = 0 Then Exit For
+            End SyncLock
+            Thread.Sleep(20)
+        Next
     End Sub
 
     ''' <summary>Runs a T-SQL script as a client would (batches split at GO lines); errors throw SqlError.</summary>

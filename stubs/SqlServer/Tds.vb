@@ -215,25 +215,21 @@ Friend Class TdsRead
         Dim t = U8(), raw As Byte() = Nothing, isText = False, ansi = False
         Select Case t
             Case &H26, &H68, &H6D, &H6E, &H6F, &H24 ' intN, bitN, floatN, moneyN, datetimeN, uniqueidentifier
-                U8()
-                Dim n = U8()
+                Dim maxLen = U8(), n = U8()
+                p.Kind = If(t = &H26, If(maxLen = 8, ColKind.BigInt, ColKind.Int), If(t = &H68, ColKind.Bit, If(t = &H6D, ColKind.Float,
+                         If(t = &H6E, ColKind.Dec, If(t = &H6F, ColKind.DateTime, ColKind.Guid)))))
+                If t = &H6E Then p.Scale = 4
                 If n = 0 Then p.Value = DBNull.Value : Return
                 Dim b = Bytes(n)
                 Select Case t
-                    Case &H26
-                        p.Kind = If(n = 8, ColKind.BigInt, ColKind.Int)
-                        p.Value = If(n = 1, CLng(b(0)), If(n = 2, CLng(BitConverter.ToInt16(b, 0)), If(n = 4, CLng(BitConverter.ToInt32(b, 0)), BitConverter.ToInt64(b, 0))))
-                    Case &H68 : p.Kind = ColKind.Bit : p.Value = b(0) <> 0
-                    Case &H6D : p.Kind = ColKind.Float : p.Value = If(n = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
-                    Case &H6E
-                        p.Kind = ColKind.Dec : p.Scale = 4
-                        Dim m = If(n = 4, CLng(BitConverter.ToInt32(b, 0)), (CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4))
-                        p.Value = m / 10000D
+                    Case &H26 : p.Value = If(n = 1, CLng(b(0)), If(n = 2, CLng(BitConverter.ToInt16(b, 0)), If(n = 4, CLng(BitConverter.ToInt32(b, 0)), BitConverter.ToInt64(b, 0))))
+                    Case &H68 : p.Value = b(0) <> 0
+                    Case &H6D : p.Value = If(n = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
+                    Case &H6E : p.Value = If(n = 4, CLng(BitConverter.ToInt32(b, 0)), (CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4)) / 10000D
                     Case &H6F
-                        p.Kind = ColKind.DateTime
                         p.Value = If(n = 4, New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2)),
                                      New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0)))
-                    Case &H24 : p.Kind = ColKind.Guid : p.Value = New Guid(b)
+                    Case &H24 : p.Value = New Guid(b)
                 End Select
             Case &H6A, &H6C ' decimalN, numericN
                 U8() : U8() : p.Scale = U8() : p.Kind = ColKind.Dec
@@ -377,7 +373,6 @@ Friend Class TdsConn
     End Sub
 
     Private Sub Login(msg As Byte())
-        Dim rd As New TdsRead(msg)
         Dim tdsVersion = BitConverter.ToUInt32(msg, 4)
         _packetSize = Math.Max(512, Math.Min(32767, BitConverter.ToInt32(msg, 8)))
         Dim Field = Function(at As Integer) As String
