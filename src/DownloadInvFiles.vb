@@ -16,6 +16,7 @@ Public Class DownloadInvFiles
         Dim xorkey = ""
         Dim folderPath = IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
         Dim dataFolderFile = folderPath & "\DATA"
+        Funtion.DirExistsFolder(dataFolderFile)
         ' Only the first matching request file is processed per call.
         Dim files = Directory.GetFiles(dataFolderFile, "download_invfiles*.log")
         If files.Length = 0 Then
@@ -226,7 +227,11 @@ Public Class DownloadInvFiles
         Funtion.ConnectSQL_SR.ExeQuery(connStr, "Delete from Norvaria_Request where SectionID = '" & SqlValue(cmSectionID) & "' and ValuExc = '10' ", Nothing, CommandType.Text, "", 0)
 
         Util.WriteLogs(True, "DownloadFile_completed", "OK", Util.CreateLogFile(Util.LogType.INFO), False)
-        Process.Start(_storeDownloadPath)
+        ' Opening the folder is best effort, as in DownloadInvFiles_API: a shell error must not stop timer 7.
+        Try
+            Process.Start(_storeDownloadPath)
+        Catch ex As Exception
+        End Try
 
     End Sub
 

@@ -32,6 +32,7 @@ Public Class DownloadInvFiles_API
 
         Dim currentPath As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Dim dataPath As String = currentPath & "\DATA"
+        Funtion.DirExistsFolder(dataPath)
         'Check file
         Dim fsData As String() = Directory.GetFiles(dataPath, "api_download_invfiles*.log")
         If fsData.Length = 0 Then

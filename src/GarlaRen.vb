@@ -72,7 +72,7 @@ Public NotInheritable Class GarlaRen
         Try
             Dim arrFolder() As String = IO.Directory.GetDirectories(IO.Path.Combine(_appPath, "NORVARIA"))
             For Each folder As String In arrFolder
-                If (folder.Contains("\Temp") = False) And (folder.Contains("\Template") = False) Then
+                If (folder.Contains(IO.Path.DirectorySeparatorChar & "Temp") = False) And (folder.Contains(IO.Path.DirectorySeparatorChar & "Template") = False) Then
                     If System.IO.Directory.Exists(folder) Then
                         Dim lastupdate As Date = My.Computer.FileSystem.GetDirectoryInfo(folder).LastWriteTime
                         If (DateDiff(DateInterval.Hour, lastupdate, Now) > 1) Then
@@ -332,7 +332,7 @@ Public NotInheritable Class GarlaRen
     End Sub
 
     Public Sub ExtractZipFile(InputFileZipFullName As String, Optional ByVal password As String = "")
-        Dim filename As String = InputFileZipFullName.Split("\"c)(InputFileZipFullName.Split("\"c).Length - 1)
+        Dim filename As String = IO.Path.GetFileName(InputFileZipFullName)
         Dim fileDir As String = InputFileZipFullName.Replace(filename, "")
         Using zip As ZipFile = New ZipFile(InputFileZipFullName)
             zip.ExtractAll(fileDir, ExtractExistingFileAction.OverwriteSilently)

@@ -1074,7 +1074,12 @@ Public Class Norvaria_Check
 
     Public Sub ShowDetail_Certificate(cert As System.Security.Cryptography.X509Certificates.X509Certificate)
         Dim certX509 As X509Certificate2 = New X509Certificate2(cert)
-        X509Certificate2UI.DisplayCertificate(certX509)
+        Try
+            X509Certificate2UI.DisplayCertificate(certX509)
+        Catch ex As NotImplementedException
+            ' Mono has no certificate window: the certificate is shown as text.
+            MessageBox.Show(certX509.ToString(True), certX509.GetNameInfo(X509NameType.SimpleName, False))
+        End Try
     End Sub
 
     Private Sub lblBuyerSignRaw_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lblBuyerSignRaw.LinkClicked

@@ -66,6 +66,7 @@ Public Class SignEContractService_PDF
             l_uselocal = IIf(l_taxcodeInfo(0) = "DN" Or l_taxcodeInfo(0) = "CN", True, False)
         Else
             Util.WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & arrLine(2), Util.CreateLogFile(Util.LogType.ERROR), True)
+            IO.File.Delete(fFullname)
             OKpdf = False
             Exit Sub
         End If

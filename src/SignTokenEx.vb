@@ -480,7 +480,7 @@ Public Class SignTokenEx
 #End Region
 
 #Region "Checking"
-    ''' <summary>Checks the seller's (DSCKS/NBan) or buyer's (DSCKS/NMua) signature of a TT78 XML text.</summary>
+    ''' <summary>Checks the seller's (DSCKS/NBan; on a TNCN certificate DSCKS/TCTTNhap) or buyer's (DSCKS/NMua) signature of a TT78 XML text.</summary>
     Public Function VerifyXMLSignFile_NewXml(xmlContent As String, party As SignParty, preserveWhitespace As Boolean) As MySignInfo
         Dim info As New MySignInfo
         Try
@@ -488,7 +488,7 @@ Public Class SignTokenEx
             doc.LoadXml(xmlContent)
             Dim nsm As New XmlNamespaceManager(doc.NameTable)
             nsm.AddNamespace("ds", SignedXml.XmlDsigNamespaceUrl)
-            Dim sigEl = TryCast(doc.SelectSingleNode(If(party = SignParty.SELLER, "//DSCKS/NBan", "//DSCKS/NMua") & "/ds:Signature", nsm), XmlElement)
+            Dim sigEl = TryCast(doc.SelectSingleNode(If(party = SignParty.SELLER, "//DSCKS/NBan/ds:Signature | //DSCKS/TCTTNhap/ds:Signature", "//DSCKS/NMua/ds:Signature"), nsm), XmlElement)
             If sigEl Is Nothing Then
                 info.signErr = MySignInfo.ErrType.NOSIGN
                 info.message = "Node <Signature> Not Found"

@@ -106,8 +106,8 @@ Module Sign_BTH
             doSignOnMerchant = IIf(objTaxcodeInfo(0) = "DN", True, False)
         Else
             Util.WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & arrContent(2), Util.CreateLogFile(Util.LogType.ERROR), True)
-            ' This returns before the delete below, so the request file stays in DATA and no ERROR
-            ' status is sent.
+            ' No ERROR status is sent for it.
+            IO.File.Delete(LogFileName)
             Exit Sub
         End If
 

@@ -33,8 +33,8 @@ Module Sign_DKTD_HDDT_01
 
         Dim data = strData.Split(";")
         Try
-            If data.Length < 8 Then
-                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & data.Length & " / 8 fields", CreateLogFile(LogType.ERROR), True)
+            If data.Length < 9 Then
+                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & data.Length & " / 9 fields", CreateLogFile(LogType.ERROR), True)
                 File.Delete(zipFile)
                 Exit Sub
             End If
@@ -95,6 +95,7 @@ Module Sign_DKTD_HDDT_01
             isCheckAllowCKS = IIf(objTaxcodeInfo(0) = "DN", True, False)
         Else
             WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & data(2), CreateLogFile(LogType.ERROR), True)
+            File.Delete(zipFile)
             Exit Sub
         End If
 

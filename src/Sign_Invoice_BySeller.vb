@@ -183,6 +183,8 @@ Public Class Sign_Invoice_BySeller
                     ' batch goes to TranferMTT as one transfer instead of per-row signing.
                     Dim tt78Request As Integer = dt.Select("TT78CharIdent <> 'M'").Count
                     If tt78Request = 0 Then
+                        ' TranferMTT signs as TT78 too, so it needs the registered-certificate list the row loop below reads.
+                        If merchantRegisToken.taxCode <> _signerTaxcode Or DateDiff(DateInterval.Hour, merchantRegisToken.lastUpdate, Now) > 1 Then merchantRegisToken = New RegisTokenByMerchant() With {.lastUpdate = Now, .taxCode = _signerTaxcode, .tokenList = norsavanApplicationFunction.GetTT78RegisToken(_CmpnID, _signerTaxcode)}
                         TranferMTT(_Session, _CmpnID, _signerTaxcode, dt, m_File, _ValuExc, _SampleID, _oID)
                         File.Delete(m_File)
                         Continue For

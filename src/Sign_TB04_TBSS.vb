@@ -106,13 +106,13 @@ Module Sign_TB04_TBSS
         Dim ADJ_useTokenCMPN As Boolean = True
         Dim _useTaxCode As String = ""
         ' "DN:taxcode" selects the company's token for that tax code. Any other prefix skips token
-        ' selection. Without a colon the request is abandoned after RECEIVE was reported, and the
-        ' .log is not deleted, so the next call reads it again.
+        ' selection. Without a colon the request is abandoned after RECEIVE was reported.
         If objTaxcodeInfo.Length > 1 Then
             _useTaxCode = objTaxcodeInfo(1)
             ADJ_useTokenCMPN = IIf(objTaxcodeInfo(0) = "DN", True, False)
         Else
             WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & arrData(2), CreateLogFile(LogType.ERROR), True)
+            System.IO.File.Delete(eFile)
             Exit Sub
         End If
 

@@ -50,11 +50,11 @@ Module Sign_TNCN
         ' report base URL, 6 report action, 7 connection parts, 8 merchant ID, 9 optional CANCEL.
         Dim aver As String() = xmlDecData.Split(";"c)
 
-        'minimal 8 partitions
+        'minimal 9 partitions
         Try
             ' Short requests are deleted and logged without any status report.
-            If aver.Length < 8 Then
-                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & aver.Length & " / 8 fields", CreateLogFile(LogType.[ERROR]), True)
+            If aver.Length < 9 Then
+                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & aver.Length & " / 9 fields", CreateLogFile(LogType.[ERROR]), True)
                 IO.File.Delete(fileName)
                 Exit Sub
             End If
@@ -129,6 +129,7 @@ Module Sign_TNCN
 
         Else
             WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & aver(2), CreateLogFile(LogType.[ERROR]), True)
+            File.Delete(fileName)
             Exit Sub
         End If
 

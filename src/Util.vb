@@ -143,7 +143,9 @@ Public Module Util
         End Using
     End Function
 
+    ''' <summary>An empty value (a missing setting) gives ""; text made with another key throws.</summary>
     Public Function DecryptNORSAVAN(cipherText As String, Optional key As String = "") As String
+        If String.IsNullOrWhiteSpace(cipherText) Then Return ""
         Dim buf As Byte() = Convert.FromBase64String(If(cipherText, "").Trim())
         If buf.Length < 48 Then Throw New CryptographicException("NORSAVAN: wrong key or damaged data")
         Dim aesKey As Byte() = Nothing, macKey As Byte() = Nothing

@@ -12,6 +12,7 @@ Public Class Valid_ByToken
         Dim pass As String = ""
         Dim curdir = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
         Dim datadir = $"{curdir}\DATA"
+        DirExistsFolder(datadir)
 
         Dim listFile As String() = Directory.GetFiles(datadir, "valid_bytoken*.log")
         If listFile.Length = 0 Then Exit Sub

@@ -77,9 +77,9 @@ Partial Module norsavanApplicationFunction
                 Directory.CreateDirectory(TDiepForder)
                 Dim content As Byte() = CType(row("InvcContent"), Byte())
                 InvContentHelper.CreateXmlFileFromContent(content, TDiepForder)
-                Dim signedfileName As String = Util.CreateSlug(invSign & "_" & invccode, "_", 32)
-                ' This name must match the file written by CreateXmlFileFromContent, or the send
-                ' stops at the check below.
+                Dim signedfileName As String = Util.CreateSlug(invSign & "_" & invccode, "_", 32).ToUpper()
+                ' This name must match the file written by CreateXmlFileFromContent (SignInvoice's
+                ' upper-case store name), or the send stops at the check below.
                 Dim signedFilePath As String = Path.Combine(TDiepForder, signedfileName & "signed.xml")
                 If Not IO.File.Exists(signedFilePath) Then
                     WriteLogs(False, "CreateXmlFileFromContent", "FILE NOT FOUND - PATH: " & signedFilePath, CreateLogFile(LogType.ERROR), False)
@@ -374,7 +374,7 @@ Partial Module norsavanApplicationFunction
         Try
             If xmlTDiepBase64 <> "" Then
                 Dim doc As New XmlDocument
-                Dim doc2 As New XmlDocument
+                Dim doc2 As New XmlDocument With {.PreserveWhitespace = True}
                 ' PreserveWhitespace is set before loading so the template keeps its formatting.
                 doc.PreserveWhitespace = True
                 doc.LoadXml(_frmXmlTDiep)

@@ -35,9 +35,10 @@ Partial Module norsavanApplicationFunction
         Try
             If xmlTDiepBase64 <> "" Then
                 Dim xmlTemp As New XmlDocument,
-                    InvoiceXmlModel As New XmlDocument
-                ' Whitespace is kept exactly as loaded, because the 206 signature is computed over
-                ' this document and the posted text must match it.
+                    InvoiceXmlModel As New XmlDocument With {.PreserveWhitespace = True}
+                ' Whitespace is kept exactly as loaded (the invoice too, or its seller signature no
+                ' longer verifies), because the 206 signature is computed over this document and the
+                ' posted text must match it.
                 xmlTemp.PreserveWhitespace = True
                 xmlTemp.LoadXml(_frmXmlTDiep)
 

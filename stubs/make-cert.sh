@@ -23,7 +23,11 @@ basicConstraints = critical, CA:FALSE
 keyUsage = critical, digitalSignature, nonRepudiation
 subjectKeyIdentifier = hash
 CNF
-openssl genrsa -out "$BASE.key" 2048 2>/dev/null
+# Mono's key store loses a key whose private exponent is shorter than its modulus, or whose p, q, dp, dq
+# or qinv is shorter than half of it (leading zero bytes): draw again
+key_ok() { openssl rsa -in "$1" -traditional -outform DER 2>/dev/null | openssl asn1parse -inform DER 2>/dev/null | sed -n 's/.*INTEGER *://p' | sed 's/^\(00\)*//' |
+  awk '{l[NR]=length($0)/2} END{exit !(NR==9 && l[4]==l[2] && l[5]*2==l[2] && l[6]*2==l[2] && l[7]*2==l[2] && l[8]*2==l[2] && l[9]*2==l[2])}'; }
+until openssl genrsa -out "$BASE.key" 2048 2>/dev/null && key_ok "$BASE.key"; do :; done
 openssl req -new -utf8 -key "$BASE.key" -config "$CONF" -out "$BASE.csr"
 # "openssl ca" (throwaway database) because it takes explicit start/end dates: yesterday .. +1 year
 D=$(mktemp -d); touch "$D/index.txt"; openssl rand -hex 16 | sed 's/^[89a-f]/5/' > "$D/serial"

@@ -9,7 +9,9 @@
 '   postDLTongHop_HDDT|postKBHoaDon_SaiSot|postToKhai and GET .../invoices/TracuuMTDiep;
 ' - the update server: any other GET is a file under the data folder (sky/<cmpid>/All.zip, the
 '   files listed in required_update_out.txt), behind a Basic challenge;
-' - the HTML-to-PDF service: POST .../api/Invoices/ConvertHtmlToPDF {Html} -> {bytes}.
+' - the HTML-to-PDF service: POST .../api/Invoices/ConvertHtmlToPDF {Html} -> {bytes};
+' - the contract file service (no auth): GET .../api/WSDLFile/getFile?oid= -> {urlfile}, GET of that
+'   URL (.../api/WSDLFile/files/<oid>.pdf), POST .../api/WSDLFile/UploadFiles {OID, files: base64 PDF}.
 ' It holds documents to sign (seeded under /_stub/ or from --data) and keeps what is posted to it.
 Imports System.Data
 Imports System.Data.SqlClient
@@ -44,6 +46,8 @@ Namespace WebServiceStub
         ''' <summary>Signed invoice files for the download job: {sampleID, invcCode, sampleName, xml}.</summary>
         Public ReadOnly InvFiles As New List(Of JObject)
         Public ReadOnly Xslts As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>Contract PDFs by OID (seeded under /_stub/contract); an upload replaces the file with the signed one.</summary>
+        Public ReadOnly Contracts As New Dictionary(Of String, Byte())(StringComparer.OrdinalIgnoreCase)
         ''' <summary>Accepted Basic user names; empty = any non-empty user.</summary>
         Public ReadOnly Users As New HashSet(Of String)
         Public Property SqlConnectionString As String = "Data Source=127.0.0.1;Initial Catalog=NorsavanTVAN;User Id=sa;Password=sa;"
@@ -168,6 +172,7 @@ Namespace WebServiceStub
                 Return TvanPost(r, TvanRoutes.Keys.First(Function(k) k.ToLowerInvariant() = last))
             End If
             If lp.EndsWith("/wsdl/wgetdb") OrElse lp.EndsWith("/wsdl/wsetdb") Then Return Wsdl(r, lp.EndsWith("wgetdb"))
+            If lp.Contains("/api/wsdlfile/") Then Return ContractFile(r, lp)
 
             Dim user = BasicUser(r)
             If user Is Nothing Then
@@ -449,6 +454,31 @@ Namespace WebServiceStub
             End Try
         End Function
 
+        ''' <summary>getFile answers where to GET the contract's current PDF; UploadFiles keeps the signed PDF as its current file.</summary>
+        Private Function ContractFile(r As HttpRequest, lp As String) As HttpResponse
+            Dim oid = r.Query("oid"), pdf As Byte() = Nothing
+            If r.Method = "GET" AndAlso lp.Contains("/api/wsdlfile/files/") Then oid = Path.GetFileNameWithoutExtension(r.Path)
+            If r.Method = "POST" AndAlso lp.EndsWith("/uploadfiles") Then
+                Try
+                    Dim body = ParseJ(r.Text())
+                    oid = Str(body, "OID")
+                    pdf = Convert.FromBase64String(Str(body, "files"))
+                Catch ex As Exception
+                    Return Json(Fail("INVALID BODY: " & ex.Message), 400)
+                End Try
+                If pdf.Length < 5 OrElse Encoding.ASCII.GetString(pdf, 0, 5) <> "%PDF-" Then Return Json(Fail("files is not a PDF"), 400)
+            ElseIf r.Method <> "GET" Then
+                Return Plain(404, "no route " & r.Method & " " & r.Path)
+            End If
+            SyncLock SyncRoot
+                If Not Contracts.ContainsKey(oid) Then Return Json(Fail("CONTRACT NOT FOUND: " & oid), 404)
+                If pdf IsNot Nothing Then Contracts(oid) = pdf : Return Json(Ok(Nothing))
+                If lp.EndsWith("/getfile") Then Return Json(New JObject From {{"urlfile", "http://" & If(r.Header("Host") <> "", r.Header("Host"), "127.0.0.1:" & Port) & "/api/WSDLFile/files/" & Uri.EscapeDataString(oid) & ".pdf"}})
+                If lp.Contains("/api/wsdlfile/files/") Then Return New HttpResponse(200, "application/pdf", Contracts(oid))
+            End SyncLock
+            Return Plain(404, "no route " & r.Method & " " & r.Path)
+        End Function
+
 #End Region
 
 #Region "Update files, HTML to PDF, admin"
@@ -480,7 +510,8 @@ Namespace WebServiceStub
 
         ''' <summary>/_stub/queue/&lt;kind&gt; (POST a document: JSON fields, or raw XML with fields in the query; GET lists),
         ''' /_stub/signed/&lt;kind&gt;, /_stub/reports, /_stub/tvan, /_stub/tokens (POST array replaces),
-        ''' /_stub/invfile?sampleID=&amp;invcCode=&amp;sampleName= and /_stub/xslt?sampleID= (POST raw text), /_stub/reset.</summary>
+        ''' /_stub/invfile?sampleID=&amp;invcCode=&amp;sampleName= and /_stub/xslt?sampleID= (POST raw text),
+        ''' /_stub/contract?oid= (POST the PDF; GET its current file), /_stub/reset.</summary>
         Private Function Admin(r As HttpRequest, what As String) As HttpResponse
             Dim parts = what.Split("/"c)
             Dim post = r.Method = "POST"
@@ -535,12 +566,18 @@ Namespace WebServiceStub
                         Xslts(r.Query("sampleID")) = r.Text()
                     End SyncLock
                     Return Json(Ok(Nothing))
+                Case "contract"
+                    SyncLock SyncRoot
+                        If post Then Contracts(r.Query("oid")) = r.Body : Return Json(Ok(Nothing))
+                        If Not Contracts.ContainsKey(r.Query("oid")) Then Return Plain(404, "no contract " & r.Query("oid"))
+                        Return New HttpResponse(200, "application/pdf", Contracts(r.Query("oid")))
+                    End SyncLock
                 Case "reset"
                     SyncLock SyncRoot
                         For Each k In Kinds
                             Queues(k).Clear() : Signed(k).Clear()
                         Next
-                        Reports.Clear() : Tvan.Clear() : Tokens.Clear() : InvFiles.Clear() : Xslts.Clear()
+                        Reports.Clear() : Tvan.Clear() : Tokens.Clear() : InvFiles.Clear() : Xslts.Clear() : Contracts.Clear()
                     End SyncLock
                     Return Json(Ok(Nothing))
             End Select
