@@ -15,7 +15,7 @@ bash stubs/make-cert.sh 0100000001 "CONG TY BAN HANG THU NGHIEM" "$XDG_CONFIG_HO
 bash stubs/make-cert.sh 0100000002 "NGUOI MUA THU NGHIEM" "$XDG_CONFIG_HOME/tokens" >/dev/null
 export MONO_IOMAP=all
 set +e
-timeout 2400 xvfb-run -a mono "$out"/xunit.console.exe "$out"/GarlaRen.Tests.dll -noshadow -parallel none -xml "$out"/result.xml "$@"
+timeout 2400 xvfb-run -a mono "$out"/xunit.console.exe "$out"/GarlaRen.Tests.dll -noshadow -noappdomain -parallel none -xml "$out"/result.xml "$@"
 rc=$?
 set -e
 python3 - "$out"/result.xml <<'PY'
