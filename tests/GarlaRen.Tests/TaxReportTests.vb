@@ -123,6 +123,11 @@ Public Class TaxReportTests
             Assert.False(File.Exists(request))
         Next
         Assert.Empty(Reports())
+        ' A tax code field without its "DN:" type: RECEIVE only, and the request is removed.
+        Dim noType = StandIns.PutRequest("BTH_t13.log", "", full.Take(2).Concat({StandIns.SellerTaxCode}).Concat(full.Skip(3)).ToArray())
+        RunJob("Sign_BTH")
+        Assert.False(File.Exists(noType))
+        Assert.Equal({"RECEIVE OK"}, Reports())
         ' A summary table that does not exist, and a tax code with no certificate: reported as errors.
         StandIns.PutRequest("BTH_t13.log", "", full.Take(4).Concat({"BTH-NONE"}).Concat(full.Skip(5)).ToArray())
         RunJob("Sign_BTH")
@@ -134,10 +139,10 @@ Public Class TaxReportTests
         RunJob("Sign_BTH")
 
         Dim r = Reports()
-        Assert.Equal(6, r.Length)
-        Assert.Equal("ERROR NOT FOUND - BTH-NONE - " & Company, r(1))
-        Assert.StartsWith("ERROR NO_TOKEN_FOUND", r(3))
-        Assert.Equal("ERROR TVAN CONFIG NOT FOUND> TvanCode:F.VAN", r(5))
+        Assert.Equal(7, r.Length)
+        Assert.Equal("ERROR NOT FOUND - BTH-NONE - " & Company, r(2))
+        Assert.StartsWith("ERROR NO_TOKEN_FOUND", r(4))
+        Assert.Equal("ERROR TVAN CONFIG NOT FOUND> TvanCode:F.VAN", r(6))
         Assert.Empty(TvanMessages())
         Assert.False(CBool(StandIns.Query(Db, "select IsSigned from TVAN_DLBTongHop where MaTDiep = @m", "@m", id).Rows(0)(0)))
     End Sub
