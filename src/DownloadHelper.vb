@@ -100,7 +100,7 @@ Public Class DownloadHelper
         Return ok
     End Function
 
-    Private Function Decrypt(ByVal encryptedString As String) As String
+    Friend Shared Function Decrypt(ByVal encryptedString As String) As String
         If String.IsNullOrEmpty(encryptedString) Then
             Throw New ArgumentNullException("Null Input String")
         End If

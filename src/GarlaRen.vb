@@ -274,8 +274,8 @@ Public NotInheritable Class GarlaRen
         Dim iniFile As New MyINI.IniFile
         iniFile.Load(iniPath)
         ftpHost = iniFile.GetKeyValue("update", "updateURL")
-        user = iniFile.GetKeyValue("update", "P1")
-        pass = iniFile.GetKeyValue("update", "U1")
+        user = iniFile.GetKeyValue("update", "U1")
+        pass = iniFile.GetKeyValue("update", "P1")
 
         ftpPort = ""
         cmpid = "selnevik"
@@ -301,8 +301,8 @@ Public NotInheritable Class GarlaRen
         End If
 
         Try
-            user = Util.DecryptNORSAVAN(Util.DecryptNORSAVAN(user, ""), "")
-            pass = Util.DecryptNORSAVAN(Util.DecryptNORSAVAN(pass, ""), "")
+            user = DownloadHelper.Decrypt(user)
+            pass = DownloadHelper.Decrypt(pass)
         Catch ex As Exception
         End Try
 

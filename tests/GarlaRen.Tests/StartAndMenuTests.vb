@@ -163,7 +163,8 @@ Public Class StartAndMenuTests
     <Fact>
     Public Sub Start_unpacks_the_update_package_of_the_server_beside_the_program_folder()
         ' DownloadOuter (run by GarlaRen_Load when outer.txt exists) fetches sky/<cmpid>/All.zip into the
-        ' folder above the program's and unpacks it there; appName "GarlaRen" is cmpid "selnevik".
+        ' folder above the program's and unpacks it there; appName "GarlaRen" is cmpid "selnevik". The server
+        ' takes only the update account that app.ini's U1/P1 hold, as DownloadHelper reads it.
         Dim marker = "start-update-" & Guid.NewGuid().ToString("N") & ".txt"
         Dim zipFile = Path.Combine(env.Web.DataDir, "sky", "selnevik", "All.zip")
         Directory.CreateDirectory(Path.GetDirectoryName(zipFile))
@@ -176,11 +177,17 @@ Public Class StartAndMenuTests
         File.WriteAllText(outer, "")
         Dim form As New Global.GarlaRen.GarlaRen()
         Try
+            SyncLock env.Web.SyncRoot
+                env.Web.Users.Add("garlaren")
+            End SyncLock
             GetType(Global.GarlaRen.GarlaRen).GetMethod("DownloadOuter", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, Nothing)
             Assert.Equal("unpacked", File.ReadAllText(Path.Combine(installRoot, marker)))
             Assert.False(File.Exists(Path.Combine(installRoot, "All.zip")))
             Assert.False(File.Exists(outer))
         Finally
+            SyncLock env.Web.SyncRoot
+                env.Web.Users.Clear()
+            End SyncLock
             form.Dispose()
             File.Delete(zipFile)
             File.Delete(outer)
