@@ -291,7 +291,9 @@ Public Class DownloadInvFiles_API
 
                 ' Writing SampleName here is what lets the merge step rebuild this invoice's
                 ' folder name.
-                row.Item("SampleName") = sampleName
+                SyncLock _tbInv
+                    row.Item("SampleName") = sampleName
+                End SyncLock
                 ' "/" is replaced so an invoice code cannot add a folder level.
                 Dim invName As String = (sampleName & "_" & invcCode).Replace("/", "_").ToUpper
                 Dim downloadInvFolder As String = Path.Combine(Me._storeDownloadPath, invName)

@@ -73,7 +73,7 @@ Public Class RestJobsTests
         SyncLock env.Web.SyncRoot
             env.Web.Xslts("S15") = xslt
             env.Web.InvFiles.RemoveAll(Function(f) f("sampleID").ToString() = "S15")
-            For Each n In {"11", "12", "13"}
+            For Each n In {"11", "12", "13", "14"}
                 Dim xml = InvoiceSigningTests.TT78Invoice(n, n & "000")
                 ' The service may hand out the invoice inside its T-VAN envelope.
                 If n = "12" Then xml = "<TDiep><TTChung><MTDiep>V12</MTDiep></TTChung><DLieu>" & xml & "</DLieu></TDiep>"
@@ -84,9 +84,10 @@ Public Class RestJobsTests
 
     <Fact>
     Public Sub T15_exports_each_invoice_and_merges_the_pdfs_in_order()
+        ' Four invoices or more are shared out over four tasks.
         SeedInvoiceFiles()
         Dim store = Path.Combine(env.Work, "t15")
-        Dim request = StandIns.PutRequest("api_download_invfiles_t15.log", "", "api_download_inv", "P15", "RUN15", "13|S15,11|S15,12|S15",
+        Dim request = StandIns.PutRequest("api_download_invfiles_t15.log", "", "api_download_inv", "P15", "RUN15", "13|S15,11|S15,14|S15,12|S15",
                                           StandIns.BaseURL, "api/inv/get_signed_xml", "api/inv/get_xslt", "api/process/update", "api/process/insert")
         Dim job As New DownloadInvFiles_API With {._storeDownloadPath = store}
         job.DownloadInvFile()
@@ -94,7 +95,7 @@ Public Class RestJobsTests
         Assert.False(File.Exists(request))
         Dim run = Directory.GetDirectories(store).Single()
         Dim pdfs As New List(Of String)
-        For Each n In {"11", "12", "13"}
+        For Each n In {"11", "12", "13", "14"}
             Dim name = "1C25TAA_000000" & n
             Dim xml As New Xml.XmlDocument
             xml.Load(Path.Combine(run, name, name & "signed.xml"))
@@ -113,7 +114,7 @@ Public Class RestJobsTests
             Assert.Equal(pages(i - 1), merged.GetPageContent(i))
         Next
         Dim reports = ReportsOf("RUN15")
-        Assert.Equal(3, reports.Where(Function(r) r("path").ToString() = "/api/process/insert" AndAlso r("status").ToString() = "DOWNLOAD FILE").Count())
+        Assert.Equal(4, reports.Where(Function(r) r("path").ToString() = "/api/process/insert" AndAlso r("status").ToString() = "DOWNLOAD FILE").Count())
         Assert.Equal({"DOWNLOAD DONE", "COMPLETE"}, reports.Where(Function(r) r("path").ToString() = "/api/process/update").Select(Function(r) r("status").ToString()))
     End Sub
 
