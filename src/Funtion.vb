@@ -71,27 +71,14 @@ Public Module Funtion
 #End Region
 
 #Region "SQL"
-    ''' <summary>Ad-hoc SQL over System.Data.SqlClient. Errors are thrown to the caller.</summary>
+    ''' <summary>Ad-hoc SQL through DBHelpEx. Errors are thrown to the caller.</summary>
     Public Class ConnectSQL_SR
-        Private Shared Function Connect(connStr As String, pooling As Boolean) As SqlConnection
-            Dim cb As New SqlConnectionStringBuilder(connStr)
-            cb.Pooling = pooling
-            Dim conn As New SqlConnection(cb.ConnectionString)
-            conn.Open()
-            Return conn
-        End Function
-
         Public Shared Function getData(ByVal sql As String, ByVal connStr As String, ByVal pooling As Boolean) As DataTable
             Return getDataDs(sql, connStr, pooling).Tables(0)
         End Function
 
         Public Shared Function getDataDs(ByVal sql As String, ByVal connStr As String, ByVal pooling As Boolean) As DataSet
-            Using conn = Connect(connStr, pooling), cmd As New SqlCommand(sql, conn), da As New SqlDataAdapter(cmd)
-                cmd.CommandTimeout = 36000
-                Dim ds As New DataSet
-                da.Fill(ds)
-                Return ds
-            End Using
+            Return New DBHelpEx(connStr, 36000, pooling).SelectQuery(sql)
         End Function
 
         ''' <summary>As getDataDs; the first table is named tableName.</summary>
@@ -102,7 +89,8 @@ Public Module Funtion
         End Function
 
         Public Shared Sub setData(ByVal sql As String, ByVal connStr As String, ByVal pooling As Boolean, ByRef count As Integer)
-            Using conn = Connect(connStr, pooling), cmd As New SqlCommand(sql, conn)
+            Using conn As New SqlConnection(New DBHelpEx(connStr, 36000, pooling).GetConnecString()), cmd As New SqlCommand(sql, conn)
+                conn.Open()
                 cmd.CommandTimeout = 36000
                 count = cmd.ExecuteNonQuery()
             End Using
@@ -112,25 +100,19 @@ Public Module Funtion
         Public Shared Sub setDataEx(ByVal sql As String, s2 As String, s3 As String, s4 As String, hasParam As Boolean, pooling As Boolean,
                                     p1Name As String, p1Value As Object, p2Name As String, p2Value As Object, p3Name As String, p3Value As Object,
                                     ByVal connStr As String)
-            Using conn = Connect(connStr, True), cmd As New SqlCommand(sql, conn)
-                cmd.CommandTimeout = 36000
-                Dim names = {p1Name, p2Name, p3Name}, values = {p1Value, p2Value, p3Value}
-                For i As Integer = 0 To 2
-                    If Not String.IsNullOrEmpty(names(i)) Then cmd.Parameters.AddWithValue(names(i), If(values(i), DBNull.Value))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
+            Dim names = {p1Name, p2Name, p3Name}, values = {p1Value, p2Value, p3Value}
+            Dim params As New List(Of SqlParameter)
+            For i As Integer = 0 To 2
+                If Not String.IsNullOrEmpty(names(i)) Then params.Add(New SqlParameter(names(i), If(values(i), DBNull.Value)))
+            Next
+            Call New DBHelpEx(connStr).ExeQuery(sql, params)
         End Sub
 
         ''' <summary>Non-query of the given command type; dbName (if set) switches the database, timeout 0 keeps the default.</summary>
         Public Shared Sub ExeQuery(ByVal connStr As String, ByVal sql As String, ByVal params As List(Of SqlParameter), ByVal cmdType As CommandType, ByVal dbName As String, ByVal timeout As Integer)
-            Using conn = Connect(connStr, True), cmd As New SqlCommand(sql, conn)
-                If Not String.IsNullOrWhiteSpace(dbName) Then conn.ChangeDatabase(dbName)
-                cmd.CommandType = cmdType
-                cmd.CommandTimeout = If(timeout > 0, timeout, 36000)
-                If params IsNot Nothing Then cmd.Parameters.AddRange(params.ToArray())
-                cmd.ExecuteNonQuery()
-            End Using
+            Dim db As New DBHelpEx(connStr, If(timeout > 0, timeout, 36000))
+            db.ChangeConnectDB(dbName)
+            db.ExeQuery(sql, params, cmdType)
         End Sub
     End Class
 

@@ -27,22 +27,13 @@ Public Class Norvaria_TokenSelect
         End Try
         If certs Is Nothing Then Exit Sub
         For Each cert As X509Certificate2 In certs
-            Dim item As New ListViewItem(New String() {cert.GetNameInfo(X509NameType.SimpleName, False), GetMST(cert.Subject), cert.GetNameInfo(X509NameType.SimpleName, True),
+            Dim item As New ListViewItem(New String() {cert.GetNameInfo(X509NameType.SimpleName, False), SignTokenEx.GetTaxCodeOf(cert), cert.GetNameInfo(X509NameType.SimpleName, True),
                                                        cert.NotBefore.ToString("dd/MM/yyyy"), cert.NotAfter.ToString("dd/MM/yyyy"), cert.SerialNumber})
             If cert.NotAfter < Now Or cert.NotBefore > Now Then item.ForeColor = Color.Gray
             lvToken.Items.Add(item)
         Next
         If lvToken.Items.Count > 0 Then lvToken.Items(0).Selected = True
     End Sub
-
-    ''' <summary>
-    ''' The tax code follows "MST:" in the subject, up to the next comma.
-    ''' </summary>
-    Private Function GetMST(subject As String) As String
-        Dim i = subject.IndexOf("MST:")
-        If i < 0 Then Return ""
-        Return subject.Substring(i + 4).Split(","c)(0).Trim()
-    End Function
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click, lvToken.DoubleClick
         If lvToken.SelectedItems.Count = 0 Then Exit Sub

@@ -271,7 +271,7 @@ Public Class SignTokenEx
     End Function
 
     ''' <summary>The tax code in the subject: "MST:0100000001" (UID=, OID.0.9.2342.19200300.100.1.1= or any other attribute).</summary>
-    Private Shared Function GetTaxCodeOf(c As X509Certificate2) As String
+    Friend Shared Function GetTaxCodeOf(c As X509Certificate2) As String
         If c Is Nothing Then Return ""
         Dim m = Regex.Match(c.Subject, "MST:\s*([0-9A-Za-z\-]+)")
         Return If(m.Success, m.Groups(1).Value, "")
