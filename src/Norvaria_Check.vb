@@ -874,7 +874,8 @@ Public Class Norvaria_Check
             signElement.RemoveAttribute("signDate")
             xmlSigned = New SignedXml(doc)
             xmlSigned.LoadXml(signElement)
-            _signInfo.isValidSign = xmlSigned.CheckSignature()
+            ' The signer's certificate must chain to a trusted root: an untrusted signer is not valid.
+            _signInfo.isValidSign = xmlSigned.CheckSignature(xmlSigned.KeyInfo(2).Certificates(0), False)
 
             Try
                 If checkSignFor = SignOf.SELLER Then

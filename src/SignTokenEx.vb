@@ -511,7 +511,7 @@ Public Class SignTokenEx
             info.data = "Issuer: " & info.cert.Issuer & vbCrLf & "Sign info: " & info.cert.Subject
             info.signCompanyName = info.cert.GetNameInfo(X509NameType.SimpleName, False)
             info.signTaxNumber = GetTaxCodeOf(info.cert)
-            info.isValidSign = sx.CheckSignature(info.cert, True)
+            info.isValidSign = sx.CheckSignature(info.cert, False)
             If Not info.isValidSign Then
                 info.signErr = MySignInfo.ErrType.INVALIDCONTENT
                 info.message = "Hóa đơn có thể bị chỉnh sửa, chữ ký số không hợp lệ."

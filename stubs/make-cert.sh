@@ -56,5 +56,7 @@ openssl pkcs12 -export -in "$BASE.crt" -inkey "$BASE.key" -name "$CN" -passout "
   || openssl pkcs12 -export -legacy -in "$BASE.crt" -inkey "$BASE.key" -name "$CN" -passout "pass:$PWD_PFX" -out "$BASE.pfx"
 certmgr -add -c -p "$PWD_PFX" My "$BASE.pfx" >/dev/null
 certmgr -importKey -p "$PWD_PFX" My "$BASE.pfx" >/dev/null
+# a real token's certificate chains to a CA the machine trusts: the stand-in is trusted itself (CurrentUser\Root)
+certmgr -add -c Trust "$BASE.crt" >/dev/null
 rm -f "$BASE.csr" "$CONF"
 echo "serial=$(openssl x509 -in "$BASE.crt" -noout -serial | cut -d= -f2) pfx=$BASE.pfx"
