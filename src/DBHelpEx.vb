@@ -52,7 +52,7 @@ Public Class DBHelpEx
     'Thực thi với câu lệnh mẫu sql truyền vào. Sau đó dùng prepare để tối ưu, thay giá trị giữa các lần lặp, với các giá trị sql truyền qua list sql param
     'Khi bind giá trị bằng param thì các giá trị phải là kiểu chuẩn, ko được sử dụng các hàm 
     Public Sub ExeQueryWithPrepare(ByVal sql As String, ByVal paramsExecList() As List(Of SqlParameter), Optional ByVal cmdType As CommandType = CommandType.Text)
-        If paramsExecList Is Nothing Then Exit Sub
+        If paramsExecList Is Nothing OrElse paramsExecList.Length = 0 Then Exit Sub
         Using sqlConn = New SqlConnection(_sqlConnString)
             sqlConn.Open()
 
