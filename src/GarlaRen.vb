@@ -368,6 +368,8 @@ Public NotInheritable Class GarlaRen
 
             _thTimer1.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
+            Util.WriteLogs(False, "SignEInvoiceProcess_ThTimer1", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer1.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -384,6 +386,7 @@ Public NotInheritable Class GarlaRen
 
             _thTimer2.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
+            _thTimer2.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -413,6 +416,8 @@ Public NotInheritable Class GarlaRen
             par = Nothing
             _thTimer3.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
+            Util.WriteLogs(False, "SignEContractProcess_ThTimer3", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer3.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -430,6 +435,7 @@ Public NotInheritable Class GarlaRen
             par = Nothing
             _thTimer5.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
+            _thTimer5.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -444,6 +450,7 @@ Public NotInheritable Class GarlaRen
             par = Nothing
             _thTimer6.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
+            _thTimer6.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -460,6 +467,7 @@ Public NotInheritable Class GarlaRen
             _thTimer7.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
             Util.WriteLogs(False, "DownloadInvProcess_ThTimer7", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer7.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
     Private Sub DownloadInvProcess_ThTimer15(ByVal state As Object)
@@ -475,6 +483,7 @@ Public NotInheritable Class GarlaRen
             _thTimer15.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
             Util.WriteLogs(False, "DownloadInvProcess_ThTimer15", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer15.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -489,6 +498,7 @@ Public NotInheritable Class GarlaRen
             par = Nothing
             _thTimer10.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
+            _thTimer10.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -501,6 +511,7 @@ Public NotInheritable Class GarlaRen
 
             _thTimer11.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
+            _thTimer11.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -514,6 +525,7 @@ Public NotInheritable Class GarlaRen
             _thTimer12.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
             Util.WriteLogs(False, "Sign_TB04_TBSS_Process_ThTimer12", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer12.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -527,6 +539,7 @@ Public NotInheritable Class GarlaRen
             _thTimer13.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
             Util.WriteLogs(False, "Sign_BTH_Process_ThTimer13", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer13.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
@@ -540,6 +553,7 @@ Public NotInheritable Class GarlaRen
             _thTimer14.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
             Util.WriteLogs(False, "Sign_TNCN_Process_ThTimer14", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer14.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
     Private Sub Valid_ByToken_ThTimer16(ByVal state As Object)
@@ -554,6 +568,7 @@ Public NotInheritable Class GarlaRen
             _thTimer16.Change(Math.Max(0, TIME_INTERVAL_IN_MILLISECONDS - stopWatch.ElapsedMilliseconds), -1)
         Catch ex As Exception
             Util.WriteLogs(False, "Valid_ByToken_ThTimer16", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+            _thTimer16.Change(TIME_INTERVAL_IN_MILLISECONDS, -1)
         End Try
     End Sub
 
