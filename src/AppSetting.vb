@@ -48,6 +48,10 @@ Public Class AppSetting
             ' With no path set, this opens a "download" folder beside the executable.
             dir = Path.Combine(Application.StartupPath, "download")
         End If
-        Process.Start(dir)
+        ' Opening the folder is best effort, as in the download jobs: a shell error must not end the program.
+        Try
+            Process.Start(dir)
+        Catch ex As Exception
+        End Try
     End Sub
 End Class

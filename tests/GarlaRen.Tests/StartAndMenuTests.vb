@@ -227,4 +227,13 @@ Public Class StartAndMenuTests
             Directory.Delete(picked, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub Other_setting_link_with_no_folder_set_does_not_end_the_program()
+        ' The folder cannot be opened here (no desktop viewer): the click must not throw out of the form.
+        Using form As New AppSetting()
+            form.Controls.Find("txtDownloadStorePath", True)(0).Text = ""
+            GetType(AppSetting).GetMethod("LinkLabel1_LinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {Nothing, Nothing})
+        End Using
+    End Sub
 End Class
