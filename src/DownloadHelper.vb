@@ -51,6 +51,7 @@ Public Class DownloadHelper
                 'Thực hiện downloafd vào các file tạm
                 'Nếu không có lỗi download - rename file về đúng tên là OK xong.
                 Dim tempfilename As String = saveAs & ".temp"
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(saveAs))
                 .DownloadFile(New System.UriBuilder(URL).Uri, tempfilename)
                 If IO.File.Exists(tempfilename) Then
                     IO.File.Copy(tempfilename, saveAs, True)

@@ -161,6 +161,30 @@ Public Class StartAndMenuTests
     End Sub
 
     <Fact>
+    Public Sub Start_fetches_a_listed_update_file_into_a_folder_not_made_yet()
+        Dim root = NewDir()
+        Dim served = Path.Combine(env.Web.DataDir, "bin", "start-new-folder", "upd.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(served))
+        File.WriteAllText(served, "new build 43")
+        Dim list = Path.Combine(root, "required_update_out.txt")
+        File.WriteAllLines(list, {"bin/start-new-folder/upd.txt"})
+        Try
+            SyncLock env.Web.SyncRoot
+                env.Web.Users.Add("garlaren")
+            End SyncLock
+            Dim dl As New DownloadHelper(Path.Combine(StandIns.AppDir, "app.ini"))
+            Assert.True(dl.DownloadFileList(list, root), dl.errMessage)
+            Assert.Equal("new build 43", File.ReadAllText(Path.Combine(root, "bin", "start-new-folder", "upd.txt")))
+        Finally
+            SyncLock env.Web.SyncRoot
+                env.Web.Users.Clear()
+            End SyncLock
+            File.Delete(served)
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Start_unpacks_the_update_package_of_the_server_beside_the_program_folder()
         ' DownloadOuter (run by GarlaRen_Load when outer.txt exists) fetches sky/<cmpid>/All.zip into the
         ' folder above the program's and unpacks it there; appName "GarlaRen" is cmpid "selnevik". The server
