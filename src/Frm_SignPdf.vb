@@ -72,6 +72,7 @@ Public Class Frm_SignPdf
                     wc.DownloadFile(New Uri(str_url_file), dir)
                     webViewer.Navigate(dir)
                     _filePath = dir
+                    _initFilePath = _filePath
 
                 Else
                     Util.ShowMessage(Util.MessageType.Error, "Link Not file", "")

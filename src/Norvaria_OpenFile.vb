@@ -26,6 +26,8 @@ Public Class Norvaria_OpenFile
             ' "C:\inv\".
             Dim pathDir = fileDia.FileName.Replace(fileName, "")
             Dim dirFiles = Directory.GetFiles(pathDir)
+            ' A template matched for an earlier data file does not carry over.
+            Me.txtXsltFile.Text = ""
 
             For Each dirFile In dirFiles
                 ' A template matches if its path contains the data file's base name and its
