@@ -130,7 +130,7 @@ Public Class EContractProcess
             Try
                 ' Replaces the caller's invDate with yyyy/MM/dd from the contract, padding month
                 ' and day to two digits, so month "3" becomes "03". If any node is missing, the
-                ' exception is only logged and the caller's invDate is kept, even when
+                ' exception is logged and the caller's invDate is kept, or today's date when
                 ' useCtrDateAsSignDate is False.
                 Dim dayOfInvoice = xmlDoc.SelectSingleNode("//invoice/invoiceData/ODateDay").InnerText
                 Dim monthOfInvoice = xmlDoc.SelectSingleNode("//invoice/invoiceData/ODateM").InnerText
@@ -141,6 +141,7 @@ Public Class EContractProcess
                 End If
             Catch ex As Exception
                 Util.WriteLogs(True, "SignXml_ECtr", "Exception:" + ex.Message & ">>Get /ODateDay", Util.CreateLogFile(Util.LogType.INFO), False)
+                If Not useCtrDateAsSignDate Then invDate = GetDateNow.ToString("yyyy/MM/dd")
             End Try
             'SIGN WITH OLD FORMAT
             Try
@@ -161,6 +162,7 @@ Public Class EContractProcess
                     Dim formSelect As Norvaria_TokenSelect = New Norvaria_TokenSelect
                     formSelect._onlyTaxcode = signerTaxcode
                     formSelect.ShowDialog()
+                    formSelect.Dispose()
                     formSelect = Nothing
                     ' An empty value means the dialog closed without a choice; the user is warned
                     ' and nothing is posted.
@@ -246,6 +248,7 @@ Public Class EContractProcess
                     Dim formSelect As Norvaria_TokenSelect = New Norvaria_TokenSelect
                     formSelect._onlyTaxcode = signerTaxcode
                     formSelect.ShowDialog()
+                    formSelect.Dispose()
                     formSelect = Nothing
                     If Funtion.selectedTokenSerialNumber = "" Then
                         Util.ShowMessage(Util.MessageType.Warning, "Bạn chưa chọn chữ ký số để ký", "")

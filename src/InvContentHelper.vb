@@ -23,15 +23,18 @@ Module InvContentHelper
         writer = New StringWriter(htmlBuilder)
         xmlReader = XmlReader.Create(xmlFilePath)
 
-        xslt.Transform(xmlReader, args, writer)
-        ' The text is copied out before the builder is cleared, because the PDF step still needs
-        ' it.
-        htmlString = htmlBuilder.ToString()
-        File.WriteAllText(htmlFilePath, htmlString)
+        Try
+            xslt.Transform(xmlReader, args, writer)
+            ' The text is copied out before the builder is cleared, because the PDF step still needs
+            ' it.
+            htmlString = htmlBuilder.ToString()
+            File.WriteAllText(htmlFilePath, htmlString)
 
-        writer.Close()
-        htmlBuilder.Clear()
-        xmlReader.Close()
+        Finally
+            writer.Close()
+            htmlBuilder.Clear()
+            xmlReader.Close()
+        End Try
         '=========================================================================================
 
         'Convert html file to pdf file: is used to display invoice                   
@@ -48,8 +51,11 @@ Module InvContentHelper
         ' FileMode.Create overwrites any earlier content_zip.zip in storePath.
         Dim zipFile As New FileStream(zipPath, FileMode.Create, FileAccess.Write)
 
-        zipFile.Write(invContent, 0, Convert.ToInt32(invContent.Length))
-        zipFile.Close()
+        Try
+            zipFile.Write(invContent, 0, Convert.ToInt32(invContent.Length))
+        Finally
+            zipFile.Close()
+        End Try
 
         Funtion.ExtractZipFile(zipPath, "")
         Try

@@ -1073,6 +1073,11 @@ Public Class Norvaria_Check
 
     End Sub
 
+    ' Navigate is asynchronous: the click handler is bound to the page once it has loaded.
+    Private Sub webViewer_DocumentCompleted(sender As Object, e As WebBrowserDocumentCompletedEventArgs) Handles webViewer.DocumentCompleted
+        IEDoc = webViewer.Document
+    End Sub
+
     Public Sub ShowDetail_Certificate(cert As System.Security.Cryptography.X509Certificates.X509Certificate)
         Dim certX509 As X509Certificate2 = New X509Certificate2(cert)
         Try

@@ -64,6 +64,7 @@ Public Class Sign_SelectTokenSetting
             End If
         Catch ex As Exception
             WriteLogs(False, "File.Delete", "Lỗi xóa file: " & eFile, CreateLogFile(LogType.ERROR), True)
+            Exit Sub
         End Try
 
         Dim oid = arrData(1)

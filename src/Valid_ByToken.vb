@@ -51,6 +51,7 @@ Public Class Valid_ByToken
             End If
         Catch ex As Exception
             WriteLogs(False, "File.Delete", "Lỗi xóa file: " & datafile, CreateLogFile(LogType.ERROR), True)
+            Exit Sub
         End Try
 
         Dim nationalTaxCode As String = data(2)
