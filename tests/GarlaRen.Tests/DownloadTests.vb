@@ -140,4 +140,20 @@ Public Class DownloadTests
         Assert.Equal(0, Progress("SEC8"))
         Assert.Equal(1, StandIns.Query(Db, "select * from Norvaria_Request where SectionID = 'SEC8'").Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub T7_timer_comes_round_again_after_a_request_whose_database_is_down()
+        ' The job throws when the request's SQL server does not answer; timer 7 must still be rearmed.
+        Dim form As New Global.GarlaRen.GarlaRen()
+        Dim runs = 0
+        Using t As New Threading.Timer(Sub(s) Threading.Interlocked.Increment(runs), Nothing, Threading.Timeout.Infinite, -1)
+            GetType(Global.GarlaRen.GarlaRen).GetField("_thTimer7", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, t)
+            Dim request = StandIns.PutRequest("download_invfiles_t7.log", "", "download_inv", Merchant, Sample, "SEC9", "X|number|1|1|" & Sample & "|1", "127.0.0.1,1", "sa", "sa")
+            GetType(Global.GarlaRen.GarlaRen).GetMethod("DownloadInvProcess_ThTimer7", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {Nothing})
+            Threading.Thread.Sleep(2000)
+            Assert.False(File.Exists(request))
+            Assert.Equal(1, runs)
+        End Using
+        form.Dispose()
+    End Sub
 End Class
