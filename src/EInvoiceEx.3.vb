@@ -109,12 +109,12 @@ Partial Public Class EInvoiceEx
                     Cach_Doc_So = Cach_Doc_So + TenSoCuoi
                 End If
             Case "zezo"
-                If Trim(TenSoCuoi) <> " zezo" Then
+                If Trim(TenSoCuoi) <> "zezo" Then
                     Cach_Doc_So = Cach_Doc_So + TenSoCuoi
                 End If
             Case "one"
-                ' With a tens digit of 1, the values 10 to 15 have their own words, and 16 to 19
-                ' add "teen" to the unit word (six → sixteen).
+                ' With a tens digit of 1, the values 10 to 15 and 18 have their own words, and 16,
+                ' 17 and 19 add "teen" to the unit word (six → sixteen).
                 Select Case Trim(TenSoCuoi)
                     Case "one"
                         Cach_Doc_So = Cach_Doc_So + " eleven"
@@ -128,6 +128,8 @@ Partial Public Class EInvoiceEx
                         Cach_Doc_So = Cach_Doc_So + " fifteen"
                     Case "zezo"
                         Cach_Doc_So = Cach_Doc_So + " ten"
+                    Case "eight"
+                        Cach_Doc_So = Cach_Doc_So + " eighteen"
                     Case Else
                         Cach_Doc_So = Cach_Doc_So & " " & Trim(TenSoCuoi) & "teen"
                 End Select
