@@ -349,9 +349,9 @@ Partial Public Class EInvoiceEx
         Dim str_So_Ba_Chu_So As String
         Dim str_Hang As String
         Dim cachDoc As String = ""
-        ' Six unit words cover amounts of up to 18 digits; indexes 4 and 5 reuse "nghìn" and
-        ' "triệu".
-        Dim cum_So(5) As String
+        ' Seven unit words cover every Long amount (up to 19 digits); indexes 4, 5 and 6 reuse
+        ' "nghìn", "triệu" and "tỷ".
+        Dim cum_So(6) As String
 
         cum_So(0) = ""
         cum_So(1) = "nghìn "
@@ -359,6 +359,7 @@ Partial Public Class EInvoiceEx
         cum_So(3) = "tỷ "
         cum_So(4) = "nghìn "
         cum_So(5) = "triệu "
+        cum_So(6) = "tỷ "
 
         ' Takes the digits three at a time from the right. i counts every group, including
         ' all-zero ones, so each unit word stays at its position. Example: 1,005,000 reads "Một
@@ -373,6 +374,9 @@ Partial Public Class EInvoiceEx
                 If Not str_So_Ba_Chu_So.Equals("") Then  'neu <> 0 thi them don vi vao cuoi
                     str_Hang = str_Hang & cum_So(i)
                     cachDoc = str_Hang & cachDoc
+                ElseIf i = 3 AndAlso Not str.Equals("") Then
+                    ' An all-zero billions group still carries "tỷ" when higher digits follow.
+                    cachDoc = cum_So(i) & cachDoc
                 End If
                 'Tang don vi
                 i += 1

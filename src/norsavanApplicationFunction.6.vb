@@ -312,8 +312,8 @@ Module norsavanApplicationFunction
             Baonhieu = Math.Abs(Baonhieu)
         End If
         Dim iSoTien As String = retNumericToString(Baonhieu)
-        ' Only six scale entries exist, so amounts of 19 digits index past this table.
-        Dim ArSoHang As String() = {"", "nghìn ", "triệu ", "tỷ ", "nghìn ", "triệu "}
+        ' Seven scale entries cover every Int64 amount (up to 19 digits).
+        Dim ArSoHang As String() = {"", "nghìn ", "triệu ", "tỷ ", "nghìn ", "triệu ", "tỷ "}
         Dim iTM As String
         Dim iSoDoc As String = ""
         Dim Tien As String
@@ -330,6 +330,9 @@ Module norsavanApplicationFunction
                 If Not iTM.Equals("") Then
                     Tien += ArSoHang(ViTri)
                     iSoDoc = Tien + iSoDoc
+                ElseIf ViTri = 3 AndAlso Not iSoTien.Equals("") Then
+                    ' An all-zero billions group still carries "tỷ" when higher digits follow.
+                    iSoDoc = ArSoHang(ViTri) + iSoDoc
                 End If
                 ViTri += 1
             End If
