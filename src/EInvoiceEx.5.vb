@@ -149,7 +149,7 @@ Partial Public Class EInvoiceEx
             ' String.Replace fills every occurrence in one pass, so a placeholder emptied here
             ' stays empty and a later Replace of the same name has nothing left to fill. This
             ' check therefore decides before the adjustment block below.
-            If numStatus <> 5 And numStatus <> 3 And numStatus <> 7 Then
+            If numStatus <> 5 And numStatus <> 3 And numStatus <> 7 And numStatus <> 9 Then
                 XmlDataTemplate = XmlDataTemplate.Replace("@refInvActionType@", "")
                 XmlDataTemplate = XmlDataTemplate.Replace("@refInvType@", "")
                 XmlDataTemplate = XmlDataTemplate.Replace("@refInvSample@", "")
@@ -306,10 +306,9 @@ Partial Public Class EInvoiceEx
                     vatNoneCode = "X%"
                 Case Else
                     ' Any other "VAT1-" code becomes its number plus "%". For example, "VAT1-8"
-                    ' gives "8%". The Select matches on the uppercased value, but this Replace
-                    ' works on the original casing.
+                    ' gives "8%". The Select and this Replace both work on the uppercased value.
                     If vatNone.ToUpper.StartsWith("VAT1-") Then
-                        vatNoneCode = Funtion.retNumeric(vatNone.Replace("VAT1-", "")) & "%"
+                        vatNoneCode = Funtion.retNumeric(vatNone.ToUpper.Replace("VAT1-", "")) & "%"
                     End If
             End Select
             ' doi voi hóa đơn giảm thuế  NQ406 
