@@ -118,7 +118,7 @@ Partial Public Class EInvoiceEx
                 sData = sData.Replace("@adjustmentType", "")
             End If
 
-            If String.IsNullOrWhiteSpace(Norvaria_originalInvoice) = False Or (status = InvStatus.ADJUSTED) = False Or status <> InvStatus.CHANGED Then
+            If String.IsNullOrWhiteSpace(Norvaria_originalInvoice) = False Or status = InvStatus.ADJUSTED Or status = InvStatus.CHANGED Then
                 ' On this fixed date marker only number and series are printed.
                 If Norvaria_originalInvoiceDate = "08/08/9998" Then
                     sData = sData.Replace("@originalInvoice", xmlInner(String.Join(", ", New String() {"Số: " & Norvaria_originalInvoice, " Ký hiệu: " & Norvaria_originalInvoiceSign}), False))
