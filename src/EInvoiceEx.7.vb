@@ -167,8 +167,7 @@ Partial Public Class EInvoiceEx
 
                 ' Type 3 turns the row's amounts negative and type 2 keeps their sign. Only
                 ' positive values get the minus, so "1500" becomes "-1500" and "-1500" stays as it
-                ' is. Both amounts must be numeric text here, because CDbl raises an error on text
-                ' it cannot parse.
+                ' is. A blank amount reads as 0 and is left as it is.
                 Dim isadjustReplace As Boolean = (adjTypeNumber = 3)
                 Dim isadjustReplace2 As Boolean = (adjTypeNumber = 2)
 
@@ -178,11 +177,11 @@ Partial Public Class EInvoiceEx
 
                 If isadjustReplace Or isadjustReplace2 Then
                     If isadjustReplace Then
-                        If CDbl(it.itemTotalAmountWithoutVat) > 0 Then
+                        If retNumeric(it.itemTotalAmountWithoutVat) > 0 Then
                             it.itemTotalAmountWithoutVat = "-" & it.itemTotalAmountWithoutVat
                         End If
 
-                        If CDbl(it.vatAmount) > 0 Then
+                        If retNumeric(it.vatAmount) > 0 Then
                             it.vatAmount = "-" & it.vatAmount
                         End If
                     End If
@@ -265,7 +264,8 @@ Partial Public Class EInvoiceEx
                 If Not Norvaria_SampleName.Contains("02GTTT") And Norvaria_SampleName <> "2" And Not item_TChat = 4 And Not Norvaria_SampleType = InvSampleType.HGDL And Not Norvaria_SampleType = InvSampleType.GTTT And Not Norvaria_SampleType = InvSampleType.XKNB Then 'bmau KTT thi ko add thue suat
                     renderData &= createXMLNode("TSuat", item_TSuat, True, 8, False)
                     ' The first TSuat written is kept and reused for the commercial discount row
-                    ' and the service charge row. It stays "phatht" if no row wrote a TSuat.
+                    ' and the service charge row. It stays "phatht" if no row wrote a TSuat, and
+                    ' those rows then get no TSuat either.
                     If SuatVatRieng = "phatht" Then
                         SuatVatRieng = item_TSuat
                     End If
@@ -294,7 +294,7 @@ Partial Public Class EInvoiceEx
                 renderData &= createXMLNode("TChat", 3, True, 8, False)
                 renderData &= createXMLNode("THHDVu", xmlInner(ckThuongMaiName, False), True, 8, True)
                 renderData &= createXMLNode("ThTien", gtriCKTMai, True, 8, False)
-                If Norvaria_SampleName = "1" Then
+                If Norvaria_SampleName = "1" And SuatVatRieng <> "phatht" Then
                     renderData &= createXMLNode("TSuat", SuatVatRieng, True, 8, False)
                 End If
                 renderData &= Space(4) & "</HHDVu>" & vbCrLf
@@ -322,7 +322,7 @@ Partial Public Class EInvoiceEx
                 renderData &= createXMLNode("DGia", Norvaria_ServiceChargeAmnt, True, 8, False)
                 renderData &= createXMLNode("SLuong", 1, True, 8, False)
                 renderData &= createXMLNode("ThTien", Norvaria_ServiceChargeAmnt, True, 8, False)
-                renderData &= createXMLNode("TSuat", SuatVatRieng, True, 8, False)
+                If SuatVatRieng <> "phatht" Then renderData &= createXMLNode("TSuat", SuatVatRieng, True, 8, False)
                 renderData &= "<TTKhac>" & vbCrLf
                 renderData &= "<TTin type=""isServiceCharge""><TTruong>Là phí phục vụ</TTruong><KDLieu>Number</KDLieu><DLieu>1</DLieu></TTin>" & vbCrLf
                 renderData &= "</TTKhac>" & vbCrLf
