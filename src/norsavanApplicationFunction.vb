@@ -61,7 +61,7 @@ Partial Module norsavanApplicationFunction
                 End If
             Else
                 resp = norsavanApplicationFunction.WSDLjsonResponse(URL & "/wsetdb?query=" & Sql & "&key=" & nowkey, exMessage)
-                If Not resp.Contains("OK") Then exMessage = resp
+                If Not resp.Contains("OK") And resp <> "" Then exMessage = resp
             End If
             Return wsdlDbAccess
         Catch ex As Exception
@@ -191,7 +191,7 @@ Partial Module norsavanApplicationFunction
     Function UploadFiletoServer_ByCheckFolder(ByVal _FileName As String, ByVal _UploadPath As String, ByVal _FTPUser As String, ByVal _FTPPass As String, ByVal Folder1 As String, ByVal Folder2 As String, ByVal Folder3 As String, Optional ByRef isSuccess As Boolean = True) As Boolean
         Try
             Dim __strFolder1 As String = _UploadPath & "/" & Folder1, __strFolder2 As String = _UploadPath & "/" & Folder1 & "/" & Folder2, __strFolder3 As String = _UploadPath & "/" & Folder1 & "/" & Folder2 & "/" & Folder3
-            Dim _tmpFolder As String = ""
+            Dim _tmpFolder As String = _UploadPath
             Dim ulfFile() As String = _FileName.Split("\")
             Dim _tmpFTPFileName As String = ulfFile(ulfFile.Length - 1)
             Dim infoReader As System.IO.FileInfo = New System.IO.FileInfo(_FileName)
@@ -285,7 +285,7 @@ Partial Module norsavanApplicationFunction
 
         '#4749
         Dim dsInfo As DataSet = ConnectSQL_SR.getDataDs("exec GetInforVAT_Basic '" & Replace(_OID, "'", "''") & "'", strCn_NORVARIA, True)
-        If dsInfo Is Nothing OrElse dsInfo.Tables.Count = 0 Then Return False
+        If dsInfo Is Nothing OrElse dsInfo.Tables.Count = 0 OrElse dsInfo.Tables(0).Rows.Count = 0 Then Return False
 
         _SampleID = Funtion.retString(dsInfo.Tables(0).Rows(0)("SampleID"))
         _Invc_Code = Funtion.retString(dsInfo.Tables(0).Rows(0)("InvcCode"))
