@@ -281,11 +281,11 @@ Partial Module norsavanApplicationFunction
                 ' The template is fetched only when missing, so an existing file under Template is
                 ' reused as it is.
                 If Not File.Exists(pXslt) Then
-                    NORVARIA_TemplateExecute(invoice, pXslt)
+                    NORVARIA_TemplateExecute(invoice, pXslfile)
+                Else
+                    '-----Create xml - xsl - Html
+                    File.Copy(Path.Combine(pRootxsl, invoice.Norvaria_XsltFile), pXslfile, True)
                 End If
-
-                '-----Create xml - xsl - Html
-                File.Copy(Path.Combine(pRootxsl, invoice.Norvaria_XsltFile), pXslfile, True)
 
                 norvariaAddress = "HÓA ĐƠN XEM TRƯỚC - " & invoice.MerchantInfo.Norvaria_MerchantName
                 ' The XML is built with RAW status, so the mailed document is a preview and not a
@@ -351,7 +351,7 @@ Partial Module norsavanApplicationFunction
     Public Function CONT_SignXml(ByRef signerToken As SignTokenEx, ByRef xmlContent As String, customerTaxCode As String, invName As String, Optional signID As String = "buyer") As String
         invName = Util.CreateSafeStr(invName)
         ' A name that is empty after CreateSafeStr falls back to a timestamp-based name.
-        If invName = "" Then invName = Date.Now.ToString("yyyyMMddHis")
+        If invName = "" Then invName = Date.Now.ToString("yyyyMMddHHmmss")
         ' The token must match the customer's tax code before anything is written or signed.
         If Not signerToken.CheckSignDigital(customerTaxCode) Then
             xmlContent = Nothing

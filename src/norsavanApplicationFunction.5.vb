@@ -31,6 +31,7 @@ Partial Module norsavanApplicationFunction
     Function IsNoAutoSendMail(sampleId As String) As Boolean
         Dim _strSql As String = "Select IsCustomSendMail Valu from NorvaRia_Samples_ByCompanyinfo with(nolock) where SampleID='" & Replace(sampleId, "'", "''") & "'"
         Dim _dtb As DataTable = Funtion.ConnectSQL_SR.getDataDs(_strSql, Funtion.strCn_NORVARIA, True).Tables(0)
+        If _dtb.Rows.Count = 0 Then Return False
         Return Funtion.retBoolean(_dtb.Rows(0).Item("Valu"))
     End Function
 
