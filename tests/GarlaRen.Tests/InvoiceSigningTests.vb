@@ -212,6 +212,34 @@ Public Class InvoiceSigningTests
     End Sub
 
     <Fact>
+    Public Sub T2_seller_writes_large_amounts_in_words_and_no_placeholder_rate_on_the_service_charge()
+        SeedSeller()
+        SeedInvoice("OIDWORDS1", "ST", "C25TAA", "0", "SESS-WORDS")
+        SeedInvoice("OIDSVC1", "ST", "C25TAA", "0", "SESS-WORDS")
+        Exec(NV, "update Norvaria_Invoices set Sum_Amnt = 1000000000000 where OID = 'OIDWORDS1'")
+        Exec(NV, "update Norvaria_Invoices set Service_Amnt = 50 where OID = 'OIDSVC1'")
+        Exec(NV, "update Norvaria_InvoiceDetails set UName = 'NOTE' where OID = 'OIDSVC1'")
+        RunSeller("invoice", "KEY9", StandIns.SellerTaxCode, "SESS-WORDS", "OIDWORDS1,OIDSVC1", "127.0.0.1", "sa", "sa")
+
+        Dim xmlOf = Function(o As String) Unzip(CType(StandIns.Query("NorsavanControlNORVARIA", "select InvcContent from Norvaria_PublicInvoice where CmpnID = @c and SampleID = 'ST' and InvcCode = @n",
+                                                                     "@c", Cmpn, "@n", StandIns.Query(NV, "select InvcCode from Norvaria_Invoices where OID = @o", "@o", o).Rows(0)(0)).Rows(0)(0), Byte()))
+        ' One thousand billion: the all-zero billions group keeps its "tỷ".
+        Assert.Contains("<TgTTTBChu>Một nghìn tỷ đồng.</TgTTTBChu>", xmlOf("OIDWORDS1"))
+        ' Only note rows: no row gives a tax rate, so the service charge row has none.
+        Dim svc = xmlOf("OIDSVC1")
+        Assert.Contains("Phí phục vụ", svc)
+        Assert.DoesNotContain("phatht", svc)
+    End Sub
+
+    <Fact>
+    Public Sub T2_seller_reads_invoice_totals_in_words()
+        ' LoadInvoice reads Sum_Amnt in words with these two.
+        Dim inv As New EInvoiceEx()
+        Assert.Equal("dong One thousand and one hundred and decimals", inv.DOI_SO_CHU_ENG(1100, " decimals", True))
+        Assert.Equal("Một tỷ tỷ đồng.", inv.DocSoTien_Ex(1.0E+18, "VND", "đồng", "", 0))
+    End Sub
+
+    <Fact>
     Public Sub T2_seller_does_not_post_an_excluded_tax_code_and_queues_the_invoice_for_the_TVAN_integration()
         SeedSeller()
         SeedInvoice("OIDEXCL1", "ST", "C25TAA", "0", "SESS-EXCL")
