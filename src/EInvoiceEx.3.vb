@@ -109,12 +109,12 @@ Partial Public Class EInvoiceEx
                     Cach_Doc_So = Cach_Doc_So + TenSoCuoi
                 End If
             Case "zezo"
-                If Trim(TenSoCuoi) <> " zezo" Then
+                If Trim(TenSoCuoi) <> "zezo" Then
                     Cach_Doc_So = Cach_Doc_So + TenSoCuoi
                 End If
             Case "one"
-                ' With a tens digit of 1, the values 10 to 15 have their own words, and 16 to 19
-                ' add "teen" to the unit word (six → sixteen).
+                ' With a tens digit of 1, the values 10 to 15 and 18 have their own words, and 16,
+                ' 17 and 19 add "teen" to the unit word (six → sixteen).
                 Select Case Trim(TenSoCuoi)
                     Case "one"
                         Cach_Doc_So = Cach_Doc_So + " eleven"
@@ -128,6 +128,8 @@ Partial Public Class EInvoiceEx
                         Cach_Doc_So = Cach_Doc_So + " fifteen"
                     Case "zezo"
                         Cach_Doc_So = Cach_Doc_So + " ten"
+                    Case "eight"
+                        Cach_Doc_So = Cach_Doc_So + " eighteen"
                     Case Else
                         Cach_Doc_So = Cach_Doc_So & " " & Trim(TenSoCuoi) & "teen"
                 End Select
@@ -347,9 +349,9 @@ Partial Public Class EInvoiceEx
         Dim str_So_Ba_Chu_So As String
         Dim str_Hang As String
         Dim cachDoc As String = ""
-        ' Six unit words cover amounts of up to 18 digits; indexes 4 and 5 reuse "nghìn" and
-        ' "triệu".
-        Dim cum_So(5) As String
+        ' Seven unit words cover every Long amount (up to 19 digits); indexes 4, 5 and 6 reuse
+        ' "nghìn", "triệu" and "tỷ".
+        Dim cum_So(6) As String
 
         cum_So(0) = ""
         cum_So(1) = "nghìn "
@@ -357,6 +359,7 @@ Partial Public Class EInvoiceEx
         cum_So(3) = "tỷ "
         cum_So(4) = "nghìn "
         cum_So(5) = "triệu "
+        cum_So(6) = "tỷ "
 
         ' Takes the digits three at a time from the right. i counts every group, including
         ' all-zero ones, so each unit word stays at its position. Example: 1,005,000 reads "Một
@@ -371,6 +374,9 @@ Partial Public Class EInvoiceEx
                 If Not str_So_Ba_Chu_So.Equals("") Then  'neu <> 0 thi them don vi vao cuoi
                     str_Hang = str_Hang & cum_So(i)
                     cachDoc = str_Hang & cachDoc
+                ElseIf i = 3 AndAlso Not str.Equals("") Then
+                    ' An all-zero billions group still carries "tỷ" when higher digits follow.
+                    cachDoc = cum_So(i) & cachDoc
                 End If
                 'Tang don vi
                 i += 1
