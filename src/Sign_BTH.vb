@@ -68,8 +68,8 @@ Module Sign_BTH
         Dim billAPI As String = arrContent(5)
         Dim reportActionID As String = arrContent(6)
 
-        ' The server, user and password are separated by "(-_-)!". Fewer than three parts throws
-        ' here, outside any Try.
+        ' The server, user and password are separated by "(-_-)!". Fewer than three parts deletes
+        ' the request below, before the parts are read.
         Dim arrAuthInfo() = arrContent(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
         Dim oid As String = arrContent(8)
 
@@ -77,14 +77,19 @@ Module Sign_BTH
         ' every status report and log line of this run.
         Dim requestID As String = cmpnID & "_" & Util.RandomString(10, True)
 
-        ' An empty bill code makes Substring throw here.
-        Dim billType = vBilCode.Substring(0, 1)
+        ' An empty bill code gives an empty billType.
+        Dim billType = Left(vBilCode, 1)
         Dim isReportLiss As Boolean = False
 
         If vBilCode.Length > 1 Then
             If vBilCode.Substring(1, 1) = "1" Then isReportLiss = True
         End If
 
+        If arrAuthInfo.Length < 3 Then
+            Util.WriteLogs(False, "LoadDataFile", "Missing server, user or password", Util.CreateLogFile(Util.LogType.ERROR), True)
+            IO.File.Delete(LogFileName)
+            Exit Sub
+        End If
         Dim srvDataSource = arrAuthInfo(0)
         Dim srvUsername = arrAuthInfo(1)
         Dim srvPassword = arrAuthInfo(2)
@@ -130,9 +135,8 @@ Module Sign_BTH
 
         ' Quotes are doubled so the oid stays inside the string literal.
         Dim oSet As DataSet = dbInfo.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & oid.Replace("'", "''") & "'", Nothing, CommandType.Text)
-        ' Only the table count is checked. An empty first table makes Rows(0) throw here, outside
-        ' the Try below.
-        If oSet IsNot Nothing AndAlso oSet.Tables.Count <> 0 Then
+        ' An oid with no company row (no table or no row) is reported as an ERROR below.
+        If oSet IsNot Nothing AndAlso oSet.Tables.Count <> 0 AndAlso oSet.Tables(0).Rows.Count <> 0 Then
             Dim oRow As DataRow = oSet.Tables(0).Rows(0)
 
             norsavanTvanCode = Funtion.retString(oRow("TvanCode")).ToUpper
@@ -257,6 +261,7 @@ Module Sign_BTH
                 Dim taxcodeOfProvider = norsavanGvanTaxCode
                 Dim tcnOfProvider = "V" & norsavanTvanTaxCode
                 Dim pvdIDPrefix = cmpnID
+                Dim orgCmpnID As String = cmpnID
                 ' The message ID sent to the provider must start with TvanTaxCode or with "V" plus
                 ' it. If it doesn't, a new ID is made from TvanTaxCode and a 32-character
                 ' uppercase GUID without dashes. For example, "0101" becomes a 36-character ID.
@@ -265,7 +270,7 @@ Module Sign_BTH
                 Else
                     pvdIDPrefix = norsavanTvanTaxCode & System.Guid.NewGuid.ToString.ToUpper.Replace("-", "")
                     ' The header and detail rows are renamed to the new ID before posting. If the
-                    ' post then fails, the rows keep the new ID.
+                    ' post then fails, they are renamed back to orgCmpnID.
                     strUpdate = "Update TVAN_DLBTongHop set MaTDiep='" & pvdIDPrefix.Replace("'", "''") & "' where MaTDiep='" & cmpnID.Replace("'", "''") & "';"
                     strUpdate += "Update TVAN_DLBTongHop_Details set MaTDiep='" & pvdIDPrefix.Replace("'", "''") & "' where MaTDiep='" & cmpnID.Replace("'", "''") & "';"
                     dbInfo.ExeQuery(strUpdate, Nothing, CommandType.Text)
@@ -285,6 +290,7 @@ Module Sign_BTH
                 ' errMsg is still empty before the post, because every earlier path that sets it
                 ' exits. A non-empty value after the call is treated as a failed send.
                 If errMsg <> "" Then
+                    If cmpnID <> orgCmpnID Then dbInfo.ExeQuery("Update TVAN_DLBTongHop set MaTDiep=@o where MaTDiep=@n;Update TVAN_DLBTongHop_Details set MaTDiep=@o where MaTDiep=@n;", New List(Of SqlClient.SqlParameter) From {dbInfo.CreateSqlParam("@o", SqlDbType.NVarChar, 50, orgCmpnID), dbInfo.CreateSqlParam("@n", SqlDbType.NVarChar, 50, cmpnID)}, CommandType.Text)
                     Util.WriteLogs(False, "SignProcessBTH", errMsg, Util.CreateLogFile(Util.LogType.ERROR), True)
                     ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "ERROR", errMsg)
                     Exit Sub

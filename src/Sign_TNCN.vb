@@ -75,7 +75,8 @@ Module Sign_TNCN
         Dim oid = aver(4)
         Dim reportBaseAPI = aver(5)
         Dim reportAction = aver(6)
-        ' Parts are separated by "(-_-)!" and read as server, user and password in that order.
+        ' Parts are separated by "(-_-)!" and read as server, user and password in that order;
+        ' fewer than three parts deletes the request below.
         Dim invDataRaw = aver(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
 
         Dim merchantID = aver(8)
@@ -99,7 +100,7 @@ Module Sign_TNCN
         ' different IDs.
         Dim requestID = oid & "_" & RandomString(10, True)
 
-        Dim invType2 = tempType.Substring(0, 1)
+        Dim invType2 = Left(tempType, 1)
         Dim isSignProcess = False
         If tempType.Length > 1 Then
             If tempType.Substring(1, 1) = "1" Then
@@ -107,6 +108,11 @@ Module Sign_TNCN
             End If
         End If
 
+        If invDataRaw.Length < 3 Then
+            WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.[ERROR]), True)
+            IO.File.Delete(fileName)
+            Exit Sub
+        End If
         Dim tempHSM = invDataRaw(0)
         Dim tempACC = invDataRaw(1)
         Dim tempPRS = invDataRaw(2)
@@ -159,9 +165,9 @@ Module Sign_TNCN
         ' Single quotes are doubled so the merchant ID cannot close the string literal.
         Dim ds As DataSet = dbHandler.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID.Replace("'", "''") & "'", Nothing, CommandType.Text)
 
-        If Not ds Is Nothing AndAlso ds.Tables.Count <> 0 Then
+        If Not ds Is Nothing AndAlso ds.Tables.Count <> 0 AndAlso ds.Tables(0).Rows.Count <> 0 Then
 
-            ' Only the first row of the first table is used.
+            ' Only the first row of the first table is used; without one the config is not found.
             Dim dr As DataRow = ds.Tables(0).Rows(0)
             tVanCode = retString(dr("TvanCode")).ToUpper
             govSiteId = retString(dr("GvanSiteID"))
@@ -489,8 +495,8 @@ Module Sign_TNCN
                 strContentXML = strContentXML.Replace("@CNKCTruNNThue@", xmlInner_ex22(IIf(rowa("PaymIsResidentIndi"), "0", "1"), False))
                 buyerEmail = retString(rowa("PaymObjcEmail"))
 
-                Dim UserAddress As String = rowa("PaymAddress")
-                Dim UserTel As String = rowa("PaymObjcTel")
+                Dim UserAddress As String = retString(rowa("PaymAddress"))
+                Dim UserTel As String = retString(rowa("PaymObjcTel"))
                 ' Address and phone give "address - Đt phone". Phone alone gives "Đt:phone", and
                 ' address alone is used unchanged.
                 If UserAddress.Trim <> "" AndAlso UserTel.Trim <> "" Then

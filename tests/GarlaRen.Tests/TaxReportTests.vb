@@ -112,6 +112,25 @@ Public Class TaxReportTests
     End Sub
 
     <Fact>
+    Public Sub T13_a_failed_send_leaves_the_summary_table_under_its_id_for_the_retry()
+        Dim id = "BTH-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        SeedSummary(id)
+        ' A T-VAN gateway that does not answer: an error, and the table keeps its id.
+        SeedCompany("TAXRPT3", "W.VAN")
+        StandIns.Query("norsavanConfigure", "update norsavanCompanyInfo set BaseLinkPortList = '1' where CmpnID = 'TAXRPT3'")
+        StandIns.PutRequest("BTH_t13.log", "", "BTH", "B0", "DN:" & StandIns.SellerTaxCode, StandIns.SellerTaxCode, id, ReportURL, "report/status", Auth, "TAXRPT3")
+        RunJob("Sign_BTH")
+        Assert.StartsWith("ERROR ", Reports().Last())
+        Assert.Equal(1, StandIns.Query(Db, "select * from TVAN_DLBTongHop where MaTDiep = @m", "@m", id).Rows.Count)
+        Assert.Equal(2, StandIns.Query(Db, "select * from TVAN_DLBTongHop_Details where MaTDiep = @m", "@m", id).Rows.Count)
+        ' The retry, once the gateway answers, is signed and sent.
+        StandIns.Query("norsavanConfigure", "update norsavanCompanyInfo set BaseLinkPortList = '8196' where CmpnID = 'TAXRPT3'")
+        StandIns.PutRequest("BTH_t13.log", "", "BTH", "B0", "DN:" & StandIns.SellerTaxCode, StandIns.SellerTaxCode, id, ReportURL, "report/status", Auth, "TAXRPT3")
+        RunJob("Sign_BTH")
+        Assert.Equal("SIGNED OK", Reports().Last())
+    End Sub
+
+    <Fact>
     Public Sub T13_bad_requests_are_dropped_or_reported_and_the_job_goes_on()
         Dim id = "BTH-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         SeedSummary(id)
@@ -148,6 +167,27 @@ Public Class TaxReportTests
     End Sub
 
     <Fact>
+    Public Sub T13_short_login_unknown_company_or_empty_bill_code_do_not_stop_the_job()
+        Dim id = "BTH-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        SeedSummary(id)
+        Dim full = {"BTH", "B0", "DN:" & StandIns.SellerTaxCode, StandIns.SellerTaxCode, id, ReportURL, "report/status", Auth, Company}
+        ' Server, user and password not all given: removed without a report.
+        Dim request = StandIns.PutRequest("BTH_t13.log", "", full.Take(7).Concat({"127.0.0.1(-_-)!sa", Company}).ToArray())
+        RunJob("Sign_BTH")
+        Assert.False(File.Exists(request))
+        Assert.Empty(Reports())
+        ' A company without T-VAN settings: reported as an error.
+        StandIns.PutRequest("BTH_t13.log", "", full.Take(8).Concat({"TAXNONE"}).ToArray())
+        RunJob("Sign_BTH")
+        Assert.Equal({"RECEIVE OK", "ERROR TVAN CONFIG Not FOUND> '" & id & "|TAXNONE'"}, Reports())
+        ' An empty bill code: signed as usual.
+        request = StandIns.PutRequest("BTH_t13.log", "", {"BTH", ""}.Concat(full.Skip(2)).ToArray())
+        RunJob("Sign_BTH")
+        Assert.False(File.Exists(request))
+        Assert.Equal("SIGNED OK", Reports().Last())
+    End Sub
+
+    <Fact>
     Public Sub T14_signs_the_certificate_numbers_stores_and_publishes_it()
         Dim oid = "TNCN-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim number = New Random().Next(1, 9999999).ToString("0000000")
@@ -172,6 +212,18 @@ Public Class TaxReportTests
         Assert.Equal(stored, StandIns.Query("NorsavanControlNORVARIA", "select InvcContent from Norvaria_PublicInvoice where PrivateCode = @o", "@o", oid).Rows(0)(0).ToString())
         ' The employee has an e-mail address: the mail request is queued.
         Assert.Equal(1, StandIns.Query(Db, "select ID from Norvaria_Request where OID = @o and ValuExc = '22'", "@o", oid).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub T14_signs_certificates_whose_payee_has_no_address_or_no_phone()
+        For Each column In {"PaymAddress", "PaymObjcTel"}
+            Dim oid = "TNCN-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+            SeedCertificate(oid, New Random().Next(1, 9999999).ToString("0000000"))
+            StandIns.Query(Db, "update CT_KT_Thue_TNCN set " & column & " = null where OID = @o", "@o", oid)
+            StandIns.PutRequest("TNCN_t14.log", "", "TNCN", "T1", "DN:" & StandIns.SellerTaxCode, "tncn", oid, ReportURL, "report/status", Auth, Company)
+            RunJob("Sign_TNCN")
+        Next
+        Assert.Equal({"RECEIVE OK", "SIGNED OK", "RECEIVE OK", "SIGNED OK"}, Reports())
     End Sub
 
     <Fact>
@@ -204,5 +256,25 @@ Public Class TaxReportTests
         Assert.False(File.Exists(request))
         Assert.Equal({"RECEIVE OK", "ERROR "}, Reports())
         Assert.Equal(0, StandIns.Query(Db, "select OID from Norvaria_SignedInvc where OID = 'TNCN-NONE'").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub T14_short_login_unknown_merchant_or_empty_template_do_not_stop_the_job()
+        Dim oid = "TNCN-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        SeedCertificate(oid, New Random().Next(1, 9999999).ToString("0000000"))
+        Dim full = {"TNCN", "T1", "DN:" & StandIns.SellerTaxCode, "tncn", oid, ReportURL, "report/status", Auth, Company}
+        ' Server, user and password not all given: removed without a report.
+        Dim request = StandIns.PutRequest("TNCN_t14.log", "", full.Take(7).Concat({"127.0.0.1(-_-)!sa", Company}).ToArray())
+        RunJob("Sign_TNCN")
+        Assert.False(File.Exists(request))
+        Assert.Empty(Reports())
+        ' A merchant without T-VAN settings: reported as an error.
+        StandIns.PutRequest("TNCN_t14.log", "", full.Take(8).Concat({"TAXNONE"}).ToArray())
+        RunJob("Sign_TNCN")
+        Assert.Equal({"RECEIVE OK", "ERROR TVAN CONFIG Not FOUND> '" & oid & "|TAXNONE'"}, Reports())
+        ' An empty template field: signed as usual.
+        StandIns.PutRequest("TNCN_t14.log", "", {"TNCN", ""}.Concat(full.Skip(2)).ToArray())
+        RunJob("Sign_TNCN")
+        Assert.Equal("SIGNED OK", Reports().Last())
     End Sub
 End Class
