@@ -64,12 +64,13 @@ Module Sign_DKTD_HDDT_01
         taxCodeList = taxCodeList.Replace("'", "").Trim
         If taxCodeList = "" Then
             WriteLogs(False, "LoadDataFile", "Missing merchantID fields", CreateLogFile(LogType.ERROR), True)
+            File.Delete(zipFile)
             Exit Sub
         End If
 
 
         Dim requestID As String = OID & "_" & RandomString(10, True)
-        Dim ProcessType = signStatus.Substring(0, 1)
+        Dim ProcessType = Left(signStatus, 1)
         Dim isCountersign = False
         If signStatus.Length > 1 Then
             If signStatus.Substring(1, 1) = "1" Then
@@ -78,6 +79,11 @@ Module Sign_DKTD_HDDT_01
         End If
 
 
+        If arrTaxcode.Length < 3 Then
+            WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.ERROR), True)
+            File.Delete(zipFile)
+            Exit Sub
+        End If
         Dim strHost As String = arrTaxcode(0)
         Dim username As String = arrTaxcode(1)
         Dim strPassword As String = arrTaxcode(2)
@@ -116,7 +122,7 @@ Module Sign_DKTD_HDDT_01
 
 
         Dim DataMaster As DataSet = dba.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & taxCodeList & "'", Nothing, CommandType.Text)
-        If Not (DataMaster Is Nothing) AndAlso Not (DataMaster.Tables.Count = 0) Then
+        If Not (DataMaster Is Nothing) AndAlso Not (DataMaster.Tables.Count = 0) AndAlso Not (DataMaster.Tables(0).Rows.Count = 0) Then
             Dim dtr As DataRow = DataMaster.Tables(0).Rows(0)
             taxvanCode = Funtion.retString(dtr("TvanCode")).ToUpper
 

@@ -82,14 +82,19 @@ Module Sign_TB04_TBSS
         ' status reports.
         Dim requestID As String = cmpnID & "_" & RandomString(10, True)
 
-        Dim TBao04_type = adjTypeText.Substring(0, 1)
+        Dim TBao04_type = Left(adjTypeText, 1)
         Dim autoSignalFI As Boolean = False
         If adjTypeText.Length > 1 Then
             If adjTypeText.Substring(1, 1) = "1" Then autoSignalFI = True
         End If
 
-        ' Field 7 must split into at least three parts. Index 1 fills User Id and index 2 fills
-        ' Password, whatever the variable names say.
+        ' Field 7 must split into at least three parts, else the request is deleted. Index 1
+        ' fills User Id and index 2 fills Password, whatever the variable names say.
+        If DSHDon.Length < 3 Then
+            WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.ERROR), True)
+            File.Delete(eFile)
+            Exit Sub
+        End If
         Dim serverFromNORSAVAN = DSHDon(0)
         Dim dbNORSAVAN = DSHDon(1)
         Dim userNORSAVAN = DSHDon(2)
@@ -134,8 +139,8 @@ Module Sign_TB04_TBSS
 
         '***************
         Dim dsData As DataSet = sqlHelper.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & keyInvID.Replace("'", "''") & "'", Nothing, CommandType.Text)
-        ' Only the first row of the first table is read.
-        If dsData IsNot Nothing AndAlso dsData.Tables.Count <> 0 Then
+        ' Only the first row of the first table is read; without one the config is not found.
+        If dsData IsNot Nothing AndAlso dsData.Tables.Count <> 0 AndAlso dsData.Tables(0).Rows.Count <> 0 Then
             With dsData.Tables(0).Rows(0)
                 TvanCode = Funtion.retString(.Item("TvanCode")).ToUpper
                 TvanSiteId = Funtion.retString(.Item("GvanSiteID"))
@@ -238,10 +243,11 @@ Module Sign_TB04_TBSS
                 Dim _cmpnTaxCode = gCompanyTaxCode
                 Dim _siteId = "V" & tvanCompanyTaxCode
                 Dim _tranID = cmpnID
+                Dim orgCmpnID As String = cmpnID
                 ' The message id must start with the provider's tax code, with or without "V".
                 ' Otherwise a new id is made from that tax code plus 32 upper-case GUID hex digits
-                ' and written to both notice tables before posting. cmpnID then takes the new id
-                ' so the IsSigned update below matches.
+                ' and written to both notice tables before posting (renamed back if the post
+                ' fails). cmpnID then takes the new id so the IsSigned update below matches.
                 If cmpnID.StartsWith(tvanCompanyTaxCode) Or cmpnID.StartsWith("V" & tvanCompanyTaxCode) Then
                     _tranID = cmpnID
                 Else
@@ -258,6 +264,7 @@ Module Sign_TB04_TBSS
                               1, "300", _crName, _cmpnTaxCode, _siteId, strEx, "NNT gửi thông báo sai sót")
 
                 If strEx <> "" Then
+                    If cmpnID <> orgCmpnID Then sqlHelper.ExeQuery("Update TVAN_TBHDSaiSot set MaTDiep=@o where MaTDiep=@n;Update TVAN_TBHDSaiSot_Details set MaTDiep=@o where MaTDiep=@n;", New List(Of SqlClient.SqlParameter) From {sqlHelper.CreateSqlParam("@o", SqlDbType.NVarChar, 50, orgCmpnID), sqlHelper.CreateSqlParam("@n", SqlDbType.NVarChar, 50, cmpnID)}, CommandType.Text)
                     WriteLogs(False, "SignProcess", strEx, CreateLogFile(LogType.ERROR), True)
                     ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "ERROR", strEx)
                     Exit Sub

@@ -115,6 +115,28 @@ Public Class DeclarationTests
     End Sub
 
     <Fact>
+    Public Sub T11_no_company_short_login_unknown_company_or_empty_status_do_not_stop_the_job()
+        Dim oid = "TK-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        SeedDeclaration(oid)
+        Dim fields = {"DKTD_HDDT_01", "1", "DN:" & StandIns.SellerTaxCode, "TK01-" & oid, oid, ReportURL, "sign_status", DbFields, Company}
+        ' An empty company id, or server, user and password not all given: removed without a report.
+        For Each f In {fields.Take(8).Concat({""}).ToArray(), fields.Take(7).Concat({"127.0.0.1(-_-)!sa", Company}).ToArray()}
+            Dim request = StandIns.PutRequest("DKTD_HDDT_01_" & oid & ".log", "", f)
+            SignProcess("Sign_DKTD_HDDT_01")
+            Assert.False(File.Exists(request))
+        Next
+        Assert.Equal("", StatusesOf("TK01-" & oid))
+        ' A company without T-VAN settings: reported as an error.
+        StandIns.PutRequest("DKTD_HDDT_01_" & oid & ".log", "", fields.Take(8).Concat({"TAXNONE"}).ToArray())
+        SignProcess("Sign_DKTD_HDDT_01")
+        Assert.Equal("RECEIVE:OK|ERROR:TVAN CONFIG Not FOUND> '" & oid & "|TAXNONE'", StatusesOf("TK01-" & oid))
+        ' An empty sign status: signed as usual.
+        StandIns.PutRequest("DKTD_HDDT_01_" & oid & ".log", "", {"DKTD_HDDT_01", ""}.Concat(fields.Skip(2)).ToArray())
+        SignProcess("Sign_DKTD_HDDT_01")
+        Assert.EndsWith("|RECEIVE:OK|SIGNED:OK", StatusesOf("TK01-" & oid))
+    End Sub
+
+    <Fact>
     Public Sub T12_signs_the_error_notice_posts_it_under_a_tvan_id_and_marks_it_signed()
         Dim id = "TB-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         SeedNotice(id, "Sai tên người mua " & id)
@@ -143,6 +165,21 @@ Public Class DeclarationTests
     End Sub
 
     <Fact>
+    Public Sub T12_a_failed_send_leaves_the_notice_under_its_id()
+        Dim id = "TB-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        SeedNotice(id, "Sai số hóa đơn " & id)
+        ' A T-VAN gateway that does not answer: an error, and the notice keeps its id.
+        StandIns.Query("norsavanConfigure", "delete from norsavanCompanyInfo where CmpnID = 'TAX1DOWN'; insert into norsavanCompanyInfo (CmpnID, TaxCode, TvanCode, GvanSiteID, GvanTaxCode, TvanTaxCode, BaseLink, BaseLinkPortList) values ('TAX1DOWN', @t, 'W.VAN', 'SITE01', '0100000009', @v, 'http://127.0.0.1:1', '')",
+                       "@t", StandIns.SellerTaxCode, "@v", TvanTaxCode)
+        StandIns.Query("NorsavanNORVARIA", "delete from NorvaRia_CompanyInfo where MerchantID = 'TAX1DOWN'; insert into NorvaRia_CompanyInfo (MerchantID, MerchantName, TaxNumber) values ('TAX1DOWN', N'CONG TY BAN HANG THU NGHIEM', @t)", "@t", StandIns.SellerTaxCode)
+        StandIns.PutRequest("TB04_TBSS_" & id & ".log", "", "TB04_TBSS", "1", "DN:" & StandIns.SellerTaxCode, "TB04-" & id, id, ReportURL, "sign_status", DbFields, "TAX1DOWN")
+        SignProcess("Sign_TB04_TBSS")
+        Assert.StartsWith("RECEIVE:OK|ERROR:", StatusesOf("TB04-" & id))
+        Assert.Equal(1, StandIns.Query("NorsavanNORVARIA", "select * from TVAN_TBHDSaiSot where MaTDiep = @i", "@i", id).Rows.Count)
+        Assert.Equal(1, StandIns.Query("NorsavanNORVARIA", "select * from TVAN_TBHDSaiSot_Details where MaTDiep = @i", "@i", id).Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub T12_bad_requests_end_without_posting_and_leave_the_notice_unsigned()
         Dim id = "TB-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         SeedNotice(id, "Sai địa chỉ " & id)
@@ -160,5 +197,25 @@ Public Class DeclarationTests
         Next
         Assert.Null(TvanMessage(Function(t) t("xmlContent").ToString().Contains("Sai địa chỉ " & id)))
         Assert.False(CBool(StandIns.Query("NorsavanNORVARIA", "select IsSigned from TVAN_TBHDSaiSot where MaTDiep = @i", "@i", id).Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub T12_short_login_unknown_company_or_empty_adjust_type_do_not_stop_the_job()
+        Dim id = "TB-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        SeedNotice(id, "Sai mã số thuế " & id)
+        Dim fields = {"TB04_TBSS", "1", "DN:" & StandIns.SellerTaxCode, "TB04-" & id, id, ReportURL, "sign_status", DbFields, Company}
+        ' Server, user and password not all given: removed without a report.
+        Dim request = StandIns.PutRequest("TB04_TBSS_" & id & ".log", "", fields.Take(7).Concat({"127.0.0.1(-_-)!sa", Company}).ToArray())
+        SignProcess("Sign_TB04_TBSS")
+        Assert.False(File.Exists(request))
+        Assert.Equal("", StatusesOf("TB04-" & id))
+        ' A company without T-VAN settings: reported as an error.
+        StandIns.PutRequest("TB04_TBSS_" & id & ".log", "", fields.Take(8).Concat({"TAXNONE"}).ToArray())
+        SignProcess("Sign_TB04_TBSS")
+        Assert.Equal("RECEIVE:OK|ERROR:TVAN CONFIG Not FOUND> '" & id & "|TAXNONE'", StatusesOf("TB04-" & id))
+        ' An empty adjust type: signed as usual.
+        StandIns.PutRequest("TB04_TBSS_" & id & ".log", "", {"TB04_TBSS", ""}.Concat(fields.Skip(2)).ToArray())
+        SignProcess("Sign_TB04_TBSS")
+        Assert.EndsWith("|SIGNED:OK", StatusesOf("TB04-" & id))
     End Sub
 End Class
