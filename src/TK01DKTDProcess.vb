@@ -110,6 +110,7 @@ Public Class TK01DKTDProcess
                     _errorMessage = newSignerToken.message
                     Return New W_API_Result(False, _errorMessage, "SIGN FAIL")
                 End If
+                signerToken = newSignerToken
             Else
                 Return New W_API_Result(False, _errorMessage, "SIGN FAIL")
             End If
