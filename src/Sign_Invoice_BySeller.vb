@@ -224,9 +224,9 @@ Public Class Sign_Invoice_BySeller
                                                                             .tokenList = norsavanApplicationFunction.GetTT78RegisToken(_CmpnID, _signerTaxcode)
                                                                             }
                         End If
-                        ' _signerToken keeps its certificate across requests once TaxNumber is
-                        ' set. Any failure stops all remaining rows and leaves TaxNumber empty, so
-                        ' the next request selects again.
+                        ' _signerToken keeps its certificate across requests of the same tax code
+                        ' once TaxNumber is set. Any failure stops all remaining rows and leaves
+                        ' TaxNumber empty, so the next request selects again.
                         If Not GetSigntoken(_Session, _CmpnID, _signerTaxcode, isTT78, _revoke) Then
                             Select Case _errorMessage.ToUpper
                                 Case "NO_TOKEN_FOUND"
@@ -253,9 +253,8 @@ Public Class Sign_Invoice_BySeller
                         End If
 
                         Util.WriteLogs(True, "Exec Valuexc", _oID & "|" & _ValuExc, Util.CreateLogFile(Util.LogType.INFO), False)
-                        ' Selection in GetSigntoken only runs while TaxNumber is empty. A token
-                        ' cached for another tax code makes it return True unchanged, and this
-                        ' check then skips the row with no listener report.
+                        ' GetSigntoken selects again when the cached certificate is for another
+                        ' tax code, so after its success TaxNumber is this tax code.
                         If _signerToken.TaxNumber = _signerTaxcode Then
                             ' Codes other than 0, 1, 3, 4, 5 and 6 fall through with no action and
                             ' no report.
@@ -482,9 +481,9 @@ Public Class Sign_Invoice_BySeller
         m_Tranfer.sellerTaxcode = signerTaxcode
         m_Tranfer.norvariaConnectionStr = strCn_NORVARIA
         Dim retMTDiep As String = m_Tranfer.InsTVANRequest_POS(dataXML, norvaria_SampleName, MerchantID, mCompanyName, _signerToken)
-        ' This path writes no listener report; the caller sees only False.
         If retMTDiep Is Nothing Then
             _errorMessage = m_Tranfer.GetErrorMessage
+            norsavanApplicationFunction.InsW_Listen(sessID, ValuExc, "ERROR", MerchantID, SampleID, _OID, "Lỗi gửi dữ liệu đến CQT: ".ToUpper & vbNewLine & _errorMessage)
             Return False
         End If
 
@@ -515,7 +514,7 @@ Public Class Sign_Invoice_BySeller
         Return True
     End Function
     ''' <summary>
-    ''' Selects the signing certificate unless one is already cached (TaxNumber not empty).
+    ''' Selects the signing certificate unless one is already cached for signerTaxcode (TaxNumber).
     ''' TaxNumber is set only on success, and every failure path leaves it empty.
     ''' </summary>
     Private Function GetSigntoken(sessID As String, MerchantID As String, signerTaxcode As String, IsTT78 As Boolean, allowPreToken As Boolean) As Boolean
@@ -528,7 +527,7 @@ Public Class Sign_Invoice_BySeller
             _signerToken.IsSignInvTT78 = IsTT78
             _signerToken.tt78RegisTokenSerial = merchantRegisToken.tokenList.ToArray
 
-            If _signerToken.TaxNumber = "" Then
+            If _signerToken.TaxNumber <> signerTaxcode Then
 
                 Util.WriteLogs(True, "Get Token", "INIT", Util.CreateLogFile(Util.LogType.INFO), False)
                 Dim _tokens As X509Certificate2Collection = _signerToken.GetAllTokenOfMerchant(signerTaxcode, False)
@@ -746,11 +745,16 @@ Public Class Sign_Invoice_BySeller
                 Continue For
             End If
             Dim mXML As New XmlDocument
-            mXML.LoadXml(sXML)
+            Try
+                mXML.LoadXml(sXML)
 
-            Dim currentUnixSec As DateTime = get_res.returnDate
-            ' The date returned with the XML is passed to SignNPostXML, not the local clock.
-            get_res = mInvoice.SignNPostXML(mXML, currentUnixSec, Nothing)
+                Dim currentUnixSec As DateTime = get_res.returnDate
+                ' The date returned with the XML is passed to SignNPostXML, not the local clock.
+                get_res = mInvoice.SignNPostXML(mXML, currentUnixSec, Nothing)
+            Catch ex As Exception
+                Util.ReportSignStatus(mSession, apiURL, reportAction, keyID, "ERROR", Util.GetExMsg(ex), oRequest)
+                Continue For
+            End Try
             If get_res.isSuccess Then
                 Util.WriteLogs(True, "InvoiceProcess/GetXML_ToSign", mSession & "-> SIGN OK", Util.CreateLogFile(Util.LogType.INFO), False)
                 Util.ReportSignStatus(mSession, apiURL, reportAction, keyID, "DONE", "OK", oRequest)

@@ -102,6 +102,9 @@ Public Class InvoiceProcess
                     returnDate = DateTime.Parse(returnDateStr)
                 Catch ex As Exception
                 End Try
+            Else
+                _errorMessage = Funtion.retString(rootObj.GetValue("errorMessage"))
+                Return New W_API_Result(False, _errorMessage, "API RS FAIL")
             End If
         Catch ex As Exception
             _errorMessage = GetExMsg(ex)
@@ -181,7 +184,7 @@ Public Class InvoiceProcess
 
             _signerToken.IsSignInvTT78 = True
             _signerToken.tt78RegisTokenSerial = GetSerials(RegisToken)
-            If _signerToken.TaxNumber = "" Then
+            If _signerToken.TaxNumber <> signerTaxcode Then
                 WriteLogs(True, "Get Token", "INIT", CreateLogFile(LogType.INFO), False)
                 Dim allTokenOfMerchant As X509Certificate2Collection = _signerToken.GetAllTokenOfMerchant(signerTaxcode, False)
                 If allTokenOfMerchant Is Nothing OrElse allTokenOfMerchant.Count = 0 Then

@@ -110,6 +110,16 @@ Public Class InvoiceSigningTests
         ClearBuyerQueue()
     End Sub
 
+    <Fact>
+    Public Sub T1_buyer_consumes_an_unreadable_request_whose_error_copy_already_exists()
+        Dim wrongKey = StandIns.PutRequest("post_invoice_a_again.log", "another-key", "invoice", "A", StandIns.BuyerTaxCode, "S1", "", "127.0.0.1", "sa", "sa")
+        Dim errorCopy = Path.Combine(StandIns.AppDir, "DATA", "error_post_invoice_a_again.log")
+        File.WriteAllText(errorCopy, "an earlier unreadable request")
+        Call New Sign_Invoice_ByBuyer With {._baseURL = StandIns.BaseURL, ._authenUser = "garlaren", ._authenPassword = "garlaren-pass"}.SignInvoice_ByBuyer_v20()
+        Assert.False(File.Exists(wrongKey))
+        Assert.NotEqual("an earlier unreadable request", File.ReadAllText(errorCopy))
+    End Sub
+
 #Region "T2 seller: helpers"
     Private Const Cmpn As String = "CSELLER"
     Private Const NV As String = "NorsavanNORVARIA"
@@ -285,6 +295,21 @@ Public Class InvoiceSigningTests
     End Sub
 
     <Fact>
+    Public Sub T2_seller_reports_cash_register_invoices_when_the_TVAN_cannot_be_reached()
+        SeedSeller()
+        Exec(NV, "update norsavanConfigure.dbo.norsavanCompanyInfo set MTT_PortList = '1' where CmpnID = @c", "@c", Cmpn)
+        For Each o In {"OIDMTT3", "OIDMTT4"}
+            SeedInvoice(o, "SM", "C25MAA", "0", "SESS-MTT2")
+            Exec(NV, "update Norvaria_Invoices set MaMTT = 'MTT01' where OID = @o", "@o", o)
+        Next
+        RunSeller("invoice", "KEY9", StandIns.SellerTaxCode, "SESS-MTT2", "OIDMTT3,OIDMTT4", "127.0.0.1", "sa", "sa")
+
+        Dim inv = StandIns.Query(NV, "select MCCQT from Norvaria_Invoices where OID in ('OIDMTT3', 'OIDMTT4')")
+        Assert.All(inv.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("", r("MCCQT").ToString()))
+        Assert.Equal("ERROR", Listening("OIDMTT3,OIDMTT4")("Status"))
+    End Sub
+
+    <Fact>
     Public Sub T2_seller_reports_requests_it_cannot_sign_and_consumes_them()
         SeedSeller()
         SeedInvoice("OIDERR1", "ST", "C25TAA", "0", "SESS-ERR")
@@ -363,6 +388,36 @@ Public Class InvoiceSigningTests
         SyncLock env.Web.SyncRoot
             Assert.Contains(env.Web.Reports, Function(r) r("status").ToString() = "ERROR" AndAlso r("message").ToString() = "INV_SIGNED")
         End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub T2_seller_API_mode_reports_an_unknown_or_unreadable_invoice_and_signs_the_rest()
+        SeedApiInvoice("API-BAD4", "SESS-API3", "44")("invContent") = "<HDon><DLHDon>"
+        SeedApiInvoice("API-REST5", "SESS-API3", "45")
+        RunSeller("invoice", "KEY10", StandIns.SellerTaxCode, "SESS-API3", "API-NOSUCH,API-BAD4,API-REST5", "API", "merchant", "merchant-pass", StandIns.BaseURL, "api/invoice/report_sign")
+        Assert.Equal({"PENDING|API-NOSUCH", "ERROR|API-NOSUCH", "PENDING|API-BAD4", "ERROR|API-BAD4", "PENDING|API-REST5", "DONE|API-REST5"}, ReportsFor("SESS-API3"))
+        SyncLock env.Web.SyncRoot
+            Assert.Contains(env.Web.Reports, Function(r) r("data").ToString() = "API-NOSUCH" AndAlso r("message").ToString() = "GET_XML_FAIL")
+        End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub T2_seller_API_mode_signs_each_invoice_with_the_certificate_of_its_seller()
+        SeedApiInvoice("API-TWO6", "SESS-API4", "46")
+        Dim buyerSerial = New SignTokenEx().GetAllTokenOfMerchant(StandIns.BuyerTaxCode, False)(0).SerialNumber
+        Dim otherSeller = TT78Invoice("47", "1000").Replace("</SHDon>", "</SHDon><NLap>" & Today.ToString("yyyy-MM-dd") & "</NLap>").Replace(StandIns.SellerTaxCode & "</MST></NBan>", StandIns.BuyerTaxCode & "</MST></NBan>")
+        env.Web.Enqueue("seller", New JObject From {{"oid", "API-TWO7"}, {"keyID", "SESS-API4"}, {"invContent", otherSeller}, {"signed", False}})
+        SyncLock env.Web.SyncRoot
+            env.Web.Tokens.Add(New JObject From {{"Seri", buyerSerial}, {"MST", StandIns.BuyerTaxCode}, {"TTChuc", "CA"}, {"TNgay", ""}, {"DNgay", ""}})
+        End SyncLock
+        RunSeller("invoice", "KEY11", StandIns.SellerTaxCode, "SESS-API4", "API-TWO6,API-TWO7", "API", "merchant", "merchant-pass", StandIns.BaseURL, "api/invoice/report_sign")
+
+        Dim signed As List(Of JObject)
+        SyncLock env.Web.SyncRoot
+            signed = env.Web.Signed("seller").Where(Function(i) {"API-TWO6", "API-TWO7"}.Contains(i("oid").ToString())).ToList()
+        End SyncLock
+        Assert.Equal({StandIns.SellerTaxCode, StandIns.BuyerTaxCode}, signed.Select(Function(i) New SignTokenEx().VerifyXMLSignFile_NewXml(i("xml").ToString(), SignTokenEx.SignParty.SELLER, True).signTaxNumber))
+        Assert.Equal({SellerSerial(), buyerSerial}, signed.Select(Function(i) i("tokenSerial").ToString()))
     End Sub
 #End Region
 End Class
