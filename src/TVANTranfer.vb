@@ -74,7 +74,7 @@ Public Class TVANTranfer
     Public Function InsTVANRequest_POS(ByVal strXMLInvs As List(Of String), ByVal sampleName As String, merchantID As String, merchantName As String, _signerToken As SignTokenEx) As String
         If (String.IsNullOrWhiteSpace(norvariaConnectionStr)) Then
             Me._errorMessage = "CFG_ERROR.DB Connection string is empty"
-            Return False
+            Return Nothing
         End If
         Dim gvanSiteID As String = ""
         Dim gvanTaxCode As String = ""
@@ -85,7 +85,7 @@ Public Class TVANTranfer
         Dim baseURL As String = ""
         Dim MTT_BaseLink As String = ""
         Dim MTT_PortList As String = ""
-        If Me.GetTVANCfg(merchantID, TvanCode, gvanSiteID, gvanTaxCode, tvanTaxCode, dbTVANConnStr, baseURL, baseLinkPortList, MTT_BaseLink, MTT_PortList) = False Then Return False
+        If Me.GetTVANCfg(merchantID, TvanCode, gvanSiteID, gvanTaxCode, tvanTaxCode, dbTVANConnStr, baseURL, baseLinkPortList, MTT_BaseLink, MTT_PortList) = False Then Return Nothing
 
         Dim xmlDoc As New XmlDocument()
         Dim templatePath As String = Path.Combine(Me._rootPath, "NORVARIA", "Template", "td_template_mtt.xml")
@@ -170,9 +170,12 @@ Public Class TVANTranfer
 
             Dim response As IRestResponse = client.Execute(request)
 
-            ' A non-OK status is only logged; strOID is still returned, and Nothing comes back
-            ' only when an exception is thrown.
+            ' A non-OK status (0 on a transport failure) returns Nothing, as an exception does.
             WriteLogs(True, "InsTVANRequest_POS>>" & apiLink & ">>" & postRequestLink, response.StatusCode & ":" & response.Content, CreateLogFile(LogType.INFO), False)
+            If response.StatusCode <> HttpStatusCode.OK Then
+                Me._errorMessage = "SYS_ERROR.POST MTT FAIL>" & response.StatusCode & ":" & response.Content
+                Return Nothing
+            End If
         Catch ex As Exception
             Me._errorMessage = GetExMsg(ex)
             WriteLogs(False, "InsTVANRequest_POS>>" & apiLink & ">>" & postRequestLink, "SYS_ERROR." & Me._errorMessage, CreateLogFile(LogType.ERROR), False)
@@ -270,7 +273,7 @@ Public Class TVANTranfer
                        ) As String
         If (String.IsNullOrWhiteSpace(norvariaConnectionStr)) Then
             Me._errorMessage = "CFG_ERROR.DB Connection string is empty"
-            Return False
+            Return Nothing
         End If
         Dim db As New DBHelpEx(norvariaConnectionStr, 36000, True)
         Me._errorMessage = ""
@@ -282,7 +285,7 @@ Public Class TVANTranfer
         ' ::: Auto Check TVAN CMPN Config 
         Dim MTT_BaseLink As String = ""
         Dim MTT_PortList As String = ""
-        If Me.GetTVANCfg(merchantID, TvanCode, sellerGvanSiteID, gvanTaxCode, tvanTaxCode, dbTVANConnStr, baseURL, baseLinkPortList, MTT_BaseLink, MTT_PortList) = False Then Return False
+        If Me.GetTVANCfg(merchantID, TvanCode, sellerGvanSiteID, gvanTaxCode, tvanTaxCode, dbTVANConnStr, baseURL, baseLinkPortList, MTT_BaseLink, MTT_PortList) = False Then Return Nothing
 
         ' The VAN connection string is required even on W.VAN, before the invoice is read.
         If (String.IsNullOrEmpty(dbTVANConnStr)) Then
@@ -466,6 +469,7 @@ Public Class TVANTranfer
 
                         WriteLogs(False, "PostTCT", "ERROR: " & Me._errorMessage, CreateLogFile(LogType.ERROR), False)
                         pMCCQT = ""
+                        Return Nothing
 
                     Else ' E_PostTCT Pass:
                         'GIAI DOAN TRACUU MTDiep
@@ -664,8 +668,8 @@ Public Class TVANTranfer
                 Dim nodeToSignID As String = "td-dlhd-mtt"
 
                 If nodeCopy IsNot Nothing Then
-                    nodeCopy.SetAttribute("Id", nodeToSignID)
                     nodeCopy.RemoveAll()
+                    nodeCopy.SetAttribute("Id", nodeToSignID)
                     nodeCopy.AppendChild(xmlTDiepDOM.ImportNode(xmlHDiepRoot.DocumentElement, True))
                 End If
 

@@ -54,8 +54,8 @@ Partial Module norsavanApplicationFunction
                 ' stay the same value.
                 Dim newid As String = "td-dlhd-mtt"
                 If Not ocontent Is Nothing Then
-                    ocontent.SetAttribute("Id", newid)
                     ocontent.RemoveAll()
+                    ocontent.SetAttribute("Id", newid)
                     ocontent.AppendChild(xmlTemp.ImportNode(InvoiceXmlModel.DocumentElement, True))
                 End If
                 sysSetInnerTextOfXMLnode(xmlTemp.SelectSingleNode("//TDiep/TTChung/MTDiep"), mTDiep)
