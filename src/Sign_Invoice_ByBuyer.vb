@@ -68,9 +68,8 @@ Public Class Sign_Invoice_ByBuyer
 
                     Dim fName As String = IO.Path.GetFileName(filePath)
                     ' The error_ prefix no longer matches post_invoice_a*, so the next scan skips
-                    ' it. If an error_ copy already exists, File.Copy throws into the outer Catch
-                    ' and the rest of the scan stops.
-                    File.Copy(filePath, filePath.Replace(fName, "error_" & fName))
+                    ' it. An earlier error_ copy of the same name is overwritten.
+                    File.Copy(filePath, filePath.Replace(fName, "error_" & fName), True)
                     File.Delete(filePath)
 
                     Continue For
@@ -178,8 +177,8 @@ Public Class Sign_Invoice_ByBuyer
 
     ''' <summary>
     ''' Pulls and signs one document per round until GetInvContent returns Nothing ("NOTHING") or
-    ''' SignXml returns anything but OK, which is then returned. The result of PostInvContent does
-    ''' not change the loop.
+    ''' SignXml returns anything but OK, which is then returned. A failed PostInvContent ends the
+    ''' loop with "POST_FAIL", since the service would hand out the same document again.
     ''' </summary>
     Private Function SignInvoice(customerTaxCode As String, sessID As String, pstrCn As String) As String
         Do While True
@@ -197,7 +196,7 @@ Public Class Sign_Invoice_ByBuyer
             If PostInvContent(xmlContent) Then
 
             Else
-
+                Return "POST_FAIL"
             End If
         Loop
     End Function
