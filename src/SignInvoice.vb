@@ -500,8 +500,8 @@ Public Class SignInvoice
                     strMCCQT = ", MCCQT='" & Replace(invoice.MTT_GenCode, "'", "''") & "'"
                 End If
                 ' These updates are prepended to the Make_Invoices_Content batch, so they run in
-                ' the same command. NORVARIA_ContentPublic catches and logs its own failures, so a
-                ' failed batch does not make NORVARIA_Sign return False.
+                ' the same command. A failed batch is logged and rethrown by NORVARIA_ContentPublic,
+                ' so NORVARIA_Sign returns False.
                 _strSql = " Update    Norvaria_Sample_Range set SampleActive = 1 where SampleID = '" & Replace(sampleID, "'", "''") & "' and SampleNo = '" & Replace(invoice.Norvaria_InvcCode, "'", "''") & "'; " & vbCrLf
                 _strSql &= " Update  Norvaria_Invoices set Invc_signed = 1, Invc_signedDate=getdate() " & strMCCQT & " where OID = '" & Replace(oid, "'", "''") & "'; "
 
@@ -625,8 +625,8 @@ Public Class SignInvoice
 #Region "Private FX"
 #Region "Save Invoices"
     ''' <summary>
-    ''' Two independent steps run here, each in its own Try. A failure in the first does not skip
-    ''' the second, and neither rethrows.
+    ''' Two steps run here, each in its own Try. A failure in the first is logged and rethrown, so
+    ''' the second is skipped; a failure in the second is only logged.
     ''' </summary>
     Private Sub NORVARIA_ContentPublic(invoice As EInvoiceEx, Optional _strSql As String = "", _
                                    Optional tokenSerial As String = "", _
@@ -676,6 +676,7 @@ Public Class SignInvoice
                           }, CommandType.Text)
         Catch ex As Exception
             WriteLogs(False, "NORVARIA_ContentPublic", invoice.OID & "-> FAIL" + vbCrLf + ex.Message, CreateLogFile(Util.LogType.ERROR))
+            Throw
         End Try
 
 
