@@ -17,10 +17,11 @@ Public Class FTVAN_TBaoMoi
 
         Dim _response As RestSharp.RestResponse = _restClient.Execute(_request)
 
-        Dim rq = _response.Content
+        Dim rq = Funtion.retString(_response.Content)
         Dim sql = "exec FTVAN_DSTBao_LogGet N'" & rq.Replace("'", "''") & "'"
         ConnectSQL_SR.setData(sql, strCn_NORVARIA, True, 0)
-        Dim jsonObj = CType(JsonConvert.DeserializeObject(rq), JObject)
+        Dim jsonObj = TryCast(JsonConvert.DeserializeObject(rq), JObject)
+        If jsonObj Is Nothing Then Return New FTVAN_Result(False, "Return invalid format", rq)
         If (jsonObj.GetValue("message") IsNot Nothing) = True Then
             Return New FTVAN_Result(False, jsonObj.GetValue("message").ToString, "")
         End If
@@ -47,7 +48,7 @@ Public Class FTVAN_TBaoMoi
 
                 Dim sql_Insert As String = "exec FTVAN_DSTBao_Ins '" & SafeSqlStr(mst, True) & "', '" & SafeSqlStr(TpTBao, True) & "','" & SafeSqlStr(ngayTtaoTbao, True) & "'"
                 Dim dt_Insert As DataTable = ConnectSQL_SR.getDataDs(sql_Insert, "tbao" & Idx, strCn_NORVARIA).Tables(0)
-                Dim id As Short = dt_Insert.Rows(0).Item("ID")
+                Dim id As Integer = dt_Insert.Rows(0).Item("ID")
 
                 Dim ndungTBao As JToken = item("ndungTBao")
 
