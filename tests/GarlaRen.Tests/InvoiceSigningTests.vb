@@ -397,7 +397,7 @@ Public Class InvoiceSigningTests
         RunSeller("invoice", "KEY10", StandIns.SellerTaxCode, "SESS-API3", "API-NOSUCH,API-BAD4,API-REST5", "API", "merchant", "merchant-pass", StandIns.BaseURL, "api/invoice/report_sign")
         Assert.Equal({"PENDING|API-NOSUCH", "ERROR|API-NOSUCH", "PENDING|API-BAD4", "ERROR|API-BAD4", "PENDING|API-REST5", "DONE|API-REST5"}, ReportsFor("SESS-API3"))
         SyncLock env.Web.SyncRoot
-            Assert.Contains(env.Web.Reports, Function(r) r("data").ToString() = "API-NOSUCH" AndAlso r("message").ToString() = "GET_XML_FAIL")
+            Assert.Contains(env.Web.Reports, Function(r) r("processName")?.ToString() = "SESS-API3" AndAlso r("data").ToString() = "API-NOSUCH" AndAlso r("message").ToString() = "GET_XML_FAIL")
         End SyncLock
     End Sub
 
