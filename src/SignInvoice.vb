@@ -739,6 +739,7 @@ Public Class SignInvoice
         Dim db As DBHelpEx = New DBHelpEx(norvariaConnectionStr, 36000, True)
 
         Dim dt As DataTable = db.SelectQuery(sqlQuery, Nothing).Tables(0)
+        If dt.Rows.Count = 0 Then Return False
         Return retBoolean(dt.Rows(0)("Valu"))
 
     End Function

@@ -169,13 +169,13 @@ Partial Module norsavanApplicationFunction
                         End If
                     End If
 
-                    ' When this post fails, only errMessage and pMCCQT are cleared. MTDiep_Gui is
-                    ' still assigned below and returned, so the caller gets a message code even on
-                    ' failure.
+                    ' When this post fails, errMessage is set, pMCCQT is cleared and Nothing is
+                    ' returned, so the caller reports the failed send.
                     If Not PostTCT(oid, invccode, sampleID, invXML, merchantID, API_Link, api_newPath, xmlNoiDungHDonBaseSigned, MTDiep_Gui, "DA", MST, pBan_Ref, 1, act_Ref, TNNT, MNGui, MNNhan, errMsg, _signerToken) Then
                         errMessage = errMsg
                         WriteLogs(False, "PostTCT", "ERROR: " & errMessage, CreateLogFile(LogType.ERROR), False)
                         pMCCQT = ""
+                        Return Nothing
                     Else
                         'Request lần một
                         If isTaoMa = False Then
