@@ -56,6 +56,7 @@ Public Class DownloadInvFiles
             End If
         Catch ex As Exception
             Util.WriteLogs(False, "File.Delete", "Lỗi xóa file: " & xFile, Util.CreateLogFile(Util.LogType.ERROR), True)
+            Return
         End Try
 
         Dim cmMerchantId As String = cmcData(1)
@@ -161,8 +162,8 @@ Public Class DownloadInvFiles
                                           End Sub)
 
         ' The merge below reads the PDFs the tasks wrote, so it must wait for all of them. A
-        ' failure inside a task only stops that task's remaining rows, because
-        ' ExecDownloadInvFiles catches everything.
+        ' failure on one invoice only skips that invoice, because ExecDownloadInvFiles catches
+        ' it per invoice.
         Task.WaitAll(task1, task2, task3, task4)
 
         Util.WriteLogs(True, "Store All Done", "OK", Util.CreateLogFile(Util.LogType.INFO), False)
@@ -277,6 +278,7 @@ Public Class DownloadInvFiles
                 Dim subRow = _signInvRows(i)
                 Dim subOid = subRow("OID").ToString
                 Dim invcode = subRow("Invccode").ToString
+                Try
                 Dim formName = (invcSign + "_" + invcode).Replace("/", "_").ToUpper()
                 Dim xForderPath = Path.Combine(_storeDownloadPath, formName)
                 Funtion.DirExistsFolder(xForderPath)
@@ -386,6 +388,9 @@ Public Class DownloadInvFiles
 
                 End If
                 Util.WriteLogs(True, "DownloadFile", invcode, Util.CreateLogFile(Util.LogType.INFO), False)
+                Catch ex As Exception
+                    Util.WriteLogs(False, "DownloadFile_Thread: " & exeThreadSeprID, "invcode:" & invcode & "-OID: " & subOid & "-> " & ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+                End Try
 
             Next
         Catch ex As Exception

@@ -109,6 +109,23 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
+    Public Sub T7_an_invoice_with_broken_content_skips_only_itself()
+        ' Invoices 1 and 5 fall to the same task (ID mod 4); the stored message of invoice 1 is cut short.
+        SeedInvoices(5, New Date(2025, 3, 10), tdiepNo:=1, deletedNo:=0)
+        StandIns.Query(Db, "update Norvaria_SignedInvc set InvcContent = @b where OID = 'DL-OID-1'", "@b", Util.EncodeBase64("<TDiep><DLieu><HDon>"))
+        StandIns.PutRequest("download_invfiles_t7.log", "", "download_inv", Merchant, Sample, "SEC9", "X|date|2025/03/01|2025/03/31|" & Sample & "|0", "127.0.0.1", "sa", "sa")
+        Dim store = NewStore()
+
+        Call New DownloadInvFiles With {._storeDownloadPath = store}.DownloadInvFile()
+
+        For k = 2 To 5
+            Dim name = InvSign & "_000000" & k
+            Assert.Contains("Số: 000000" & k, File.ReadAllText(Path.Combine(store, name, name & "signed.html")))
+        Next
+        Assert.Equal(4, Progress("SEC9"))
+    End Sub
+
+    <Fact>
     Public Sub Requests_it_cannot_use_are_dropped_without_output()
         ' A fresh install has no DATA folder until a request comes: the job must not fail on it.
         Dim dataDir = Path.Combine(StandIns.AppDir, "DATA")
