@@ -76,6 +76,7 @@ Public Class DownloadInvFiles_API
             End If
         Catch ex As Exception
             Util.WriteLogs(False, "File.Delete", "Lỗi xóa file: " & dataFile, Util.CreateLogFile(Util.LogType.ERROR), True)
+            Exit Sub
         End Try
 
         Dim processID As String = aryData(1)
@@ -253,8 +254,8 @@ Public Class DownloadInvFiles_API
 
     ''' <summary>
     ''' Worker for one task. Processes only rows whose ID mod _totalTask equals exeThreadSeprID. Any
-    ''' failure skips that invoice, while an unexpected exception ends this task's remaining rows
-    ''' and is only logged.
+    ''' failure skips that invoice; an unexpected exception is logged and skips only that invoice
+    ''' too. The shared table is read and written under SyncLock _tbInv, as the tasks run at once.
     ''' </summary>
     Private Sub ExecDownloadInvFiles(exeThreadSeprID As Integer, _totalTask As Integer, _tbInv As DataTable, withPdf As Boolean, apiBaseURL As String, apiGetSignedURL As String, apiChangeStatusURL As String)
         Try
@@ -266,7 +267,10 @@ Public Class DownloadInvFiles_API
             Dim decryptAtHomeOK As Boolean = True
             Dim contentXml As String = ""
 
-            Dim rowInfoList As DataRow() = _tbInv.Select("ID % " & _totalTask & "=" & exeThreadSeprID)
+            Dim rowInfoList As DataRow()
+            SyncLock _tbInv
+                rowInfoList = _tbInv.Select("ID % " & _totalTask & "=" & exeThreadSeprID)
+            End SyncLock
             Dim total As Integer = rowInfoList.Count
             Util.WriteLogs(True, "Thread download start>" & exeThreadSeprID, total & " inv", Util.CreateLogFile(Util.LogType.INFO), False)
 
@@ -279,9 +283,12 @@ Public Class DownloadInvFiles_API
 
             For i As Integer = 0 To total - 1
                 Dim row As DataRow = rowInfoList(i)
-                sampleID = row.Item("SampleID").ToString
-                invcCode = row.Item("InvcCode").ToString
+                SyncLock _tbInv
+                    sampleID = row.Item("SampleID").ToString
+                    invcCode = row.Item("InvcCode").ToString
+                End SyncLock
                 invcCodeTmp = sampleID + "|" + invcCode
+                Try
 
                 Dim contentInv As String = GetSignedInvContent(sampleID, invcCode, sampleName)
                 If String.IsNullOrEmpty(contentInv) Then
@@ -344,6 +351,9 @@ Public Class DownloadInvFiles_API
                 ' Per-invoice progress goes through the insert action, not the update action used
                 ' for run status.
                 ReportSignStatus(_processName, _baseAPIURL, _insertProcessAction, _processID, _processName, "DOWNLOAD FILE", invcCode & " " & sampleName)
+                Catch ex As Exception
+                    Util.WriteLogs(False, "DownloadFile_Thread: " & exeThreadSeprID, invcCodeTmp & "-> " & ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
+                End Try
             Next
             Util.WriteLogs(True, "Thread download done>" & exeThreadSeprID, "", Util.CreateLogFile(Util.LogType.INFO), False)
         Catch ex As Exception

@@ -119,6 +119,23 @@ Public Class RestJobsTests
     End Sub
 
     <Fact>
+    Public Sub T15_an_invoice_that_cannot_be_rendered_skips_only_itself()
+        ' Of five invoices the first and the fifth fall to the same task; the first is cut short.
+        SeedInvoiceFiles()
+        SyncLock env.Web.SyncRoot
+            env.Web.InvFiles.Add(New JObject From {{"sampleID", "S15"}, {"invcCode", "10"}, {"sampleName", "1C25TAA"}, {"xml", "<HDon><DLHDon>"}})
+        End SyncLock
+        Dim store = Path.Combine(env.Work, "t15b")
+        StandIns.PutRequest("api_download_invfiles_t15b.log", "", "api_download_inv", "P15B", "RUN15B", "10|S15,11|S15,12|S15,13|S15,14|S15",
+                            StandIns.BaseURL, "api/inv/get_signed_xml", "api/inv/get_xslt", "api/process/update", "api/process/insert")
+        Call New DownloadInvFiles_API With {._storeDownloadPath = store}.DownloadInvFile()
+
+        Dim run = Directory.GetDirectories(store).Single()
+        Assert.Contains("HOA DON 14", File.ReadAllText(Path.Combine(run, "1C25TAA_00000014", "1C25TAA_00000014signed.html")))
+        Assert.Equal(4, ReportsOf("RUN15B").Where(Function(r) r("status").ToString() = "DOWNLOAD FILE").Count())
+    End Sub
+
+    <Fact>
     Public Sub T15_unknown_invoices_and_bad_requests_export_nothing()
         SeedInvoiceFiles()
         Dim store = Path.Combine(env.Work, "t15x")
