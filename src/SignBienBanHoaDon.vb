@@ -136,7 +136,8 @@ Public Class SignBienBanHoaDon
             Util.WriteLogs(True, "SignBienBan", "SignBienBan begin: " & taxcodeToSign, Util.CreateLogFile(Util.LogType.DEBUG), False)
             Do While True
                 Dim invcList As List(Of InvContent) = GetBienBanContent(party, taxcodeToSign, sessID, privateCode, serConEnc)
-                If invcList Is Nothing Then Return "NOTHING"
+                If invcList Is Nothing OrElse invcList.Count = 0 Then Return "NOTHING"
+                Dim postFailed As Boolean = False
                 For Each invc As InvContent In invcList
                     Dim xmlCont As String = invc.xmlContent
                     Dim msg As String = SignXml_BienBan(xmlCont, taxcodeToSign, invc.invcCode, invc.signID, sessID, pstrCn)
@@ -146,8 +147,11 @@ Public Class SignBienBanHoaDon
 
                     If PostBienBanContent(xmlCont, taxcodeToSign, serConEnc, party) = True Then
                         Util.WriteLogs(True, "SignBienBan", "Sign " & invc.invcCode & " OK", Util.CreateLogFile(Util.LogType.INFO), False)
+                    Else
+                        postFailed = True
                     End If
                 Next
+                If postFailed Then Return "FAIL"
 
             Loop
         Catch ex As Exception

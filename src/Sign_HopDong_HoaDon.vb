@@ -162,19 +162,21 @@ Public Class Sign_HopDong_HoaDon
     End Sub
 
     ''' <summary>
-    ''' Fetches and signs batches until GetECtrContent returns Nothing. The first item that does not
-    ''' sign "OK" ends the whole call, and later items in that batch are left unsigned. Any
-    ''' exception returns "NOTHING". Post results are not checked.
+    ''' Fetches and signs batches until GetECtrContent returns Nothing or an empty list. The first
+    ''' item that does not sign "OK" ends the whole call, and later items in that batch are left
+    ''' unsigned. Any exception returns "NOTHING". A batch with a failed post ends the call with
+    ''' "FAIL" once the batch is done, as those items stay pending and would be fetched again.
     ''' </summary>
     Private Function SignContract(party As String, taxcodeToSign As String, sessID As String, invcCode As String, serConEnc As String, pstrCn As String) As String
         Try
             Do While True
                 Dim contractGet As List(Of InvContent) = GetECtrContent(party, taxcodeToSign, sessID, invcCode, serConEnc)
-                If contractGet Is Nothing Then
+                If contractGet Is Nothing OrElse contractGet.Count = 0 Then
                     Util.WriteLogs(False, "GetECtrContent", "invGet is NOTHING", Util.CreateLogFile(Util.LogType.ERROR), True)
                     Return "NOTHING"
                 End If
 
+                Dim postFailed As Boolean = False
                 For Each itmCont As InvContent In contractGet
                     Dim xmlContent As String = itmCont.xmlContent
                     Dim invcDate As String = itmCont.invcDate
@@ -191,9 +193,10 @@ Public Class Sign_HopDong_HoaDon
                     If PostECtrContent(xmlContent, taxcodeToSign, serConEnc) Then
 
                     Else
-
+                        postFailed = True
                     End If
                 Next
+                If postFailed Then Return "FAIL"
             Loop
         Catch ex As Exception
             Util.WriteLogs(False, "SignContract", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), False)
@@ -204,7 +207,7 @@ Public Class Sign_HopDong_HoaDon
     ''' <summary>
     ''' Returns Nothing on "EMPTY", on a parse error, and also on a failure response without
     ''' "EMPTY", which is not logged. A success with an empty data array returns an empty list, and
-    ''' SignContract then asks again.
+    ''' SignContract then stops.
     ''' </summary>
     Private Function GetECtrContent(party As String, taxcodeToSign As String, sessID As String, invcCode As String, serConEnc As String) As List(Of InvContent)
         Dim request = New JObject From {
