@@ -48,6 +48,7 @@ Public Class Norvaria_DownloadInvFiles
             Dim row As DataRow = invTable.Rows(i)
             Dim OID = row("OID").ToString()
             Dim invcCode = row("Invccode").ToString()
+            Try
 
             ' "/" would create a subfolder in the path. For example, sign "AA/22E" with code "123"
             ' gives "AA_22E_123".
@@ -106,6 +107,9 @@ Public Class Norvaria_DownloadInvFiles
             ' percentage comes from the "code|current|total" state. Failed invoices send no
             ' report, so the label and bar wait for the next success.
             bgwDownloadFiles.ReportProgress(50, String.Join("|", invcCode, i + 1, totalInvs))
+            Catch ex As Exception
+                norsavanApplicationFunction.NORVARIA_WriteSQLLogs(-1, "DownloadInvFiles", merchantID, ex.Message, OID)
+            End Try
 
         Next
     End Sub
