@@ -55,6 +55,7 @@ Public Class Norvaria_DownloadInvFiles_T3
             ' The percent is taken before the current invoice is done, so it stays below 100 in
             ' the loop. For example, idx 2 of 8 gives 25. The 100 is set after the loop.
             SetProcessStatusProgress(CShort(Math.Ceiling(idx * 100 / totalInv)), sessionID)
+            Try
 
             'Tạo thư mục INVOICENO_YYYYMMDDSS
             Dim invFileFolderName = (invSerial & "_" & invccode).Replace("/", "_").ToUpper()
@@ -102,6 +103,9 @@ Public Class Norvaria_DownloadInvFiles_T3
                 norsavanApplicationFunction.NORVARIA_WriteSQLLogs(-1, "DownloadInvFiles", shopId, "Không thể tạo file html/pdf." & vbNewLine & vbNewLine & "PATH: " & htmlFilePath, oid)
                 Continue For
             End If
+            Catch ex As Exception
+                norsavanApplicationFunction.NORVARIA_WriteSQLLogs(-1, "DownloadInvFiles", shopId, ex.Message, oid)
+            End Try
 
         Next
 
@@ -147,8 +151,12 @@ Public Class Norvaria_DownloadInvFiles_T3
         _task2 = Task.Factory.StartNew(Sub() DownloadInvFiles(1))
         _task3 = Task.Factory.StartNew(Sub() DownloadInvFiles(2))
         ' Await leaves the UI thread free to run the workers' Invoke calls. Blocking here with
-        ' Wait would deadlock them.
-        Await Task.WhenAll(New Task() {_task1, _task2, _task3})
+        ' Wait would deadlock them. A worker stopped by the form closing ends the click here.
+        Try
+            Await Task.WhenAll(New Task() {_task1, _task2, _task3})
+        Catch ex As Exception
+            Return
+        End Try
         lblTitle.Text = "ĐÃ TẢI TẤT CẢ HÓA ĐƠN."
         Process.Start(storePath)
 
