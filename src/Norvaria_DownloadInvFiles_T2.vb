@@ -27,21 +27,31 @@ Public Class Norvaria_DownloadInvFiles_T2
         Dim sessionID As Short = 0
 
         ' Stops this timer before the work starts, so the 30-minute period never launches a second
-        ' run for the same session.
-        _thTimer1.Change(-1, -1)
-        DownloadInvFiles(sessionID)
+        ' run for the same session. An error (the form closed under the run) ends the session here,
+        ' as it must not escape a thread-pool callback.
+        Try
+            _thTimer1.Change(-1, -1)
+            DownloadInvFiles(sessionID)
+        Catch ex As Exception
+        End Try
     End Sub
     Private Sub DownloadBKFile_ThTimer2(ByVal state As Object)
         Dim sessionID As Short = 1
 
-        _thTimer2.Change(-1, -1)
-        DownloadInvFiles(sessionID)
+        Try
+            _thTimer2.Change(-1, -1)
+            DownloadInvFiles(sessionID)
+        Catch ex As Exception
+        End Try
     End Sub
     Private Sub DownloadBKFile_ThTimer3(ByVal state As Object)
         Dim sessionID As Short = 2
 
-        _thTimer3.Change(-1, -1)
-        DownloadInvFiles(sessionID)
+        Try
+            _thTimer3.Change(-1, -1)
+            DownloadInvFiles(sessionID)
+        Catch ex As Exception
+        End Try
     End Sub
     Public Sub InitDownloadThread()
         _thTimer1 = New Threading.Timer(AddressOf DownloadBKFile_ThTimer1, Nothing, -1, -1)
@@ -106,6 +116,7 @@ Public Class Norvaria_DownloadInvFiles_T2
             ' The first invoice shows 0, and the bar reaches 100 only after the loop. For example,
             ' i = 5 of 20 gives Ceiling(500 / 20) = 25.
             SetProcessStatusProgress(Math.Ceiling((i * 100) / totalInvInBatch), sessionID)
+            Try
 
             ' Slashes are replaced so the name stays a single folder and file name. For example,
             ' "ab/12" and "0005" give "AB_12_0005".
@@ -167,6 +178,9 @@ Public Class Norvaria_DownloadInvFiles_T2
 
                 Continue For
             End If
+            Catch ex As Exception
+                norsavanApplicationFunction.NORVARIA_WriteSQLLogs(-1, "DownloadInvFiles", merchantID, ex.Message, id)
+            End Try
 
         Next i
 
@@ -417,5 +431,13 @@ Public Class Norvaria_DownloadInvFiles_T2
     End Function
     Private Sub Norvaria_DownloadInvFiles_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
+    End Sub
+    Private Sub Norvaria_DownloadInvFiles_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        ' The timers go with the form, so no session starts on a closed form.
+        If _thTimer1 IsNot Nothing Then
+            _thTimer1.Dispose()
+            _thTimer2.Dispose()
+            _thTimer3.Dispose()
+        End If
     End Sub
 End Class
