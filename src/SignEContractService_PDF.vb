@@ -45,6 +45,7 @@ Public Class SignEContractService_PDF
 
         Catch ex As Exception
             Util.WriteLogs(False, "File.Delete", "Lỗi xóa file: " & fFullname, Util.CreateLogFile(Util.LogType.ERROR), True)
+            Exit Sub
         End Try
 
         Dim l_partyly As String = arrLine(1)
