@@ -17,8 +17,6 @@ Public Class TVANTranfer
 
     Public sellerTaxcode As String = ""
 
-    ':: Variables ::
-
     Private _rootPath As String = IO.Path.Combine({IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)})
 
     Private _errorMessage As String = ""
