@@ -300,8 +300,6 @@ Public Class TVANTranfer
             Return Nothing
         End Try
 
-        Dim invcSign As String = invSign
-
         Try
 
             Dim info As String = "merchantID=" & merchantID & ";OID=" & oid & ";SampleID:=" & sampleID
@@ -462,7 +460,7 @@ Public Class TVANTranfer
                     ' TTChung MST node), PBanMDDT fills its PBan (the version node), the local
                     ' PBan ("V" + tvanTaxCode) fills TVAN (MNGui), and MST fills GVAN (sent as
                     ' MTCGPhap).
-                    If Not PostTCT(oid, invccode, sampleID, invcSign, merchantID, apiLink, postRequestLink, invContentDataBase64, MTDiepVAN, "DA", taxNumber, PBanMDDT, 1, MLTDiep, merchantName, MST, PBan, msgPostAuthInvoices, _signerToken) Then
+                    If Not PostTCT(oid, invccode, sampleID, invSign, merchantID, apiLink, postRequestLink, invContentDataBase64, MTDiepVAN, "DA", taxNumber, PBanMDDT, 1, MLTDiep, merchantName, MST, PBan, msgPostAuthInvoices, _signerToken) Then
                         Me._errorMessage = msgPostAuthInvoices
 
                         WriteLogs(False, "PostTCT", "ERROR: " & Me._errorMessage, CreateLogFile(LogType.ERROR), False)
@@ -600,9 +598,7 @@ Public Class TVANTranfer
     Private Function ConvertToUnixTimestamp() As Integer
         Dim unixStartTime As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, 0, 0, 0, 0, DateTimeKind.Utc)
         Dim timeSpan As TimeSpan = Now.ToUniversalTime - unixStartTime
-        Dim dbTimeNow As Double = timeSpan.TotalSeconds
-        Dim dbTimeNowTotal As Double = Math.Floor(dbTimeNow)
-        Return Math.Abs(dbTimeNowTotal)
+        Return Math.Abs(Math.Floor(timeSpan.TotalSeconds))
     End Function
 
 #Region "POST API"
