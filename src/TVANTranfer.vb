@@ -823,9 +823,9 @@ Public Class TVANTranfer
             Dim client = New RestSharp.RestClient(_strPath)
             ' The call is late-bound through Object and Wait blocks the caller until the response
             ' arrives.
-            Dim obj As Object = client.ExecuteTaskAsync(request)
-            obj.Wait()
-            Dim iResponse As Object = obj.Result
+            Dim responseTask As Object = client.ExecuteTaskAsync(request)
+            responseTask.Wait()
+            Dim iResponse As Object = responseTask.Result
 
             Try
                 If iResponse.StatusCode = HttpStatusCode.OK Then
