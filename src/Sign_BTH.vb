@@ -203,11 +203,11 @@ Module Sign_BTH
             Try
                 ' The TNNT text goes into cmpnName and the MST text into taxcode. A missing node
                 ' makes InnerText throw, which the Catch reports as "EXCEPTION".
-                Dim taxcodeNode = xmlDoc.SelectSingleNode("//BTHDLieu/DLBTHop/TTChung/TNNT")
-                cmpnName = taxcodeNode.InnerText
+                Dim cmpnNameNode = xmlDoc.SelectSingleNode("//BTHDLieu/DLBTHop/TTChung/TNNT")
+                cmpnName = cmpnNameNode.InnerText
 
-                Dim cmpnNameNode = xmlDoc.SelectSingleNode("//BTHDLieu/DLBTHop/TTChung/MST")
-                taxcode = cmpnNameNode.InnerText
+                Dim taxcodeNode = xmlDoc.SelectSingleNode("//BTHDLieu/DLBTHop/TTChung/MST")
+                taxcode = taxcodeNode.InnerText
             Catch ex As Exception
                 Util.WriteLogs(False, "bth/SignProcess", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), True)
                 ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "ERROR", "EXCEPTION")
@@ -248,7 +248,7 @@ Module Sign_BTH
 
             Dim xmlData = File.ReadAllText(signedXmlfileFullPath)
             ' The Base64 of the signed XML text is what gets posted.
-            Dim xmlData_DECODE_BASE64 = Util.EncodeBase64(xmlData)
+            Dim xmlDataBase64 = Util.EncodeBase64(xmlData)
 
             '===============================================
             '3. Gửi file cho TVAN
@@ -282,7 +282,7 @@ Module Sign_BTH
                 norsavanApplicationFunction.PostTCT_Other(cmpnID,
                                                     signApiLink,
                                                     norsavanApplicationFunction._actTVAN_postDLTongHop_HDDT,
-                                                    xmlData_DECODE_BASE64,
+                                                    xmlDataBase64,
                                                     pvdIDPrefix,
                                                     norsavanGvanSiteID,
                                                     taxcode, "2.0.0", 1, "400", cmpnName, taxcodeOfProvider, tcnOfProvider,
