@@ -337,27 +337,27 @@ Module Sign_BTH
         Dim reportPassword = "<REPORT_PASSWORD>"
         Dim reportSignature = "<REPORT_SIGNATURE>"
 
-        Dim rb As New RestRequest(action, Method.POST)
-        rb.AddJsonBody(New With {.processName = processName, .status = status, .message = message})
+        Dim request As New RestRequest(action, Method.POST)
+        request.AddJsonBody(New With {.processName = processName, .status = status, .message = message})
 
         ' The Basic-auth password encrypts 10 random characters plus the signature, so it differs
         ' on every call.
-        Dim request12 As New RestClient(baseAPI) With {
+        Dim client As New RestClient(baseAPI) With {
             .Authenticator = New Authenticators.HttpBasicAuthenticator(reportUsername, Util.EncryptNORSAVAN(Util.RandomString(10, True) & reportSignature, reportPassword))
         }
 
-        Dim result12 = request12.Execute(rb)
-        Dim apiResponse = result12.Content
+        Dim response = client.Execute(request)
+        Dim apiResponse = response.Content
         ' An empty body is logged here, and Parse then throws and is logged again by the Catch.
         If String.IsNullOrEmpty(apiResponse) Then
             Util.WriteLogs(False, "ReportSignStatus", baseAPI & "/" & action & " -> " & requestID & " | API RS NULL", Util.CreateLogFile(Util.LogType.ERROR), True)
         End If
 
         Try
-            Dim jo12 As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(apiResponse)
+            Dim rsJson As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(apiResponse)
             ' A JSON true renders as "True", matching True.ToString. A missing key throws and is
             ' logged by the Catch. A false result logs nothing.
-            If jo12("isSuccess").ToString = True.ToString Then
+            If rsJson("isSuccess").ToString = True.ToString Then
                 Util.WriteLogs(True, "ReportSignStatus", baseAPI & "/" & action & " -> " & requestID & " | API OK: " & status, Util.CreateLogFile(Util.LogType.INFO), True)
             End If
         Catch ex As Exception
