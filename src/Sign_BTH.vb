@@ -161,13 +161,11 @@ Module Sign_BTH
             Exit Sub
         End If
 
-        ' A Unix timestamp is passed as apiKey when building the sign API link.
-        Dim apiKey = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-        Dim baseLink = bossignApiLink
-        Dim portList = bossignApiLinkPortList
-        Dim tvanCodeReplaced As String = ""
+        ' The seconds count is passed as the task ID that picks the port of the sign API link.
+        Dim taskID = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
+        Dim linkErrMsg As String = ""
 
-        Dim signApiLink As String = norsavanApplicationFunction.RetnAPILink(apiKey, baseLink, portList, tvanCodeReplaced)
+        Dim signApiLink As String = norsavanApplicationFunction.RetnAPILink(taskID, bossignApiLink, bossignApiLinkPortList, linkErrMsg)
 
         Try
             ' Working files are grouped by day under files\yyyyMMdd.
