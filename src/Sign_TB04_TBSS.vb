@@ -306,15 +306,15 @@ Module Sign_TB04_TBSS
         Dim apiPassword = "<API_PASSWORD>"
         Dim apikey = "<API_KEY>"
 
-        Dim client = New RestSharp.RestRequest(action, RestSharp.Method.POST)
+        Dim request = New RestSharp.RestRequest(action, RestSharp.Method.POST)
         Dim sendData = New With {processName,
             status,
             .message = message}
-        client.AddJsonBody(sendData)
+        request.AddJsonBody(sendData)
 
-        Dim api = New RestSharp.RestClient(baseAPI)
-        api.Authenticator = New RestSharp.Authenticators.HttpBasicAuthenticator(apiUsername, EncryptNORSAVAN(RandomString(10, True) & apikey, apiPassword))
-        Dim response As RestSharp.IRestResponse = api.Execute(client)
+        Dim client = New RestSharp.RestClient(baseAPI)
+        client.Authenticator = New RestSharp.Authenticators.HttpBasicAuthenticator(apiUsername, EncryptNORSAVAN(RandomString(10, True) & apikey, apiPassword))
+        Dim response As RestSharp.IRestResponse = client.Execute(request)
         Dim reContent = response.Content
         If String.IsNullOrEmpty(reContent) Then
             WriteLogs(False, "ReportSignStatus", baseAPI & "/" & action & " -> " & requestID & " | API RS NULL", CreateLogFile(LogType.ERROR), True)
