@@ -59,9 +59,9 @@ Module Sign_TB04_TBSS
                 File.Delete(eFile)
                 Exit Sub
             Else
-                Dim status = arrData(0)
+                Dim funcName = arrData(0)
                 ' The marker is compared upper-cased.
-                If status.ToUpper <> "TB04_TBSS" Then
+                If funcName.ToUpper <> "TB04_TBSS" Then
                     File.Delete(eFile)
                     Exit Sub
                 End If
@@ -76,7 +76,7 @@ Module Sign_TB04_TBSS
         Dim cmpnID = arrData(4)
         Dim reportBaseAPI = arrData(5)
         Dim reportAction = arrData(6)
-        Dim DSHDon = arrData(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
+        Dim arrAuthInfo = arrData(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
         Dim keyInvID = arrData(8)
         ' The id is cmpnID, an underscore and 10 random characters. It is used only in logs and
         ' status reports.
@@ -89,21 +89,21 @@ Module Sign_TB04_TBSS
         End If
 
         ' Field 7 must split into at least three parts, else the request is deleted. Index 1
-        ' fills User Id and index 2 fills Password, whatever the variable names say.
-        If DSHDon.Length < 3 Then
+        ' fills User Id and index 2 fills Password.
+        If arrAuthInfo.Length < 3 Then
             WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.ERROR), True)
             File.Delete(eFile)
             Exit Sub
         End If
-        Dim serverFromNORSAVAN = DSHDon(0)
-        Dim dbNORSAVAN = DSHDon(1)
-        Dim userNORSAVAN = DSHDon(2)
-        Dim dbConnStr = "Data Source=" & serverFromNORSAVAN & ";Initial Catalog=NorsavanNORVARIA; User Id=" & dbNORSAVAN & "; Password=" & userNORSAVAN & ";"
+        Dim srvDataSource = arrAuthInfo(0)
+        Dim srvUsername = arrAuthInfo(1)
+        Dim srvPassword = arrAuthInfo(2)
+        Dim dbConnStr = "Data Source=" & srvDataSource & ";Initial Catalog=NorsavanNORVARIA; User Id=" & srvUsername & "; Password=" & srvPassword & ";"
         ' This copy is not trimmed, unlike strCn_NORVARIA and strCn_PVAT below.
         _dbInvConnStr = dbConnStr
 
-        strCn_NORVARIA = "Data Source=" & serverFromNORSAVAN.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & dbNORSAVAN.Trim & "; Password=" & userNORSAVAN.Trim & ";"
-        strCn_PVAT = "Data Source=" & serverFromNORSAVAN.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & dbNORSAVAN.Trim & "; Password=" & userNORSAVAN.Trim & ";"
+        strCn_NORVARIA = "Data Source=" & srvDataSource.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & srvUsername.Trim & "; Password=" & srvPassword.Trim & ";"
+        strCn_PVAT = "Data Source=" & srvDataSource.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & srvUsername.Trim & "; Password=" & srvPassword.Trim & ";"
 
         'chỉ báo đã nhận!! chưa sinh file
         ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "RECEIVE", "OK")
