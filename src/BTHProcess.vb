@@ -49,9 +49,9 @@ Public Class BTHProcess
             ExtractExtendData(rs)
             If retBoolean(rs.GetValue("isSuccess")) Then
                 Dim rsData As JObject = rs.GetValue("data")
-                Dim xmlB64To_ = retString(rsData.GetValue("xmlContentBase64"))
+                Dim xmlB64 = retString(rsData.GetValue("xmlContentBase64"))
                 signed = retBoolean(rsData.GetValue("signed"))
-                rsStr = DecodeBase64(xmlB64To_)
+                rsStr = DecodeBase64(xmlB64)
             Else
                 _errorMessage = retString(rs.GetValue("errorMessage"))
                 Return New W_API_Result(False, _errorMessage, "ERROR", DateTime.MinValue, Nothing)
