@@ -17,11 +17,11 @@ Public Class FTVAN_TBaoMoi
 
         Dim _response As RestSharp.RestResponse = _restClient.Execute(_request)
 
-        Dim rq = Funtion.retString(_response.Content)
-        Dim sql = "exec FTVAN_DSTBao_LogGet N'" & rq.Replace("'", "''") & "'"
+        Dim rs = Funtion.retString(_response.Content)
+        Dim sql = "exec FTVAN_DSTBao_LogGet N'" & rs.Replace("'", "''") & "'"
         ConnectSQL_SR.setData(sql, strCn_NORVARIA, True, 0)
-        Dim jsonObj = TryCast(JsonConvert.DeserializeObject(rq), JObject)
-        If jsonObj Is Nothing Then Return New FTVAN_Result(False, "Return invalid format", rq)
+        Dim jsonObj = TryCast(JsonConvert.DeserializeObject(rs), JObject)
+        If jsonObj Is Nothing Then Return New FTVAN_Result(False, "Return invalid format", rs)
         If (jsonObj.GetValue("message") IsNot Nothing) = True Then
             Return New FTVAN_Result(False, jsonObj.GetValue("message").ToString, "")
         End If
