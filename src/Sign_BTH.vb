@@ -64,18 +64,18 @@ Module Sign_BTH
         Dim vBilCode = arrContent(1)
         Dim objTaxcodeInfo() = arrContent(2).Split(":")
         Dim cmpnTaxcode As String = arrContent(3)
-        Dim cmpnID As String = arrContent(4)
+        Dim maTDiep As String = arrContent(4)
         Dim billAPI As String = arrContent(5)
         Dim reportActionID As String = arrContent(6)
 
         ' The server, user and password are separated by "(-_-)!". Fewer than three parts deletes
         ' the request below, before the parts are read.
         Dim arrAuthInfo() = arrContent(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
-        Dim oid As String = arrContent(8)
+        Dim merchantID As String = arrContent(8)
 
-        ' For example, cmpnID "ABC" gives "ABC_" followed by 10 random characters. This ID tags
+        ' For example, maTDiep "ABC" gives "ABC_" followed by 10 random characters. This ID tags
         ' every status report and log line of this run.
-        Dim requestID As String = cmpnID & "_" & Util.RandomString(10, True)
+        Dim requestID As String = maTDiep & "_" & Util.RandomString(10, True)
 
         ' An empty bill code gives an empty billType.
         Dim billType = Left(vBilCode, 1)
@@ -133,9 +133,9 @@ Module Sign_BTH
         Dim bossignApiLink As String = ""
         Dim bossignApiLinkPortList As String = ""
 
-        ' Quotes are doubled so the oid stays inside the string literal.
-        Dim oSet As DataSet = dbInfo.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & oid.Replace("'", "''") & "'", Nothing, CommandType.Text)
-        ' An oid with no company row (no table or no row) is reported as an ERROR below.
+        ' Quotes are doubled so the merchant ID stays inside the string literal.
+        Dim oSet As DataSet = dbInfo.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID.Replace("'", "''") & "'", Nothing, CommandType.Text)
+        ' A merchant ID with no company row (no table or no row) is reported as an ERROR below.
         If oSet IsNot Nothing AndAlso oSet.Tables.Count <> 0 AndAlso oSet.Tables(0).Rows.Count <> 0 Then
             Dim oRow As DataRow = oSet.Tables(0).Rows(0)
 
@@ -147,7 +147,7 @@ Module Sign_BTH
             bossignApiLinkPortList = Funtion.retString(oRow("BaseLinkPortList"))
 
         Else
-            errMsg = "TVAN CONFIG Not FOUND> '" & cmpnID & "|" & oid & "'"
+            errMsg = "TVAN CONFIG Not FOUND> '" & maTDiep & "|" & merchantID & "'"
             Util.WriteLogs(False, "SignProcess", errMsg, Util.CreateLogFile(Util.LogType.ERROR), False)
             ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "ERROR", errMsg)
             Exit Sub
@@ -155,7 +155,7 @@ Module Sign_BTH
         '===============================================
 
         If String.IsNullOrEmpty(bossignApiLink) Then
-            errMsg = "TVAN BaseLink CONFIG Not FOUND> '" & cmpnID & "|" & oid & "'"
+            errMsg = "TVAN BaseLink CONFIG Not FOUND> '" & maTDiep & "|" & merchantID & "'"
             Util.WriteLogs(False, "SignProcess", errMsg, Util.CreateLogFile(Util.LogType.ERROR), False)
             ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "ERROR", errMsg)
             Exit Sub
@@ -171,10 +171,10 @@ Module Sign_BTH
             ' Working files are grouped by day under files\yyyyMMdd.
             Dim fileFolder = Path.Combine(appPath, "files", Now.ToString("yyyyMMdd"))
             IO.Directory.CreateDirectory(fileFolder)
-            Dim fileName = "bth-" & cmpnID & ".xml"
+            Dim fileName = "bth-" & maTDiep & ".xml"
             Dim fileFullPath = Path.GetFullPath(Path.Combine(fileFolder, fileName))
 
-            ' cmpnID comes from the request file. GetFullPath resolves any separators in it, so an
+            ' maTDiep comes from the request file. GetFullPath resolves any separators in it, so an
             ' ID like "a\b" lands in a subfolder "bth-a" and is rejected here instead of being
             ' written outside the dated folder.
             If Not String.Equals(Path.GetDirectoryName(fileFullPath), Path.GetFullPath(fileFolder), StringComparison.OrdinalIgnoreCase) Then
@@ -184,7 +184,7 @@ Module Sign_BTH
                 Exit Sub
             End If
 
-            If Not CreateXMLFile(appPath, cmpnID, oid, fileFullPath, errMsg) Then
+            If Not CreateXMLFile(appPath, maTDiep, merchantID, fileFullPath, errMsg) Then
                 Util.WriteLogs(False, "SignProcess - bth", errMsg, Util.CreateLogFile(Util.LogType.ERROR), True)
                 ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "ERROR", errMsg)
                 Exit Sub
@@ -193,7 +193,7 @@ Module Sign_BTH
             Dim xmlDoc As New XmlDocument()
             xmlDoc.Load(fileFullPath)
 
-            Dim xmlNodeId = "bth-" & cmpnID.ToLower.Replace("-", "")
+            Dim xmlNodeId = "bth-" & maTDiep.ToLower.Replace("-", "")
 
             'Get Info of doc
             Dim cmpnName = ""
@@ -228,7 +228,7 @@ Module Sign_BTH
 
             'Lay xml chua ky, dua vao token de ky---------------------------------------------------------------
             Dim signedXmlfileFullPath As String = fileFullPath.Replace(".xml", "__signed_" & Now.ToString("ddHHmmss") & ".xml")
-            Dim isSuccess = objSignToken.SignXmlFile_Ex2(fileFullPath, signedXmlfileFullPath, Now, "//BTHDLieu/DSCKS/NNT", "//BTHDLieu/DLBTHop", "bth-" & cmpnID)
+            Dim isSuccess = objSignToken.SignXmlFile_Ex2(fileFullPath, signedXmlfileFullPath, Now, "//BTHDLieu/DSCKS/NNT", "//BTHDLieu/DLBTHop", "bth-" & maTDiep)
             If Not isSuccess Then
                 Util.WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & objSignToken.message, Util.CreateLogFile(Util.LogType.DEBUG), True)
                 ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "ERROR", "TOKEN_FAIL")
@@ -258,26 +258,26 @@ Module Sign_BTH
                 TvanOrg = "GARNEVAN"
                 Dim taxcodeOfProvider = norsavanGvanTaxCode
                 Dim tcnOfProvider = "V" & norsavanTvanTaxCode
-                Dim pvdIDPrefix = cmpnID
-                Dim orgCmpnID As String = cmpnID
+                Dim pvdIDPrefix = maTDiep
+                Dim orgMaTDiep As String = maTDiep
                 ' The message ID sent to the provider must start with TvanTaxCode or with "V" plus
                 ' it. If it doesn't, a new ID is made from TvanTaxCode and a 32-character
                 ' uppercase GUID without dashes. For example, "0101" becomes a 36-character ID.
-                If cmpnID.StartsWith(norsavanTvanTaxCode) Or cmpnID.StartsWith("V" & norsavanTvanTaxCode) Then
-                    pvdIDPrefix = cmpnID
+                If maTDiep.StartsWith(norsavanTvanTaxCode) Or maTDiep.StartsWith("V" & norsavanTvanTaxCode) Then
+                    pvdIDPrefix = maTDiep
                 Else
                     pvdIDPrefix = norsavanTvanTaxCode & System.Guid.NewGuid.ToString.ToUpper.Replace("-", "")
                     ' The header and detail rows are renamed to the new ID before posting. If the
-                    ' post then fails, they are renamed back to orgCmpnID.
-                    strUpdate = "Update TVAN_DLBTongHop set MaTDiep='" & pvdIDPrefix.Replace("'", "''") & "' where MaTDiep='" & cmpnID.Replace("'", "''") & "';"
-                    strUpdate += "Update TVAN_DLBTongHop_Details set MaTDiep='" & pvdIDPrefix.Replace("'", "''") & "' where MaTDiep='" & cmpnID.Replace("'", "''") & "';"
+                    ' post then fails, they are renamed back to orgMaTDiep.
+                    strUpdate = "Update TVAN_DLBTongHop set MaTDiep='" & pvdIDPrefix.Replace("'", "''") & "' where MaTDiep='" & maTDiep.Replace("'", "''") & "';"
+                    strUpdate += "Update TVAN_DLBTongHop_Details set MaTDiep='" & pvdIDPrefix.Replace("'", "''") & "' where MaTDiep='" & maTDiep.Replace("'", "''") & "';"
                     dbInfo.ExeQuery(strUpdate, Nothing, CommandType.Text)
-                    ' From here on cmpnID holds the new ID, so the IsSigned update below matches
+                    ' From here on maTDiep holds the new ID, so the IsSigned update below matches
                     ' the renamed header row.
-                    cmpnID = pvdIDPrefix
+                    maTDiep = pvdIDPrefix
                 End If
 
-                norsavanApplicationFunction.PostTCT_Other(cmpnID,
+                norsavanApplicationFunction.PostTCT_Other(maTDiep,
                                                     signApiLink,
                                                     norsavanApplicationFunction._actTVAN_postDLTongHop_HDDT,
                                                     xmlDataBase64,
@@ -288,12 +288,12 @@ Module Sign_BTH
                 ' errMsg is still empty before the post, because every earlier path that sets it
                 ' exits. A non-empty value after the call is treated as a failed send.
                 If errMsg <> "" Then
-                    If cmpnID <> orgCmpnID Then dbInfo.ExeQuery("Update TVAN_DLBTongHop set MaTDiep=@o where MaTDiep=@n;Update TVAN_DLBTongHop_Details set MaTDiep=@o where MaTDiep=@n;", New List(Of SqlClient.SqlParameter) From {dbInfo.CreateSqlParam("@o", SqlDbType.NVarChar, 50, orgCmpnID), dbInfo.CreateSqlParam("@n", SqlDbType.NVarChar, 50, cmpnID)}, CommandType.Text)
+                    If maTDiep <> orgMaTDiep Then dbInfo.ExeQuery("Update TVAN_DLBTongHop set MaTDiep=@o where MaTDiep=@n;Update TVAN_DLBTongHop_Details set MaTDiep=@o where MaTDiep=@n;", New List(Of SqlClient.SqlParameter) From {dbInfo.CreateSqlParam("@o", SqlDbType.NVarChar, 50, orgMaTDiep), dbInfo.CreateSqlParam("@n", SqlDbType.NVarChar, 50, maTDiep)}, CommandType.Text)
                     Util.WriteLogs(False, "SignProcessBTH", errMsg, Util.CreateLogFile(Util.LogType.ERROR), True)
                     ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "ERROR", errMsg)
                     Exit Sub
                 Else
-                    norsavanApplicationFunction.RequestToServer_IntegrateTVAN_Other(cmpnID, pvdIDPrefix, "400")
+                    norsavanApplicationFunction.RequestToServer_IntegrateTVAN_Other(maTDiep, pvdIDPrefix, "400")
                 End If
             End If
 
@@ -305,7 +305,7 @@ Module Sign_BTH
             End If
 
             'Gửi và cập nhật dữ liệu
-            dbInfo.ExeQuery("update TVAN_DLBTongHop set IsSigned=1 where MaTDiep='" & cmpnID.Replace("'", "''") & "'", Nothing, CommandType.Text)
+            dbInfo.ExeQuery("update TVAN_DLBTongHop set IsSigned=1 where MaTDiep='" & maTDiep.Replace("'", "''") & "'", Nothing, CommandType.Text)
 
             'Gui thanh cong, bao trang thai ky cho Norsavan
             ReportSignStatus(requestID, billAPI, reportActionID, cmpnTaxcode, "SIGNED", "OK")
