@@ -49,8 +49,8 @@ Module Sign_TB04_TBSS
             Exit Sub
         End Try
 
-        ' Field layout: 0 marker, 1 adjust type, 2 "kind:taxcode", 3 process name, 4 cmpnID, 5
-        ' status base URL, 6 status action, 7 database details, 8 keyInvID.
+        ' Field layout: 0 marker, 1 adjust type, 2 "kind:taxcode", 3 process name, 4 maTDiep, 5
+        ' status base URL, 6 status action, 7 database details, 8 merchantID.
         Dim arrData As String() = rData.Split(";")
 
         Try
@@ -73,14 +73,14 @@ Module Sign_TB04_TBSS
         Dim adjTypeText = arrData(1)
         Dim objTaxcodeInfo = arrData(2).Split(":")
         Dim reportProcessName = arrData(3)
-        Dim cmpnID = arrData(4)
+        Dim maTDiep = arrData(4)
         Dim reportBaseAPI = arrData(5)
         Dim reportAction = arrData(6)
         Dim arrAuthInfo = arrData(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
-        Dim keyInvID = arrData(8)
-        ' The id is cmpnID, an underscore and 10 random characters. It is used only in logs and
+        Dim merchantID = arrData(8)
+        ' The id is maTDiep, an underscore and 10 random characters. It is used only in logs and
         ' status reports.
-        Dim requestID As String = cmpnID & "_" & RandomString(10, True)
+        Dim requestID As String = maTDiep & "_" & RandomString(10, True)
 
         Dim TBao04_type = Left(adjTypeText, 1)
         Dim autoSignalFI As Boolean = False
@@ -138,7 +138,7 @@ Module Sign_TB04_TBSS
         Dim baseLinkPortList As String = ""
 
         '***************
-        Dim dsData As DataSet = sqlHelper.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & keyInvID.Replace("'", "''") & "'", Nothing, CommandType.Text)
+        Dim dsData As DataSet = sqlHelper.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID.Replace("'", "''") & "'", Nothing, CommandType.Text)
         ' Only the first row of the first table is read; without one the config is not found.
         If dsData IsNot Nothing AndAlso dsData.Tables.Count <> 0 AndAlso dsData.Tables(0).Rows.Count <> 0 Then
             With dsData.Tables(0).Rows(0)
@@ -150,7 +150,7 @@ Module Sign_TB04_TBSS
                 baseLinkPortList = Funtion.retString(.Item("BaseLinkPortList"))
             End With
         Else 'check config
-            strEx = "TVAN CONFIG Not FOUND> '" & cmpnID & "|" & keyInvID & "'"
+            strEx = "TVAN CONFIG Not FOUND> '" & maTDiep & "|" & merchantID & "'"
             WriteLogs(False, "SignProcess", strEx, CreateLogFile(LogType.ERROR), False)
             ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "ERROR", strEx)
             Exit Sub
@@ -158,7 +158,7 @@ Module Sign_TB04_TBSS
 
         'check config
         If String.IsNullOrEmpty(baseLink) Then
-            strEx = "TVAN BaseLink CONFIG Not FOUND> '" & cmpnID & "|" & keyInvID & "'"
+            strEx = "TVAN BaseLink CONFIG Not FOUND> '" & maTDiep & "|" & merchantID & "'"
             WriteLogs(False, "SignProcess", strEx, CreateLogFile(LogType.ERROR), False)
             ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "ERROR", strEx)
             Exit Sub
@@ -168,15 +168,15 @@ Module Sign_TB04_TBSS
         Dim reqLink = norsavanApplicationFunction.RetnAPILink(ts.ToString, baseLink, baseLinkPortList, "")
         Try
             Dim fYyyyMMdd As String = Date.Now.ToString("yyyyMMdd")
-            ' The notice is written under files\yyyyMMdd as tb04-cmpnID.xml, so a rerun on the
+            ' The notice is written under files\yyyyMMdd as tb04-maTDiep.xml, so a rerun on the
             ' same day overwrites it.
             Dim pathByDate As String = Path.Combine(appPath, "files", fYyyyMMdd)
             Directory.CreateDirectory(pathByDate)
-            Dim xnName As String = "tb04-" & cmpnID & ".xml"
+            Dim xnName As String = "tb04-" & maTDiep & ".xml"
             Dim flName As String = Path.Combine(pathByDate, xnName)
-            ' The request's cmpnID is passed as the oid parameter and keyInvID as the cmpnID
+            ' The request's maTDiep is passed as the oid parameter and merchantID as the cmpnID
             ' parameter.
-            If Not CreateXMLFile(appPath, cmpnID, keyInvID, flName, strEx) Then
+            If Not CreateXMLFile(appPath, maTDiep, merchantID, flName, strEx) Then
                 WriteLogs(False, "SignProcess - tb04", strEx, CreateLogFile(LogType.ERROR), True)
                 ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "ERROR", strEx)
                 Exit Sub
@@ -186,7 +186,7 @@ Module Sign_TB04_TBSS
             Dim xmlDoc As New XmlDocument
             xmlDoc.Load(flName)
 
-            Dim _tcode = "tb-" & cmpnID.ToLower.Replace("-", "")
+            Dim _tcode = "tb-" & maTDiep.ToLower.Replace("-", "")
             Dim _crTin = ""
             Dim _crName = ""
 
@@ -218,7 +218,7 @@ Module Sign_TB04_TBSS
             Dim xmlFileSigned As String = flName.Replace(".xml", "__signed_" & Date.Now.ToString("ddHHmmss") & ".xml")
             ' The signature goes into //TBao/DSCKS/NNT over //TBao/DLTBao, which is why
             ' CreateXMLFile adds an empty DSCKS/NNT.
-            Dim boolIsSigned As Boolean = objSignToken.SignXmlFile_Ex2(flName, xmlFileSigned, Date.Now, "//TBao/DSCKS/NNT", "//TBao/DLTBao", "tbss-" & cmpnID)
+            Dim boolIsSigned As Boolean = objSignToken.SignXmlFile_Ex2(flName, xmlFileSigned, Date.Now, "//TBao/DSCKS/NNT", "//TBao/DLTBao", "tbss-" & maTDiep)
             If boolIsSigned = False Then
                 WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & objSignToken.message, CreateLogFile(LogType.DEBUG), True)
                 ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "ERROR", "TOKEN_FAIL")
@@ -242,35 +242,35 @@ Module Sign_TB04_TBSS
                 tvanVersion = "GARNEVAN"
                 Dim _cmpnTaxCode = gCompanyTaxCode
                 Dim _siteId = "V" & tvanCompanyTaxCode
-                Dim _tranID = cmpnID
-                Dim orgCmpnID As String = cmpnID
+                Dim _tranID = maTDiep
+                Dim orgMaTDiep As String = maTDiep
                 ' The message id must start with the provider's tax code, with or without "V".
                 ' Otherwise a new id is made from that tax code plus 32 upper-case GUID hex digits
                 ' and written to both notice tables before posting (renamed back if the post
-                ' fails). cmpnID then takes the new id so the IsSigned update below matches.
-                If cmpnID.StartsWith(tvanCompanyTaxCode) Or cmpnID.StartsWith("V" & tvanCompanyTaxCode) Then
-                    _tranID = cmpnID
+                ' fails). maTDiep then takes the new id so the IsSigned update below matches.
+                If maTDiep.StartsWith(tvanCompanyTaxCode) Or maTDiep.StartsWith("V" & tvanCompanyTaxCode) Then
+                    _tranID = maTDiep
                 Else
                     _tranID = tvanCompanyTaxCode & Guid.NewGuid.ToString.ToUpper.Replace("-", "")
-                    Dim sqlUpdateTranID = "Update TVAN_TBHDSaiSot set MaTDiep='" & _tranID.Replace("'", "''") & "' where MaTDiep='" & cmpnID.Replace("'", "''") & "';"
-                    sqlUpdateTranID &= "Update TVAN_TBHDSaiSot_Details set MaTDiep='" & _tranID.Replace("'", "''") & "' where MaTDiep='" & cmpnID.Replace("'", "''") & "';"
+                    Dim sqlUpdateTranID = "Update TVAN_TBHDSaiSot set MaTDiep='" & _tranID.Replace("'", "''") & "' where MaTDiep='" & maTDiep.Replace("'", "''") & "';"
+                    sqlUpdateTranID &= "Update TVAN_TBHDSaiSot_Details set MaTDiep='" & _tranID.Replace("'", "''") & "' where MaTDiep='" & maTDiep.Replace("'", "''") & "';"
                     sqlHelper.ExeQuery(sqlUpdateTranID, Nothing, CommandType.Text)
-                    cmpnID = _tranID
+                    maTDiep = _tranID
                 End If
 
                 ' Every earlier path that sets strEx exits, so it is empty here and any text after
                 ' this call means the post failed.
-                norsavanApplicationFunction.PostTCT_Other(cmpnID, reqLink, norsavanApplicationFunction._actTVAN_postKBHoaDon_SaiSot, encodeSignedBase64, _tranID, TvanSiteId, _crTin, "2.0.0",
+                norsavanApplicationFunction.PostTCT_Other(maTDiep, reqLink, norsavanApplicationFunction._actTVAN_postKBHoaDon_SaiSot, encodeSignedBase64, _tranID, TvanSiteId, _crTin, "2.0.0",
                               1, "300", _crName, _cmpnTaxCode, _siteId, strEx, "NNT gửi thông báo sai sót")
 
                 If strEx <> "" Then
-                    If cmpnID <> orgCmpnID Then sqlHelper.ExeQuery("Update TVAN_TBHDSaiSot set MaTDiep=@o where MaTDiep=@n;Update TVAN_TBHDSaiSot_Details set MaTDiep=@o where MaTDiep=@n;", New List(Of SqlClient.SqlParameter) From {sqlHelper.CreateSqlParam("@o", SqlDbType.NVarChar, 50, orgCmpnID), sqlHelper.CreateSqlParam("@n", SqlDbType.NVarChar, 50, cmpnID)}, CommandType.Text)
+                    If maTDiep <> orgMaTDiep Then sqlHelper.ExeQuery("Update TVAN_TBHDSaiSot set MaTDiep=@o where MaTDiep=@n;Update TVAN_TBHDSaiSot_Details set MaTDiep=@o where MaTDiep=@n;", New List(Of SqlClient.SqlParameter) From {sqlHelper.CreateSqlParam("@o", SqlDbType.NVarChar, 50, orgMaTDiep), sqlHelper.CreateSqlParam("@n", SqlDbType.NVarChar, 50, maTDiep)}, CommandType.Text)
                     WriteLogs(False, "SignProcess", strEx, CreateLogFile(LogType.ERROR), True)
                     ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "ERROR", strEx)
                     Exit Sub
                 End If
 
-                norsavanApplicationFunction.RequestToServer_IntegrateTVAN_Other(cmpnID, _tranID, "300")
+                norsavanApplicationFunction.RequestToServer_IntegrateTVAN_Other(maTDiep, _tranID, "300")
             End If
             If tvanVersion = "" Then
                 strEx = "TVAN CONFIG NOT FOUND> TvanCode:" & IIf(String.IsNullOrEmpty(TvanCode), "<empty>", TvanCode)
@@ -281,7 +281,7 @@ Module Sign_TB04_TBSS
 
             ' IsSigned is set only after a post with no error text, keyed by the possibly replaced
             ' id.
-            sqlHelper.ExeQuery("update TVAN_TBHDSaiSot set IsSigned=1 where MaTDiep='" & cmpnID.Replace("'", "''") & "'", Nothing, CommandType.Text)
+            sqlHelper.ExeQuery("update TVAN_TBHDSaiSot set IsSigned=1 where MaTDiep='" & maTDiep.Replace("'", "''") & "'", Nothing, CommandType.Text)
             ReportSignStatus(requestID, reportBaseAPI, reportAction, reportProcessName, "SIGNED", "OK")
 
         Catch ex As Exception
