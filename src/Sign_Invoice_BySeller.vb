@@ -275,22 +275,22 @@ Public Class Sign_Invoice_BySeller
                                         If isTT78 And isTT78_BTH = False Then
                                             Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN START", Util.CreateLogFile(Util.LogType.INFO), False)
                                             Dim resErr As String = ""
-                                            Dim tranState As String = ""
-                                            Dim idTranfer As String = ""
-                                            Dim m_xt As DataTable
-                                            Dim SyncMCQT As String = ""
-                                            Dim _InvcCode As String = ""
+                                            Dim tvanCode As String = ""
+                                            Dim mccqt As String = ""
+                                            Dim dtInvoice As DataTable
+                                            Dim tvanBaseURL As String = ""
+                                            Dim dbTVANConnStr As String = ""
                                             ' Rows(0) requires the signed invoice to exist in
                                             ' Norvaria_Invoices under this OID.
-                                            m_xt = Funtion.ConnectSQL_SR.getDataDs("select top(1) InvcCode,invcSign from Norvaria_Invoices with(nolock) where OID= '" & SqlText(_oID) & "'", strCn_NORVARIA, True).Tables(0)
+                                            dtInvoice = Funtion.ConnectSQL_SR.getDataDs("select top(1) InvcCode,invcSign from Norvaria_Invoices with(nolock) where OID= '" & SqlText(_oID) & "'", strCn_NORVARIA, True).Tables(0)
                                             retKey = ""
-                                            Dim mID As String = norsavanApplicationFunction.InsTVANRequest(_oID, m_xt.Rows(0)("InvcCode"), _SampleID, m_xt.Rows(0)("invcSign"), _CmpnID, "", "", resErr, _InvcCode, retKey, idTranfer, tranState, SyncMCQT, _signerToken)
+                                            Dim mID As String = norsavanApplicationFunction.InsTVANRequest(_oID, dtInvoice.Rows(0)("InvcCode"), _SampleID, dtInvoice.Rows(0)("invcSign"), _CmpnID, "", "", resErr, dbTVANConnStr, retKey, mccqt, tvanCode, tvanBaseURL, _signerToken)
                                             Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN - MTDiep>>" & mID, Util.CreateLogFile(Util.LogType.INFO), False)
                                             If resErr <> "" Then Util.WriteLogs(False, "NORVARIA_Sign", _oID & "-> TVAN - ERROR>>" & resErr, Util.CreateLogFile(Util.LogType.INFO), False)
 
                                             If mID IsNot Nothing AndAlso mID <> "" Then
-                                                If tranState.ToUpper <> "W.VAN" Then ReLoad_MCCQT(mID, _InvcCode, SyncMCQT)
-                                                Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN - OK: " & tranState.ToUpper, Util.CreateLogFile(Util.LogType.INFO), False)
+                                                If tvanCode.ToUpper <> "W.VAN" Then ReLoad_MCCQT(mID, dbTVANConnStr, tvanBaseURL)
+                                                Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN - OK: " & tvanCode.ToUpper, Util.CreateLogFile(Util.LogType.INFO), False)
                                             Else
                                                 ' Signing has already succeeded at this point. The
                                                 ' response row and the DONE or warning status below
