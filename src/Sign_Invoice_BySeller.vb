@@ -147,7 +147,7 @@ Public Class Sign_Invoice_BySeller
             End If
 
 
-            Dim _ValuExc As String = "", _CmpnID As String = "", _SampleID As String = "", __OID As String = ""
+            Dim _ValuExc As String = "", _CmpnID As String = "", _SampleID As String = "", _reqUser As String = ""
             Dim _Req_Date As DateTime = Now, isTT78_BTH As Boolean = False
 
             ' Requests naming either of these two server values are dropped without any listener
@@ -196,7 +196,7 @@ Public Class Sign_Invoice_BySeller
                             _ValuExc = row("ValuExc")
                             _CmpnID = row("MerchantID")
                             _SampleID = row("SampleID")
-                            __OID = row("ValuExc")
+                            _reqUser = row("ValuExc")
                             _Req_Date = row("Req_Date")
                             isTT78 = CBool(row("IsTT78"))
                             isTT78_BTH = retBoolean(row("IsUseBTH"))
@@ -302,7 +302,7 @@ Public Class Sign_Invoice_BySeller
 
                                         ' Norvaria_Response removes the queue row and records the
                                         ' response in one batch.
-                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
 
                                         ' A certificate-expiry warning still counts as a
                                         ' successful sign. "TOKEN_EXP_WARNING|5 days" is reported
@@ -318,7 +318,7 @@ Public Class Sign_Invoice_BySeller
                                     Else
                                         ' The request row is deleted even on failure. The request
                                         ' is not picked up again from the queue.
-                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(False, "NORVARIA_Sign", _oID & "-> FAIL: " & resDesc, Util.CreateLogFile(Util.LogType.ERROR), False)
 
                                         ' The first matching marker decides the status, so the
@@ -345,19 +345,19 @@ Public Class Sign_Invoice_BySeller
                                 Case 4, 6
                                     Dim retKey As String = ""
                                     If norsavanApplicationFunction.NORVARIA_Cancel(_oID, "Auto on server", _signerToken, retKey) Then
-                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(True, "NORVARIA_Cancel", _oID & "-> OK", Util.CreateLogFile(Util.LogType.INFO), False)
                                     Else
-                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(False, "NORVARIA_Cancel", _oID & "-> FAIL", Util.CreateLogFile(Util.LogType.ERROR), False)
                                     End If
                                 Case 5
                                     Dim retKey As String = ""
                                     If norsavanApplicationFunction.NORVARIA_Convert(_oID, "Auto on server", _signerToken, retKey) Then
-                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(True, "NORVARIA_Convert", _oID & "-> OK", Util.CreateLogFile(Util.LogType.INFO), False)
                                     Else
-                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(False, "NORVARIA_Convert", _oID & "-> FAIL", Util.CreateLogFile(Util.LogType.ERROR), False)
                                     End If
                             End Select
