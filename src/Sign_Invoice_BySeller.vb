@@ -748,9 +748,9 @@ Public Class Sign_Invoice_BySeller
             Try
                 mXML.LoadXml(sXML)
 
-                Dim currentUnixSec As DateTime = get_res.returnDate
+                Dim returnDate As DateTime = get_res.returnDate
                 ' The date returned with the XML is passed to SignNPostXML, not the local clock.
-                get_res = mInvoice.SignNPostXML(mXML, currentUnixSec, Nothing)
+                get_res = mInvoice.SignNPostXML(mXML, returnDate, Nothing)
             Catch ex As Exception
                 Util.ReportSignStatus(mSession, apiURL, reportAction, keyID, "ERROR", Util.GetExMsg(ex), oRequest)
                 Continue For
