@@ -46,7 +46,7 @@ Public Class Sign_Invoice_ByBuyer
     ''' </summary>
     Public Sub SignInvoice_ByBuyer_v20()
         Try
-            Dim inCustID As String = ""
+            Dim cryptKey As String = ""
             Dim dirInv As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             Dim InDir As String = dirInv & "\DATA"
             Funtion.DirExistsFolder(InDir)
@@ -62,7 +62,7 @@ Public Class Sign_Invoice_ByBuyer
 
                 Try
                     strData = File.ReadAllText(filePath)
-                    decData = Util.DecryptNORSAVAN(strData, inCustID)
+                    decData = Util.DecryptNORSAVAN(strData, cryptKey)
                 Catch ex As Exception
                     Util.WriteLogs(False, "LoadDataFile", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), True)
 
@@ -101,7 +101,7 @@ Public Class Sign_Invoice_ByBuyer
                 Dim pstrUsrName As String = partData(6)
                 Dim pstrPwrd As String = partData(7)
                 Dim pstrCn As String = "Data Source=" & pstrServerName.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & pstrUsrName.Trim & "; Password=" & pstrPwrd.Trim & ";"
-                Dim serConEnc As String = Util.EncryptNORSAVAN(pstrServerName & "|-|" & pstrUsrName & "|-|" & pstrPwrd, inCustID)
+                Dim serConEnc As String = Util.EncryptNORSAVAN(pstrServerName & "|-|" & pstrUsrName & "|-|" & pstrPwrd, cryptKey)
 
                 Dim retSign As String = ""
                 If taxcodeToSign <> "" Then

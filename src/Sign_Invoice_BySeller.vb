@@ -42,7 +42,7 @@ Public Class Sign_Invoice_BySeller
         End Try
     End Sub
     Public Function Sign_Invoice() As Boolean
-        Dim _iv As String = ""
+        Dim cryptKey As String = ""
         Dim AppPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
         Dim tmpDir = AppPath & "\DATA"
         DirExistsFolder(tmpDir)
@@ -90,7 +90,7 @@ Public Class Sign_Invoice_BySeller
             Dim strData As String = ""
             Try
                 eStr = File.ReadAllText(m_File)
-                strData = Util.DecryptNORSAVAN(eStr, _iv)
+                strData = Util.DecryptNORSAVAN(eStr, cryptKey)
             Catch ex As Exception
                 Util.WriteLogs(False, "LoadDataFile", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), True)
                 File.Delete(m_File)
@@ -156,7 +156,7 @@ Public Class Sign_Invoice_BySeller
                 File.Delete(m_File)
                 Continue For
             Else
-                Dim sendParams = Util.EncryptNORSAVAN(_SQLIP & "|-|" & _SQLUSER & "|-|" & _SQLPASS, _iv)
+                Dim sendParams = Util.EncryptNORSAVAN(_SQLIP & "|-|" & _SQLUSER & "|-|" & _SQLPASS, cryptKey)
                 ' These shared connection strings are rebuilt for each request. GetSigntoken,
                 ' TranferMTT, Norvaria_Response and the queries below all read strCn_NORVARIA, so it must
                 ' be set before any of them.
