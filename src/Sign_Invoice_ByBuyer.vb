@@ -284,14 +284,14 @@ Public Class Sign_Invoice_ByBuyer
     ''' unsigned text. invCode here receives the document name from SignInvoice.
     ''' </summary>
     Private Function SignXml(ByRef xmlContent As String, customerTaxCode As String, invCode As String, Optional signID As String = "buyer", Optional SessID As String = "", Optional pstrCN As String = "") As String
-        Dim files As String = Util.CreateSafeStr(invCode)
+        Dim safeName As String = Util.CreateSafeStr(invCode)
         ' Two documents whose names give the same safe string, or that fall back within the same
         ' second, share one temp file.
-        If files = "" Then files = DateTime.Now.ToString("yyyyMMddHis")
+        If safeName = "" Then safeName = DateTime.Now.ToString("yyyyMMddHis")
 
         Dim tmpPath As String = Path.Combine(Application.StartupPath, "temp")
         Directory.CreateDirectory(tmpPath)
-        Dim tmpFile As String = Path.Combine(tmpPath, files & ".xml")
+        Dim tmpFile As String = Path.Combine(tmpPath, safeName & ".xml")
         File.WriteAllText(tmpFile, xmlContent)
 
         ' Detection is by substring: both "<HDon>" and "<DSCKS>" must appear exactly like this, so
