@@ -41,8 +41,7 @@ Public Class InvoiceProcess
         Try
             Dim request As New RestSharp.RestRequest With {.Method = RestSharp.Method.POST, .Resource = _action, .RequestFormat = RestSharp.DataFormat.Json}
             Dim jbody As JObject = New JObject From {{"keyID", keyID}}
-            Dim bodyStr As String = jbody.ToString
-            request.AddParameter("application/json; charset=utf-8", bodyStr, ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", jbody.ToString, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
             Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/GetOIDToSign", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
@@ -77,8 +76,7 @@ Public Class InvoiceProcess
         Try
             Dim request As New RestSharp.RestRequest With {.Method = RestSharp.Method.POST, .Resource = _action, .RequestFormat = RestSharp.DataFormat.Json}
             Dim otherParam = New JObject From {{"invSign", inv.invSign}, {"invSample", inv.invSample}, {"invRef", inv.oid}, {"isOID", 1}}
-            Dim strPram = otherParam.ToString
-            request.AddParameter("application/json; charset=utf-8", strPram, ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", otherParam.ToString, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
             Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/GetXML_ToSign", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
@@ -147,8 +145,7 @@ Public Class InvoiceProcess
         Try
             Dim request As New RestSharp.RestRequest With {.Method = RestSharp.Method.POST, .Resource = _action, .RequestFormat = RestSharp.DataFormat.Json}
             Dim otherParam = New JObject From {{"invSign", invSign}, {"invSample", invSample}, {"invCode", invCode}, {"invDate", invDate}, {"xmlContentBase64", xmlContentBase64}, {"tokenSerial", _signerToken.GetSerialNumber()}}
-            Dim strPram = otherParam.ToString
-            request.AddParameter("application/json; charset=utf-8", strPram, ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", otherParam.ToString, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
             Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/SignNPostXML", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
@@ -248,8 +245,7 @@ Public Class InvoiceProcess
         Try
             Dim request As New RestSharp.RestRequest With {.Method = RestSharp.Method.POST, .Resource = _action, .RequestFormat = RestSharp.DataFormat.Json}
             Dim jbody As JObject = New JObject From {{"fullInfo", 1}}
-            Dim bodyStr As String = jbody.ToString
-            request.AddParameter("application/json; charset=utf-8", bodyStr, ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", jbody.ToString, ParameterType.RequestBody)
             Dim RsC As RestSharp.RestResponse = _restClient.Execute(request)
             Dim rsContent As String = Funtion.retString(RsC.Content)
             WriteLogs(True, "InvoiceProcess/GetRegisToken", "RS:" & rsContent, CreateLogFile(LogType.INFO), False)
