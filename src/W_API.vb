@@ -56,8 +56,8 @@ Public Class InvoiceProcess
             End If
             'IsSuccess
             If retBoolean(rootObj.GetValue("isSuccess")) Then
-                Dim RsDate As JArray = rootObj.GetValue("data")
-                For Each tempObj As JObject In RsDate
+                Dim dataItems As JArray = rootObj.GetValue("data")
+                For Each tempObj As JObject In dataItems
                     result.Add(New InvParam With {.invSample = tempObj.GetValue("invSample"), .invSign = tempObj.GetValue("invSign"), .oid = tempObj.GetValue("invOID")})
                 Next
             End If
@@ -264,8 +264,8 @@ Public Class InvoiceProcess
                 _errorMessage = "API ERR:" & Funtion.retString(rootObj.GetValue("errorMessage"))
                 Return Nothing
             End If
-            Dim RsDate As JArray = rootObj.GetValue("data")
-            For Each tempObj As JObject In RsDate
+            Dim dataItems As JArray = rootObj.GetValue("data")
+            For Each tempObj As JObject In dataItems
                 result.Add(New Token With {.Seri = tempObj.GetValue("Seri"), .TNgay = tempObj.GetValue("TNgay"), .DNgay = tempObj.GetValue("DNgay"), .MST = tempObj.GetValue("MST"), .TTChuc = tempObj.GetValue("TTChuc")})
             Next
             Return result
