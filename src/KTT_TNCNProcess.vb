@@ -91,14 +91,13 @@ Public Class KTT_TNCNProcess
         _errorMessage = ""
         Dim ktt_xml As String = ""
 
-        ' Despite the names, DSCKS/TCTTNhap goes into the argument slot that EContractProcess
-        ' fills with the signature node, and CTu/DLCTu into the data slot. The reference Id is
+        ' The signature goes under DSCKS/TCTTNhap and covers CTu/DLCTu. The reference Id is
         ' "ktt-" plus a lowercase GUID-based string, new on every call, and the sign date is
         ' _dateNow.
-        Dim xSignTag As String = "//CTu/DLCTu"
-        Dim xDataTag As String = "//CTu/DSCKS/TCTTNhap"
+        Dim xDataTag As String = "//CTu/DLCTu"
+        Dim xSignTag As String = "//CTu/DSCKS/TCTTNhap"
         '-------------------------------------------------
-        Dim xmlDoc_ = signerToken.SignXmlContent(xmlDoc, _dateNow, xDataTag, xSignTag, "ktt-" & Util.RandomStringByGuid.ToLower(), True, False, False)
+        Dim xmlDoc_ = signerToken.SignXmlContent(xmlDoc, _dateNow, xSignTag, xDataTag, "ktt-" & Util.RandomStringByGuid.ToLower(), True, False, False)
         '-----------------------------------------------------
         If xmlDoc_ Is Nothing Then
             ' Only a Nothing result is handled here; an exception from signing is not caught and
