@@ -29,7 +29,7 @@ Public Class KTT_TNCNProcess
         _action = "/api/ktt_tncn/get_xml"
 
         Dim xmlHDon = ""
-        Dim isSignedA As Boolean = False
+        Dim isSigned As Boolean = False
         '-----------------------------
         Try
             Dim request = New RestSharp.RestRequest With {
@@ -68,7 +68,7 @@ Public Class KTT_TNCNProcess
                 Dim xmlContentBase64 As String = Funtion.retString(joData.GetValue("xmlContentBase64"))
                 ' One flag covers the whole voucher; there is no per-party choice as in
                 ' EContractProcess.
-                isSignedA = Funtion.retBoolean(joData.GetValue("signed"))
+                isSigned = Funtion.retBoolean(joData.GetValue("signed"))
 
                 xmlHDon = Util.DecodeBase64(xmlContentBase64)
             Else
@@ -80,7 +80,7 @@ Public Class KTT_TNCNProcess
             _errorMessage = Util.GetExMsg(ex)
             Return New W_API_Result(False, _errorMessage, "Exception")
         End Try
-        Return New W_API_Result(True, xmlHDon, isSignedA, _dateNow)
+        Return New W_API_Result(True, xmlHDon, isSigned, _dateNow)
     End Function
 
     'SIGN AND POST BACK TO SERVER.
@@ -97,9 +97,9 @@ Public Class KTT_TNCNProcess
         Dim xDataTag As String = "//CTu/DLCTu"
         Dim xSignTag As String = "//CTu/DSCKS/TCTTNhap"
         '-------------------------------------------------
-        Dim xmlDoc_ = signerToken.SignXmlContent(xmlDoc, _dateNow, xSignTag, xDataTag, "ktt-" & Util.RandomStringByGuid.ToLower(), True, False, False)
+        Dim signedDoc = signerToken.SignXmlContent(xmlDoc, _dateNow, xSignTag, xDataTag, "ktt-" & Util.RandomStringByGuid.ToLower(), True, False, False)
         '-----------------------------------------------------
-        If xmlDoc_ Is Nothing Then
+        If signedDoc Is Nothing Then
             ' Only a Nothing result is handled here; an exception from signing is not caught and
             ' reaches the caller.
             _errorMessage = signerToken.message
@@ -107,7 +107,7 @@ Public Class KTT_TNCNProcess
         End If
 
         '-----------------------------------------------------
-        ktt_xml = xmlDoc_.InnerXml
+        ktt_xml = signedDoc.InnerXml
         '-----------------------------------------------------
 
         Dim ktt_xml_b64 As String = Util.EncodeBase64(ktt_xml)
