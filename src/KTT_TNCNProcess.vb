@@ -44,8 +44,7 @@ Public Class KTT_TNCNProcess
             }
             '{'oid':'ABC'','gen_inv_code':1}'
 
-            Dim bodyStr = body.ToString()
-            request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", body.ToString(), RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
             Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "KTT_TNCNProcess/GetXML_ToSign", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)
@@ -127,8 +126,7 @@ Public Class KTT_TNCNProcess
                 New JProperty("tokenSerial", signerToken.GetSerialNumber())
             }
 
-            Dim bodyStr = body.ToString()
-            request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", body.ToString(), RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
             Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "KTT_TNCNProcess/SignNPostXML", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)
