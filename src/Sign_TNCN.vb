@@ -15,8 +15,8 @@ Module Sign_TNCN
     ''' </summary>
     Public Sub SignProcess()
         Dim dec_key = ""
-        Dim job_code As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
-        Dim dataFolder As String = job_code & "\DATA"
+        Dim appFolder As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
+        Dim dataFolder As String = appFolder & "\DATA"
         DirExistsFolder(dataFolder)
 
         Dim files = Directory.GetFiles(dataFolder, "TNCN_*.log")
@@ -48,18 +48,18 @@ Module Sign_TNCN
 
         ' Field layout: 0 type, 1 template type, 2 "prefix:taxcode", 3 process name, 4 oid, 5
         ' report base URL, 6 report action, 7 connection parts, 8 merchant ID, 9 optional CANCEL.
-        Dim aver As String() = xmlDecData.Split(";"c)
+        Dim fields As String() = xmlDecData.Split(";"c)
 
         'minimal 9 partitions
         Try
             ' Short requests are deleted and logged without any status report.
-            If aver.Length < 9 Then
-                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & aver.Length & " / 9 fields", CreateLogFile(LogType.[ERROR]), True)
+            If fields.Length < 9 Then
+                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & fields.Length & " / 9 fields", CreateLogFile(LogType.[ERROR]), True)
                 IO.File.Delete(fileName)
                 Exit Sub
             End If
 
-            Dim invType = aver(0)
+            Dim invType = fields(0)
             ' The type check ignores case; other types are deleted silently.
             If invType.ToUpper <> "TNCN" Then
                 File.Delete(fileName)
@@ -69,25 +69,25 @@ Module Sign_TNCN
             WriteLogs(False, "File.Delete", "Lỗi xóa file: " & fileName, CreateLogFile(LogType.[ERROR]), True)
         End Try
 
-        Dim tempType = aver(1)
-        Dim objTaxcodeInfo = aver(2).Split(":"c)
-        Dim processName As String = aver(3)
-        Dim oid = aver(4)
-        Dim reportBaseAPI = aver(5)
-        Dim reportAction = aver(6)
+        Dim tempType = fields(1)
+        Dim objTaxcodeInfo = fields(2).Split(":"c)
+        Dim processName As String = fields(3)
+        Dim oid = fields(4)
+        Dim reportBaseAPI = fields(5)
+        Dim reportAction = fields(6)
         ' Parts are separated by "(-_-)!" and read as server, user and password in that order;
         ' fewer than three parts deletes the request below.
-        Dim invDataRaw = aver(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
+        Dim loginParts = fields(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
 
-        Dim merchantID = aver(8)
+        Dim merchantID = fields(8)
         Dim merchantName = ""
         Dim merchantTaxcode = ""
         Dim markCancel As Boolean = False
 
         'Optional
-        If aver.Length > 9 Then
+        If fields.Length > 9 Then
             'CANCEL
-            Dim tempCancel As String = aver(9)
+            Dim tempCancel As String = fields(9)
             ' Case-insensitive; cancelling changes the stored procedure flag, the update statement
             ' and the tChat value.
             If tempCancel.ToUpper = "CANCEL" Then
@@ -108,16 +108,16 @@ Module Sign_TNCN
             End If
         End If
 
-        If invDataRaw.Length < 3 Then
+        If loginParts.Length < 3 Then
             WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.[ERROR]), True)
             IO.File.Delete(fileName)
             Exit Sub
         End If
-        Dim tempHSM = invDataRaw(0)
-        Dim tempACC = invDataRaw(1)
-        Dim tempPRS = invDataRaw(2)
+        Dim sqlServer = loginParts(0)
+        Dim sqlUser = loginParts(1)
+        Dim sqlPassword = loginParts(2)
 
-        _dbInvConnStr = "Data Source=" & tempHSM & ";Initial Catalog=NorsavanNORVARIA; User Id=" & tempACC & "; Password=" & tempPRS & ";"
+        _dbInvConnStr = "Data Source=" & sqlServer & ";Initial Catalog=NorsavanNORVARIA; User Id=" & sqlUser & "; Password=" & sqlPassword & ";"
 
         ' RECEIVE is sent before the taxcode field is validated, so a malformed field ends with
         ' only RECEIVE reported.
@@ -134,7 +134,7 @@ Module Sign_TNCN
             IsGetTokenViaDN = IIf(objTaxcodeInfo(0) = "DN", True, False)
 
         Else
-            WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & aver(2), CreateLogFile(LogType.[ERROR]), True)
+            WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & fields(2), CreateLogFile(LogType.[ERROR]), True)
             File.Delete(fileName)
             Exit Sub
         End If
@@ -149,8 +149,8 @@ Module Sign_TNCN
 
 
         ' CreateXMLFile reads its data through strCn_NORVARIA, not through _dbInvConnStr.
-        strCn_NORVARIA = "Data Source=" & tempHSM.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & tempACC.Trim & "; Password=" & tempPRS.Trim & ";"
-        strCn_PVAT = "Data Source=" & tempHSM.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & tempACC.Trim & "; Password=" & tempPRS.Trim & ";"
+        strCn_NORVARIA = "Data Source=" & sqlServer.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & sqlUser.Trim & "; Password=" & sqlPassword.Trim & ";"
+        strCn_PVAT = "Data Source=" & sqlServer.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & sqlUser.Trim & "; Password=" & sqlPassword.Trim & ";"
 
         Dim dbHandler As New DBHelpEx(_dbInvConnStr, 36000, True)
 
