@@ -223,7 +223,7 @@ Module Sign_TNCN
             Dim signFolder = ""
             ' CreateXMLFile overwrites this with the row's invoice date.
             Dim sendDate As Date = Now
-            Dim SendId = ""
+            Dim sampleID = ""
 
             Dim xmlFilePath As String = Path.Combine(signFolder, oid & ".xml")
 
@@ -231,7 +231,7 @@ Module Sign_TNCN
             ' and mailing.
             If Not CreateXMLFile(oid, merchantID, merchantName, merchantTaxcode,
                                  xmlFile, signFolder, isSigned,
-                                 SendId, Invccode, InvcSign, sendDate, PrivateCode,
+                                 sampleID, Invccode, InvcSign, sendDate, PrivateCode,
                                  buyerEmail, buyerCsID, buyerTaxCode, buyerDisplayName, ReferenNo, CmpnKey, govTaxcode, markCancel) Then
                 ' errorTvan is still empty here; the detail is in the SQL log written by
                 ' CreateXMLFile.
@@ -250,13 +250,13 @@ Module Sign_TNCN
             ' Uses the same slug as the raw file name, e.g. "tncn-" followed by CreateSlug(oid,
             ' "-", 32).
             Dim signID = "tncn" & "-" & CreateSlug(oid, "-", 32)
-            Dim sign3 As New SignTokenEx
+            Dim signer As New SignTokenEx
 
             If IsGetTokenViaDN = True Then
-                If Not sign3.SelectTokenForMerchant(taxcode, "", False, "") Then
+                If Not signer.SelectTokenForMerchant(taxcode, "", False, "") Then
 
                     WriteLogs(False, "SelectTokenForMerchant", "Không tìm thấy token cks, mst: " & taxcode, CreateLogFile(LogType.[ERROR]), True)
-                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", sign3.message)
+                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", signer.message)
                     Exit Sub
                 End If
             End If
@@ -270,13 +270,13 @@ Module Sign_TNCN
 
             ' The signature goes under //CTu/DSCKS/TCTTNhap and covers the //CTu/DLCTu node
             ' carrying signID.
-            Dim isTokenSignSuccess = sign3.SignXmlFile_Ex2(xmlFile,
+            Dim isTokenSignSuccess = signer.SignXmlFile_Ex2(xmlFile,
                                                        signedXmlFile, Now,
                                                        "//CTu/DSCKS/TCTTNhap",
                                                        "//CTu/DLCTu",
                                                        signID)
             If Not isTokenSignSuccess Then
-                WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & sign3.message, CreateLogFile(LogType.DEBUG), True)
+                WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & signer.message, CreateLogFile(LogType.DEBUG), True)
 
                 ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "TOKEN_FAIL")
                 Exit Sub
@@ -287,7 +287,7 @@ Module Sign_TNCN
             ' Nếu ko có file -> Gửi thông báo
             '-----------------------------------
             If Not File.Exists(signedXmlFile) Then
-                WriteLogs(True, "OK", requestID & "1.1.CHECK File SIGN  FAIL: " & sign3.message, CreateLogFile(LogType.DEBUG), True)
+                WriteLogs(True, "OK", requestID & "1.1.CHECK File SIGN  FAIL: " & signer.message, CreateLogFile(LogType.DEBUG), True)
 
                 ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "NO_SIGNED_FILE")
                 Exit Sub
@@ -303,8 +303,7 @@ Module Sign_TNCN
 
             'Update_Sample_Signed
             Dim strUpdateQuery As String = ""
-            ' SendId holds the SampleID from the data row.
-            strUpdateQuery = " Update   Norvaria_Sample_Range set SampleActive = 1 where SampleID = '" & SendId.Replace("'", "''") & "' and SampleNo = '" & Invccode.Replace("'", "''") & "';" & vbCrLf
+            strUpdateQuery = " Update   Norvaria_Sample_Range set SampleActive = 1 where SampleID = '" & sampleID.Replace("'", "''") & "' and SampleNo = '" & Invccode.Replace("'", "''") & "';" & vbCrLf
             ' Date part comes from the invoice date and the time part from the current clock, to
             ' milliseconds.
             Dim strUPdate As String = "Invc_signedDate = '" & sendDate.ToString("yyyy-MM-dd") & " " & Now.ToString("HH:mm:ss.fff") & "',"
@@ -317,7 +316,7 @@ Module Sign_TNCN
                         " SignUser='APPCLIENT', Invc_signed = 1 where OID = '" & oid.Replace("'", "''") & "';"
 
             ' The update statements are handed to NORVARIA_ContentPublic_v22 rather than run here.
-            NORVARIA_ContentPublic_v22(merchantID, SendId, oid, base64Content, Invccode, InvcSign, sendDate, PrivateCode, buyerCsID, buyerTaxCode, buyerDisplayName, ReferenNo, CmpnKey, strUpdateQuery)
+            NORVARIA_ContentPublic_v22(merchantID, sampleID, oid, base64Content, Invccode, InvcSign, sendDate, PrivateCode, buyerCsID, buyerTaxCode, buyerDisplayName, ReferenNo, CmpnKey, strUpdateQuery)
 
             'Send email SIGNEDD THI GUI
             buyerEmail = StandardizedEmail(buyerEmail)
@@ -325,7 +324,7 @@ Module Sign_TNCN
             ' signing still counts as done.
             If IsValidEmailAddress(buyerEmail) Then
                 NORVARIA_WriteSQLLogs(-1, "SignTNCN", merchantID, "INS SEND MAIL REQUEST", oid)
-                Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(oid, 22, True, merchantID, SendId, "APPCLIENT")
+                Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(oid, 22, True, merchantID, sampleID, "APPCLIENT")
             End If
 
             ' SIGNED is sent only after publishing and mail queuing have returned without
