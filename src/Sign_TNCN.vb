@@ -510,10 +510,10 @@ Module Sign_TNCN
                 strContentXML = strContentXML.Replace("@CMNDNNThue@", xmlInner_ex22(rowa("PaymCardNumber"), False))
                 strContentXML = strContentXML.Replace("@NoiCapCMNDNNThue@", xmlInner_ex22(rowa("PaymCardIssuer"), False))
 
-                Dim InvcDate As String = Format(rowa("PaymCardIssuerDate"), "yyyy-MM-dd")
+                Dim cardIssueDate As String = Format(rowa("PaymCardIssuerDate"), "yyyy-MM-dd")
                 ' 1900-01-01 is treated as no issue date and written empty.
-                If InvcDate = "1900-01-01" Then InvcDate = ""
-                strContentXML = strContentXML.Replace("@NgayCapCMNDNNThue@", xmlInner_ex22(InvcDate, False))
+                If cardIssueDate = "1900-01-01" Then cardIssueDate = ""
+                strContentXML = strContentXML.Replace("@NgayCapCMNDNNThue@", xmlInner_ex22(cardIssueDate, False))
                 strContentXML = strContentXML.Replace("@KTNhapNNThue@", xmlInner_ex22(rowa("TypeIncome"), False))
                 strContentXML = strContentXML.Replace("@KDBHBBuoc@", xmlInner_ex22(rowa("Insurances"), False))
                 strContentXML = strContentXML.Replace("@TDTTNhapNNThue@", xmlInner_ex22(rowa("TimeOfIncome"), False))
