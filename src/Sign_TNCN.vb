@@ -442,7 +442,7 @@ Module Sign_TNCN
         Dim ds As DataSet = ConnectSQL_SR.getDataDs(cmdText, strCn_NORVARIA, True)
         If Not ds Is Nothing AndAlso ds.Tables(0).Rows.Count > 0 Then
             'create XML file
-            Dim dt As DataTable = CType(IIf(ds IsNot Nothing, ds.Tables(0), Nothing), DataTable)
+            Dim dt As DataTable = ds.Tables(0)
             If dt.Rows.Count = 0 Then
 
                 NORVARIA_WriteSQLLogs(-1, "SignTNCN ERR", pMerchantID & "(" & merchantTaxcode & ")", "Không tìm thấy dữ liệu tờ TNCN", oid)
