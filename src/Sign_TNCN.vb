@@ -429,7 +429,7 @@ Module Sign_TNCN
         '1.check thông tin tạo XML theo Tl
         Dim strMess As String = ""
         '---------------------------------------------------------
-        'Phase 1: Hàm Select dữ liệu
+        'Hàm Select dữ liệu
 
         isSigned = False
 
