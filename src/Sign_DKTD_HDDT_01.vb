@@ -16,17 +16,17 @@ Module Sign_DKTD_HDDT_01
         Dim listFile = Directory.GetFiles(DataPath, "DKTD_HDDT_01_*.log")
 
         If listFile.Length = 0 Then Exit Sub
-        Dim zipFile As String = listFile(0)
-        WriteLogs(True, "LoadDataFile START", zipFile, CreateLogFile(LogType.INFO), True)
+        Dim requestFile As String = listFile(0)
+        WriteLogs(True, "LoadDataFile START", requestFile, CreateLogFile(LogType.INFO), True)
         ' Read whole file to String
         Dim wholeFile = ""
         Dim strData = ""
         Try
-            wholeFile = File.ReadAllText(zipFile)
+            wholeFile = File.ReadAllText(requestFile)
             strData = DecryptNORSAVAN(wholeFile, decKey)
         Catch ex As Exception
             WriteLogs(False, "LoadDataFile", ex.Message, CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End Try
 
@@ -35,7 +35,7 @@ Module Sign_DKTD_HDDT_01
         Try
             If data.Length < 9 Then
                 WriteLogs(False, "LoadDataFile", "Missing partition data (only " & data.Length & " / 9 fields", CreateLogFile(LogType.ERROR), True)
-                File.Delete(zipFile)
+                File.Delete(requestFile)
                 Exit Sub
             End If
 
@@ -43,11 +43,11 @@ Module Sign_DKTD_HDDT_01
             Dim REQ As String = data(0)
             If REQ.ToUpper <> "DKTD_HDDT_01" Then
                 ' not my request
-                File.Delete(zipFile)
+                File.Delete(requestFile)
                 Exit Sub
             End If
         Catch ex As Exception
-            WriteLogs(False, "File.Delete", "Lỗi xóa file: " & zipFile, CreateLogFile(LogType.ERROR), True)
+            WriteLogs(False, "File.Delete", "Lỗi xóa file: " & requestFile, CreateLogFile(LogType.ERROR), True)
 
         End Try
         Dim signStatus = data(1)
@@ -64,7 +64,7 @@ Module Sign_DKTD_HDDT_01
         taxCodeList = taxCodeList.Replace("'", "").Trim
         If taxCodeList = "" Then
             WriteLogs(False, "LoadDataFile", "Missing merchantID fields", CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End If
 
@@ -81,7 +81,7 @@ Module Sign_DKTD_HDDT_01
 
         If arrTaxcode.Length < 3 Then
             WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End If
         Dim strHost As String = arrTaxcode(0)
@@ -101,12 +101,12 @@ Module Sign_DKTD_HDDT_01
             isCheckAllowCKS = IIf(objTaxcodeInfo(0) = "DN", True, False)
         Else
             WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & data(2), CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End If
 
 
-        File.Delete(zipFile)
+        File.Delete(requestFile)
         WriteLogs(False, "getFile", requestID & " | Thực thi request start ", CreateLogFile(LogType.DEBUG), True)
         Dim msgError = ""
 
