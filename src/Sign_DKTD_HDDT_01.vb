@@ -52,11 +52,11 @@ Module Sign_DKTD_HDDT_01
         End Try
         Dim signStatus = data(1)
         Dim objTaxcodeInfo = data(2).Split(":")
-        Dim XML_NAME = data(3)
+        Dim processName = data(3)
         Dim OID = data(4)
 
-        Dim REF_ID = data(5)
-        Dim REF_TAX_INFO = data(6)
+        Dim reportBaseAPI = data(5)
+        Dim reportAction = data(6)
         Dim arrTaxcode = data(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
 
 
@@ -92,7 +92,7 @@ Module Sign_DKTD_HDDT_01
         strCn_NORVARIA = "Data Source=" & strHost.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & username.Trim & "; Password=" & strPassword.Trim & ";"
         strCn_PVAT = "Data Source=" & strHost.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & username.Trim & "; Password=" & strPassword.Trim & ";"
 
-        ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "RECEIVE", "OK", "")
+        ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "RECEIVE", "OK", "")
 
         Dim isCheckAllowCKS As Boolean = True
         Dim strMST As String
@@ -134,14 +134,14 @@ Module Sign_DKTD_HDDT_01
         Else
             msgError = "TVAN CONFIG Not FOUND> '" & OID & "|" & taxCodeList & "'"
             WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), False)
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
             Exit Sub
         End If
 
         If String.IsNullOrEmpty(baseLink) Then
             msgError = "TVAN BaseLink CONFIG Not FOUND> '" & OID & "|" & taxCodeList & "'"
             WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), False)
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
             Exit Sub
         End If
         Dim epochTime As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
@@ -161,7 +161,7 @@ Module Sign_DKTD_HDDT_01
             Dim xmlFileTemp = IO.Path.Combine(outputDir, fileName)
             If Not CreateXMLFile_API(currentPath, OID, xmlFileTemp, msgError, link_api) Then
                 WriteLogs(False, "SignProcess - TK01", msgError, CreateLogFile(LogType.ERROR), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                 Exit Sub
             End If
 
@@ -181,7 +181,7 @@ Module Sign_DKTD_HDDT_01
 
             Catch ex As Exception
                 WriteLogs(False, "TK01/SignProcess", ex.Message, CreateLogFile(LogType.ERROR), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "EXCEPTION", "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "EXCEPTION", "")
 
                 Exit Sub
             End Try
@@ -191,7 +191,7 @@ Module Sign_DKTD_HDDT_01
             If isCheckAllowCKS Then
                 If Not tokenInfo.SelectTokenForMerchant(strMST, "", False, "") Then
                     WriteLogs(False, "SelectTokenForMerchant", "Không tìm thấy token cks, mst: " & strMST, CreateLogFile(LogType.ERROR), True)
-                    ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "TOKEN_NOT_FOUND", "")
+                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "TOKEN_NOT_FOUND", "")
                     Exit Sub
                 End If
             End If
@@ -203,14 +203,14 @@ Module Sign_DKTD_HDDT_01
 
             If Not isSigned Then
                 WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & tokenInfo.message, CreateLogFile(LogType.DEBUG), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "TOKEN_FAIL", "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "TOKEN_FAIL", "")
 
                 Exit Sub
             End If
             WriteLogs(True, "OK", requestID & "1.SIGN  DONE", CreateLogFile(LogType.DEBUG), True)
             If Not File.Exists(xmlFileSigned) Then
                 WriteLogs(True, "OK", requestID & "1.1.CHECK File SIGN  FAIL: " & tokenInfo.message, CreateLogFile(LogType.DEBUG), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "NO_SIGNED_FILE", "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "NO_SIGNED_FILE", "")
 
                 Exit Sub
             End If
@@ -241,7 +241,7 @@ Module Sign_DKTD_HDDT_01
 
                     If Not norsavanApplicationFunction.PostTCT_Other(OID, link_api, norsavanApplicationFunction._actTVAN_postToKhai, base64Content, GUID_VALUE, taxvanSiteID, taxCode, "2.0.0", 1, "100", companyName, GTGT_SITEID, GTGT_TaxCode, msgError, "NNT gửi tờ khai") Then
                         WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                        ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                        ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                         Exit Sub
                     End If
 
@@ -257,7 +257,7 @@ Module Sign_DKTD_HDDT_01
 
                     If msgError <> "" Then
                         WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                        ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                        ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                         Exit Sub
                     End If
                     norsavanApplicationFunction.RequestToServer_IntegrateTVAN_Other(OID, GUID_VALUE, "100")
@@ -267,7 +267,7 @@ Module Sign_DKTD_HDDT_01
                 If tvanCodeName = "" Then
                     msgError = "TVAN CONFIG NOT FOUND> TvanCode:" & taxvanCode
                     WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                    ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                     Exit Sub
                 End If
             Else
@@ -290,10 +290,10 @@ Module Sign_DKTD_HDDT_01
 
             If msgError <> "" Then
                 WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                 Exit Sub
             End If
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "SIGNED", "OK", "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "SIGNED", "OK", "")
 
         Catch ex As Exception
             Dim errMsg As String = ex.Message
@@ -302,7 +302,7 @@ Module Sign_DKTD_HDDT_01
             End If
 
             WriteLogs(False, "Exception", requestID & " | " & errMsg, CreateLogFile(LogType.ERROR), True)
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "Exception", "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "Exception", "")
         End Try
 
     End Sub
