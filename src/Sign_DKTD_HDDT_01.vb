@@ -57,12 +57,12 @@ Module Sign_DKTD_HDDT_01
 
         Dim reportBaseAPI = data(5)
         Dim reportAction = data(6)
-        Dim arrTaxcode = data(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
+        Dim loginParts = data(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
 
 
-        Dim taxCodeList = data(8)
-        taxCodeList = taxCodeList.Replace("'", "").Trim
-        If taxCodeList = "" Then
+        Dim merchantID = data(8)
+        merchantID = merchantID.Replace("'", "").Trim
+        If merchantID = "" Then
             WriteLogs(False, "LoadDataFile", "Missing merchantID fields", CreateLogFile(LogType.ERROR), True)
             File.Delete(requestFile)
             Exit Sub
@@ -79,14 +79,14 @@ Module Sign_DKTD_HDDT_01
         End If
 
 
-        If arrTaxcode.Length < 3 Then
+        If loginParts.Length < 3 Then
             WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.ERROR), True)
             File.Delete(requestFile)
             Exit Sub
         End If
-        Dim strHost As String = arrTaxcode(0)
-        Dim username As String = arrTaxcode(1)
-        Dim strPassword As String = arrTaxcode(2)
+        Dim strHost As String = loginParts(0)
+        Dim username As String = loginParts(1)
+        Dim strPassword As String = loginParts(2)
         Dim strCn = "Data Source=" & strHost & ";Initial Catalog=NorsavanNORVARIA; User Id=" & username & "; Password=" & strPassword & ";"
 
         strCn_NORVARIA = "Data Source=" & strHost.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & username.Trim & "; Password=" & strPassword.Trim & ";"
@@ -121,7 +121,7 @@ Module Sign_DKTD_HDDT_01
         Dim baseLinkAPI As String = ""
 
 
-        Dim DataMaster As DataSet = dba.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & taxCodeList & "'", Nothing, CommandType.Text)
+        Dim DataMaster As DataSet = dba.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID & "'", Nothing, CommandType.Text)
         If Not (DataMaster Is Nothing) AndAlso Not (DataMaster.Tables.Count = 0) AndAlso Not (DataMaster.Tables(0).Rows.Count = 0) Then
             Dim dtr As DataRow = DataMaster.Tables(0).Rows(0)
             taxvanCode = Funtion.retString(dtr("TvanCode")).ToUpper
@@ -132,14 +132,14 @@ Module Sign_DKTD_HDDT_01
             baseLink = Funtion.retString(dtr("BaseLink"))
             baseLinkAPI = Funtion.retString(dtr("BaseLinkPortList"))
         Else
-            msgError = "TVAN CONFIG Not FOUND> '" & OID & "|" & taxCodeList & "'"
+            msgError = "TVAN CONFIG Not FOUND> '" & OID & "|" & merchantID & "'"
             WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), False)
             ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
             Exit Sub
         End If
 
         If String.IsNullOrEmpty(baseLink) Then
-            msgError = "TVAN BaseLink CONFIG Not FOUND> '" & OID & "|" & taxCodeList & "'"
+            msgError = "TVAN BaseLink CONFIG Not FOUND> '" & OID & "|" & merchantID & "'"
             WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), False)
             ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
             Exit Sub
