@@ -145,10 +145,8 @@ Module Sign_DKTD_HDDT_01
             Exit Sub
         End If
         Dim epochTime As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-        Dim link_api1 As String = baseLink
-        Dim passcode As String = baseLinkAPI
         Dim link_api As String
-        link_api = norsavanApplicationFunction.RetnAPILink(epochTime, link_api1, passcode, "")
+        link_api = norsavanApplicationFunction.RetnAPILink(epochTime, baseLink, baseLinkAPI, "")
         Dim fileName As String
         Try
 
@@ -235,9 +233,7 @@ Module Sign_DKTD_HDDT_01
                     Dim GUID_VALUE As String = taxvanTaxCode & System.Guid.NewGuid.ToString.ToUpper.Replace("-", "")
 
                     Dim epochTimePost As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-                    Dim link_apiPost As String = baseLink
-                    Dim passcodePost As String = baseLinkAPI
-                    link_api = norsavanApplicationFunction.RetnAPILink(epochTimePost, link_apiPost, passcodePost, "")
+                    link_api = norsavanApplicationFunction.RetnAPILink(epochTimePost, baseLink, baseLinkAPI, "")
 
                     If Not norsavanApplicationFunction.PostTCT_Other(OID, link_api, norsavanApplicationFunction._actTVAN_postToKhai, base64Content, GUID_VALUE, taxvanSiteID, taxCode, "2.0.0", 1, "100", companyName, GTGT_SITEID, GTGT_TaxCode, msgError, "NNT gửi tờ khai") Then
                         WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
@@ -248,10 +244,8 @@ Module Sign_DKTD_HDDT_01
                     ' Update Claim Guid
                     strSQL = " Update TVAN_Declaration set Guid='" & GUID_VALUE & "', OID_Process='" & GUID_VALUE & "' where oid='" & Funtion.SafeSqlStr(OID, True) & "'"
                     Dim epochTime1 As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-                    Dim link_api11 As String = baseLink
-                    Dim passcode1 As String = baseLinkAPI
                     Dim link_api1_1 As String
-                    link_api1_1 = norsavanApplicationFunction.RetnAPILink(epochTime1, link_api11, passcode1, "")
+                    link_api1_1 = norsavanApplicationFunction.RetnAPILink(epochTime1, baseLink, baseLinkAPI, "")
 
                     norsavanApplicationFunction.wsdlDbAccess(link_api1_1 & norsavanApplicationFunction._actTVAN_WSDL, strSQL, msgError, "POS")
 
@@ -281,10 +275,8 @@ Module Sign_DKTD_HDDT_01
             strSQL &= " @TNNT= N'" & Funtion.SafeSqlStr(companyName, True) & "'"
 
             Dim epochTime2 As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-            Dim link_api12 As String = baseLink
-            Dim passcode2 As String = baseLinkAPI
             Dim link_api1_2 As String
-            link_api1_2 = norsavanApplicationFunction.RetnAPILink(epochTime2, link_api12, passcode2, "")
+            link_api1_2 = norsavanApplicationFunction.RetnAPILink(epochTime2, baseLink, baseLinkAPI, "")
 
             norsavanApplicationFunction.wsdlDbAccess(link_api1_2 & norsavanApplicationFunction._actTVAN_WSDL, strSQL, msgError, "POS")
 
