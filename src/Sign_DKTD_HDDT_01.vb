@@ -171,11 +171,11 @@ Module Sign_DKTD_HDDT_01
             Dim taxCode As String = ""
 
             Try
-                Dim xNodeCTu As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/TNNT")
-                companyName = xNodeCTu.InnerText
+                Dim xNodeTNNT As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/TNNT")
+                companyName = xNodeTNNT.InnerText
 
-                Dim xNodeCT_HDon As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/MST")
-                taxCode = xNodeCT_HDon.InnerText
+                Dim xNodeMST As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/MST")
+                taxCode = xNodeMST.InnerText
 
             Catch ex As Exception
                 WriteLogs(False, "TK01/SignProcess", ex.Message, CreateLogFile(LogType.ERROR), True)
