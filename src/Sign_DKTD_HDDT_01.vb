@@ -224,11 +224,10 @@ Module Sign_DKTD_HDDT_01
                 If taxvanCode = "W.VAN" Then
 
                     tvanCodeName = "GARNEVAN"
-                    Dim entCode = OID
                     Dim GTGT_SITEID = gvanTaxCode
                     Dim GTGT_TaxCode = "V" & taxvanTaxCode
 
-                    GTGT_NAME = GTGT_SITEID & entCode.Replace("-", "").ToUpper
+                    GTGT_NAME = GTGT_SITEID & OID.Replace("-", "").ToUpper
 
                     Dim GUID_VALUE As String = taxvanTaxCode & System.Guid.NewGuid.ToString.ToUpper.Replace("-", "")
 
@@ -382,8 +381,7 @@ Module Sign_DKTD_HDDT_01
         strTransform = RemoveSubString(strTransform, "<DSCTSSDung>", "</DSCTSSDung>", subConnect)
 
 
-        Dim xmlIn As String = strTransform
-        File.WriteAllText(saveToFile, xmlIn)
+        File.WriteAllText(saveToFile, strTransform)
 
         Return True
 
