@@ -490,10 +490,10 @@ Public Class SignInvoice
 
                 ' Example: "...\Xsigned.xml" becomes "...\Xsigned.zip". Only the zip bytes are
                 ' kept on the invoice, and the zip file is deleted at once.
-                Dim tmp = InvSignedXmlFile.Replace(".xml", ".zip")
-                CompressFile(InvSignedXmlFile, tmp)
-                invoice.Norvaria_InvcContent = File.ReadAllBytes(tmp)
-                My.Computer.FileSystem.DeleteFile(tmp)
+                Dim zipFile = InvSignedXmlFile.Replace(".xml", ".zip")
+                CompressFile(InvSignedXmlFile, zipFile)
+                invoice.Norvaria_InvcContent = File.ReadAllBytes(zipFile)
+                My.Computer.FileSystem.DeleteFile(zipFile)
                 Dim _strSql As String = ""
                 Dim strMCCQT = ""
                 If invoice.IsMTT Then
