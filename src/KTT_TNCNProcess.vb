@@ -29,7 +29,7 @@ Public Class KTT_TNCNProcess
         _action = "/api/ktt_tncn/get_xml"
 
         Dim xmlHDon = ""
-        Dim isSignedA As Boolean = False
+        Dim isSigned As Boolean = False
         '-----------------------------
         Try
             Dim request = New RestSharp.RestRequest With {
@@ -44,8 +44,7 @@ Public Class KTT_TNCNProcess
             }
             '{'oid':'ABC'','gen_inv_code':1}'
 
-            Dim bodyStr = body.ToString()
-            request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", body.ToString(), RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
             Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "KTT_TNCNProcess/GetXML_ToSign", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)
@@ -68,7 +67,7 @@ Public Class KTT_TNCNProcess
                 Dim xmlContentBase64 As String = Funtion.retString(joData.GetValue("xmlContentBase64"))
                 ' One flag covers the whole voucher; there is no per-party choice as in
                 ' EContractProcess.
-                isSignedA = Funtion.retBoolean(joData.GetValue("signed"))
+                isSigned = Funtion.retBoolean(joData.GetValue("signed"))
 
                 xmlHDon = Util.DecodeBase64(xmlContentBase64)
             Else
@@ -80,7 +79,7 @@ Public Class KTT_TNCNProcess
             _errorMessage = Util.GetExMsg(ex)
             Return New W_API_Result(False, _errorMessage, "Exception")
         End Try
-        Return New W_API_Result(True, xmlHDon, isSignedA, _dateNow)
+        Return New W_API_Result(True, xmlHDon, isSigned, _dateNow)
     End Function
 
     'SIGN AND POST BACK TO SERVER.
@@ -91,16 +90,15 @@ Public Class KTT_TNCNProcess
         _errorMessage = ""
         Dim ktt_xml As String = ""
 
-        ' Despite the names, DSCKS/TCTTNhap goes into the argument slot that EContractProcess
-        ' fills with the signature node, and CTu/DLCTu into the data slot. The reference Id is
+        ' The signature goes under DSCKS/TCTTNhap and covers CTu/DLCTu. The reference Id is
         ' "ktt-" plus a lowercase GUID-based string, new on every call, and the sign date is
         ' _dateNow.
-        Dim xSignTag As String = "//CTu/DLCTu"
-        Dim xDataTag As String = "//CTu/DSCKS/TCTTNhap"
+        Dim xDataTag As String = "//CTu/DLCTu"
+        Dim xSignTag As String = "//CTu/DSCKS/TCTTNhap"
         '-------------------------------------------------
-        Dim xmlDoc_ = signerToken.SignXmlContent(xmlDoc, _dateNow, xDataTag, xSignTag, "ktt-" & Util.RandomStringByGuid.ToLower(), True, False, False)
+        Dim signedDoc = signerToken.SignXmlContent(xmlDoc, _dateNow, xSignTag, xDataTag, "ktt-" & Util.RandomStringByGuid.ToLower(), True, False, False)
         '-----------------------------------------------------
-        If xmlDoc_ Is Nothing Then
+        If signedDoc Is Nothing Then
             ' Only a Nothing result is handled here; an exception from signing is not caught and
             ' reaches the caller.
             _errorMessage = signerToken.message
@@ -108,7 +106,7 @@ Public Class KTT_TNCNProcess
         End If
 
         '-----------------------------------------------------
-        ktt_xml = xmlDoc_.InnerXml
+        ktt_xml = signedDoc.InnerXml
         '-----------------------------------------------------
 
         Dim ktt_xml_b64 As String = Util.EncodeBase64(ktt_xml)
@@ -128,8 +126,7 @@ Public Class KTT_TNCNProcess
                 New JProperty("tokenSerial", signerToken.GetSerialNumber())
             }
 
-            Dim bodyStr = body.ToString()
-            request.AddParameter("application/json; charset=utf-8", bodyStr, RestSharp.ParameterType.RequestBody)
+            request.AddParameter("application/json; charset=utf-8", body.ToString(), RestSharp.ParameterType.RequestBody)
             Dim response = _restClient.Execute(request)
             Dim rsString = Funtion.retString(response.Content)
             Util.WriteLogs(True, "KTT_TNCNProcess/SignNPostXML", "RS:" & rsString, Util.CreateLogFile(Util.LogType.INFO), False)

@@ -16,17 +16,17 @@ Module Sign_DKTD_HDDT_01
         Dim listFile = Directory.GetFiles(DataPath, "DKTD_HDDT_01_*.log")
 
         If listFile.Length = 0 Then Exit Sub
-        Dim zipFile As String = listFile(0)
-        WriteLogs(True, "LoadDataFile START", zipFile, CreateLogFile(LogType.INFO), True)
+        Dim requestFile As String = listFile(0)
+        WriteLogs(True, "LoadDataFile START", requestFile, CreateLogFile(LogType.INFO), True)
         ' Read whole file to String
         Dim wholeFile = ""
         Dim strData = ""
         Try
-            wholeFile = File.ReadAllText(zipFile)
+            wholeFile = File.ReadAllText(requestFile)
             strData = DecryptNORSAVAN(wholeFile, decKey)
         Catch ex As Exception
             WriteLogs(False, "LoadDataFile", ex.Message, CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End Try
 
@@ -35,7 +35,7 @@ Module Sign_DKTD_HDDT_01
         Try
             If data.Length < 9 Then
                 WriteLogs(False, "LoadDataFile", "Missing partition data (only " & data.Length & " / 9 fields", CreateLogFile(LogType.ERROR), True)
-                File.Delete(zipFile)
+                File.Delete(requestFile)
                 Exit Sub
             End If
 
@@ -43,28 +43,28 @@ Module Sign_DKTD_HDDT_01
             Dim REQ As String = data(0)
             If REQ.ToUpper <> "DKTD_HDDT_01" Then
                 ' not my request
-                File.Delete(zipFile)
+                File.Delete(requestFile)
                 Exit Sub
             End If
         Catch ex As Exception
-            WriteLogs(False, "File.Delete", "Lỗi xóa file: " & zipFile, CreateLogFile(LogType.ERROR), True)
+            WriteLogs(False, "File.Delete", "Lỗi xóa file: " & requestFile, CreateLogFile(LogType.ERROR), True)
 
         End Try
         Dim signStatus = data(1)
         Dim objTaxcodeInfo = data(2).Split(":")
-        Dim XML_NAME = data(3)
+        Dim processName = data(3)
         Dim OID = data(4)
 
-        Dim REF_ID = data(5)
-        Dim REF_TAX_INFO = data(6)
-        Dim arrTaxcode = data(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
+        Dim reportBaseAPI = data(5)
+        Dim reportAction = data(6)
+        Dim loginParts = data(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
 
 
-        Dim taxCodeList = data(8)
-        taxCodeList = taxCodeList.Replace("'", "").Trim
-        If taxCodeList = "" Then
+        Dim merchantID = data(8)
+        merchantID = merchantID.Replace("'", "").Trim
+        If merchantID = "" Then
             WriteLogs(False, "LoadDataFile", "Missing merchantID fields", CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End If
 
@@ -79,20 +79,20 @@ Module Sign_DKTD_HDDT_01
         End If
 
 
-        If arrTaxcode.Length < 3 Then
+        If loginParts.Length < 3 Then
             WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End If
-        Dim strHost As String = arrTaxcode(0)
-        Dim username As String = arrTaxcode(1)
-        Dim strPassword As String = arrTaxcode(2)
+        Dim strHost As String = loginParts(0)
+        Dim username As String = loginParts(1)
+        Dim strPassword As String = loginParts(2)
         Dim strCn = "Data Source=" & strHost & ";Initial Catalog=NorsavanNORVARIA; User Id=" & username & "; Password=" & strPassword & ";"
 
         strCn_NORVARIA = "Data Source=" & strHost.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & username.Trim & "; Password=" & strPassword.Trim & ";"
         strCn_PVAT = "Data Source=" & strHost.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & username.Trim & "; Password=" & strPassword.Trim & ";"
 
-        ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "RECEIVE", "OK", "")
+        ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "RECEIVE", "OK", "")
 
         Dim isCheckAllowCKS As Boolean = True
         Dim strMST As String
@@ -101,12 +101,12 @@ Module Sign_DKTD_HDDT_01
             isCheckAllowCKS = IIf(objTaxcodeInfo(0) = "DN", True, False)
         Else
             WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & data(2), CreateLogFile(LogType.ERROR), True)
-            File.Delete(zipFile)
+            File.Delete(requestFile)
             Exit Sub
         End If
 
 
-        File.Delete(zipFile)
+        File.Delete(requestFile)
         WriteLogs(False, "getFile", requestID & " | Thực thi request start ", CreateLogFile(LogType.DEBUG), True)
         Dim msgError = ""
 
@@ -121,7 +121,7 @@ Module Sign_DKTD_HDDT_01
         Dim baseLinkAPI As String = ""
 
 
-        Dim DataMaster As DataSet = dba.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & taxCodeList & "'", Nothing, CommandType.Text)
+        Dim DataMaster As DataSet = dba.SelectQuery("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID & "'", Nothing, CommandType.Text)
         If Not (DataMaster Is Nothing) AndAlso Not (DataMaster.Tables.Count = 0) AndAlso Not (DataMaster.Tables(0).Rows.Count = 0) Then
             Dim dtr As DataRow = DataMaster.Tables(0).Rows(0)
             taxvanCode = Funtion.retString(dtr("TvanCode")).ToUpper
@@ -132,23 +132,21 @@ Module Sign_DKTD_HDDT_01
             baseLink = Funtion.retString(dtr("BaseLink"))
             baseLinkAPI = Funtion.retString(dtr("BaseLinkPortList"))
         Else
-            msgError = "TVAN CONFIG Not FOUND> '" & OID & "|" & taxCodeList & "'"
+            msgError = "TVAN CONFIG Not FOUND> '" & OID & "|" & merchantID & "'"
             WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), False)
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
             Exit Sub
         End If
 
         If String.IsNullOrEmpty(baseLink) Then
-            msgError = "TVAN BaseLink CONFIG Not FOUND> '" & OID & "|" & taxCodeList & "'"
+            msgError = "TVAN BaseLink CONFIG Not FOUND> '" & OID & "|" & merchantID & "'"
             WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), False)
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
             Exit Sub
         End If
         Dim epochTime As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-        Dim link_api1 As String = baseLink
-        Dim passcode As String = baseLinkAPI
         Dim link_api As String
-        link_api = norsavanApplicationFunction.RetnAPILink(epochTime, link_api1, passcode, "")
+        link_api = norsavanApplicationFunction.RetnAPILink(epochTime, baseLink, baseLinkAPI, "")
         Dim fileName As String
         Try
 
@@ -161,7 +159,7 @@ Module Sign_DKTD_HDDT_01
             Dim xmlFileTemp = IO.Path.Combine(outputDir, fileName)
             If Not CreateXMLFile_API(currentPath, OID, xmlFileTemp, msgError, link_api) Then
                 WriteLogs(False, "SignProcess - TK01", msgError, CreateLogFile(LogType.ERROR), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                 Exit Sub
             End If
 
@@ -173,15 +171,15 @@ Module Sign_DKTD_HDDT_01
             Dim taxCode As String = ""
 
             Try
-                Dim xNodeCTu As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/TNNT")
-                companyName = xNodeCTu.InnerText
+                Dim xNodeTNNT As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/TNNT")
+                companyName = xNodeTNNT.InnerText
 
-                Dim xNodeCT_HDon As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/MST")
-                taxCode = xNodeCT_HDon.InnerText
+                Dim xNodeMST As XmlNode = xDoc.SelectSingleNode("//TKhai/DLTKhai/TTChung/MST")
+                taxCode = xNodeMST.InnerText
 
             Catch ex As Exception
                 WriteLogs(False, "TK01/SignProcess", ex.Message, CreateLogFile(LogType.ERROR), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "EXCEPTION", "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "EXCEPTION", "")
 
                 Exit Sub
             End Try
@@ -191,7 +189,7 @@ Module Sign_DKTD_HDDT_01
             If isCheckAllowCKS Then
                 If Not tokenInfo.SelectTokenForMerchant(strMST, "", False, "") Then
                     WriteLogs(False, "SelectTokenForMerchant", "Không tìm thấy token cks, mst: " & strMST, CreateLogFile(LogType.ERROR), True)
-                    ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "TOKEN_NOT_FOUND", "")
+                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "TOKEN_NOT_FOUND", "")
                     Exit Sub
                 End If
             End If
@@ -203,14 +201,14 @@ Module Sign_DKTD_HDDT_01
 
             If Not isSigned Then
                 WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & tokenInfo.message, CreateLogFile(LogType.DEBUG), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "TOKEN_FAIL", "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "TOKEN_FAIL", "")
 
                 Exit Sub
             End If
             WriteLogs(True, "OK", requestID & "1.SIGN  DONE", CreateLogFile(LogType.DEBUG), True)
             If Not File.Exists(xmlFileSigned) Then
                 WriteLogs(True, "OK", requestID & "1.1.CHECK File SIGN  FAIL: " & tokenInfo.message, CreateLogFile(LogType.DEBUG), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "NO_SIGNED_FILE", "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "NO_SIGNED_FILE", "")
 
                 Exit Sub
             End If
@@ -226,38 +224,33 @@ Module Sign_DKTD_HDDT_01
                 If taxvanCode = "W.VAN" Then
 
                     tvanCodeName = "GARNEVAN"
-                    Dim entCode = OID
                     Dim GTGT_SITEID = gvanTaxCode
                     Dim GTGT_TaxCode = "V" & taxvanTaxCode
 
-                    GTGT_NAME = GTGT_SITEID & entCode.Replace("-", "").ToUpper
+                    GTGT_NAME = GTGT_SITEID & OID.Replace("-", "").ToUpper
 
                     Dim GUID_VALUE As String = taxvanTaxCode & System.Guid.NewGuid.ToString.ToUpper.Replace("-", "")
 
                     Dim epochTimePost As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-                    Dim link_apiPost As String = baseLink
-                    Dim passcodePost As String = baseLinkAPI
-                    link_api = norsavanApplicationFunction.RetnAPILink(epochTimePost, link_apiPost, passcodePost, "")
+                    link_api = norsavanApplicationFunction.RetnAPILink(epochTimePost, baseLink, baseLinkAPI, "")
 
                     If Not norsavanApplicationFunction.PostTCT_Other(OID, link_api, norsavanApplicationFunction._actTVAN_postToKhai, base64Content, GUID_VALUE, taxvanSiteID, taxCode, "2.0.0", 1, "100", companyName, GTGT_SITEID, GTGT_TaxCode, msgError, "NNT gửi tờ khai") Then
                         WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                        ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                        ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                         Exit Sub
                     End If
 
                     ' Update Claim Guid
                     strSQL = " Update TVAN_Declaration set Guid='" & GUID_VALUE & "', OID_Process='" & GUID_VALUE & "' where oid='" & Funtion.SafeSqlStr(OID, True) & "'"
                     Dim epochTime1 As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-                    Dim link_api11 As String = baseLink
-                    Dim passcode1 As String = baseLinkAPI
                     Dim link_api1_1 As String
-                    link_api1_1 = norsavanApplicationFunction.RetnAPILink(epochTime1, link_api11, passcode1, "")
+                    link_api1_1 = norsavanApplicationFunction.RetnAPILink(epochTime1, baseLink, baseLinkAPI, "")
 
                     norsavanApplicationFunction.wsdlDbAccess(link_api1_1 & norsavanApplicationFunction._actTVAN_WSDL, strSQL, msgError, "POS")
 
                     If msgError <> "" Then
                         WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                        ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                        ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                         Exit Sub
                     End If
                     norsavanApplicationFunction.RequestToServer_IntegrateTVAN_Other(OID, GUID_VALUE, "100")
@@ -267,7 +260,7 @@ Module Sign_DKTD_HDDT_01
                 If tvanCodeName = "" Then
                     msgError = "TVAN CONFIG NOT FOUND> TvanCode:" & taxvanCode
                     WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                    ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                     Exit Sub
                 End If
             Else
@@ -281,19 +274,17 @@ Module Sign_DKTD_HDDT_01
             strSQL &= " @TNNT= N'" & Funtion.SafeSqlStr(companyName, True) & "'"
 
             Dim epochTime2 As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
-            Dim link_api12 As String = baseLink
-            Dim passcode2 As String = baseLinkAPI
             Dim link_api1_2 As String
-            link_api1_2 = norsavanApplicationFunction.RetnAPILink(epochTime2, link_api12, passcode2, "")
+            link_api1_2 = norsavanApplicationFunction.RetnAPILink(epochTime2, baseLink, baseLinkAPI, "")
 
             norsavanApplicationFunction.wsdlDbAccess(link_api1_2 & norsavanApplicationFunction._actTVAN_WSDL, strSQL, msgError, "POS")
 
             If msgError <> "" Then
                 WriteLogs(False, "SignProcess", msgError, CreateLogFile(LogType.ERROR), True)
-                ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", msgError, "")
+                ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
                 Exit Sub
             End If
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "SIGNED", "OK", "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "SIGNED", "OK", "")
 
         Catch ex As Exception
             Dim errMsg As String = ex.Message
@@ -302,7 +293,7 @@ Module Sign_DKTD_HDDT_01
             End If
 
             WriteLogs(False, "Exception", requestID & " | " & errMsg, CreateLogFile(LogType.ERROR), True)
-            ReportSignStatus(requestID, REF_ID, REF_TAX_INFO, XML_NAME, "ERROR", "Exception", "")
+            ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "Exception", "")
         End Try
 
     End Sub
@@ -390,8 +381,7 @@ Module Sign_DKTD_HDDT_01
         strTransform = RemoveSubString(strTransform, "<DSCTSSDung>", "</DSCTSSDung>", subConnect)
 
 
-        Dim xmlIn As String = strTransform
-        File.WriteAllText(saveToFile, xmlIn)
+        File.WriteAllText(saveToFile, strTransform)
 
         Return True
 

@@ -46,7 +46,7 @@ Public Class Sign_Invoice_ByBuyer
     ''' </summary>
     Public Sub SignInvoice_ByBuyer_v20()
         Try
-            Dim inCustID As String = ""
+            Dim cryptKey As String = ""
             Dim dirInv As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             Dim InDir As String = dirInv & "\DATA"
             Funtion.DirExistsFolder(InDir)
@@ -62,7 +62,7 @@ Public Class Sign_Invoice_ByBuyer
 
                 Try
                     strData = File.ReadAllText(filePath)
-                    decData = Util.DecryptNORSAVAN(strData, inCustID)
+                    decData = Util.DecryptNORSAVAN(strData, cryptKey)
                 Catch ex As Exception
                     Util.WriteLogs(False, "LoadDataFile", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), True)
 
@@ -101,7 +101,7 @@ Public Class Sign_Invoice_ByBuyer
                 Dim pstrUsrName As String = partData(6)
                 Dim pstrPwrd As String = partData(7)
                 Dim pstrCn As String = "Data Source=" & pstrServerName.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & pstrUsrName.Trim & "; Password=" & pstrPwrd.Trim & ";"
-                Dim serConEnc As String = Util.EncryptNORSAVAN(pstrServerName & "|-|" & pstrUsrName & "|-|" & pstrPwrd, inCustID)
+                Dim serConEnc As String = Util.EncryptNORSAVAN(pstrServerName & "|-|" & pstrUsrName & "|-|" & pstrPwrd, cryptKey)
 
                 Dim retSign As String = ""
                 If taxcodeToSign <> "" Then
@@ -284,14 +284,14 @@ Public Class Sign_Invoice_ByBuyer
     ''' unsigned text. invCode here receives the document name from SignInvoice.
     ''' </summary>
     Private Function SignXml(ByRef xmlContent As String, customerTaxCode As String, invCode As String, Optional signID As String = "buyer", Optional SessID As String = "", Optional pstrCN As String = "") As String
-        Dim files As String = Util.CreateSafeStr(invCode)
+        Dim safeName As String = Util.CreateSafeStr(invCode)
         ' Two documents whose names give the same safe string, or that fall back within the same
         ' second, share one temp file.
-        If files = "" Then files = DateTime.Now.ToString("yyyyMMddHis")
+        If safeName = "" Then safeName = DateTime.Now.ToString("yyyyMMddHis")
 
         Dim tmpPath As String = Path.Combine(Application.StartupPath, "temp")
         Directory.CreateDirectory(tmpPath)
-        Dim tmpFile As String = Path.Combine(tmpPath, files & ".xml")
+        Dim tmpFile As String = Path.Combine(tmpPath, safeName & ".xml")
         File.WriteAllText(tmpFile, xmlContent)
 
         ' Detection is by substring: both "<HDon>" and "<DSCKS>" must appear exactly like this, so

@@ -42,7 +42,7 @@ Public Class Sign_Invoice_BySeller
         End Try
     End Sub
     Public Function Sign_Invoice() As Boolean
-        Dim _iv As String = ""
+        Dim cryptKey As String = ""
         Dim AppPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
         Dim tmpDir = AppPath & "\DATA"
         DirExistsFolder(tmpDir)
@@ -90,7 +90,7 @@ Public Class Sign_Invoice_BySeller
             Dim strData As String = ""
             Try
                 eStr = File.ReadAllText(m_File)
-                strData = Util.DecryptNORSAVAN(eStr, _iv)
+                strData = Util.DecryptNORSAVAN(eStr, cryptKey)
             Catch ex As Exception
                 Util.WriteLogs(False, "LoadDataFile", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), True)
                 File.Delete(m_File)
@@ -147,7 +147,7 @@ Public Class Sign_Invoice_BySeller
             End If
 
 
-            Dim _ValuExc As String = "", _CmpnID As String = "", _SampleID As String = "", __OID As String = ""
+            Dim _ValuExc As String = "", _CmpnID As String = "", _SampleID As String = "", _reqUser As String = ""
             Dim _Req_Date As DateTime = Now, isTT78_BTH As Boolean = False
 
             ' Requests naming either of these two server values are dropped without any listener
@@ -156,7 +156,7 @@ Public Class Sign_Invoice_BySeller
                 File.Delete(m_File)
                 Continue For
             Else
-                Dim sendParams = Util.EncryptNORSAVAN(_SQLIP & "|-|" & _SQLUSER & "|-|" & _SQLPASS, _iv)
+                Dim sendParams = Util.EncryptNORSAVAN(_SQLIP & "|-|" & _SQLUSER & "|-|" & _SQLPASS, cryptKey)
                 ' These shared connection strings are rebuilt for each request. GetSigntoken,
                 ' TranferMTT, Norvaria_Response and the queries below all read strCn_NORVARIA, so it must
                 ' be set before any of them.
@@ -196,7 +196,7 @@ Public Class Sign_Invoice_BySeller
                             _ValuExc = row("ValuExc")
                             _CmpnID = row("MerchantID")
                             _SampleID = row("SampleID")
-                            __OID = row("ValuExc")
+                            _reqUser = row("ValuExc")
                             _Req_Date = row("Req_Date")
                             isTT78 = CBool(row("IsTT78"))
                             isTT78_BTH = retBoolean(row("IsUseBTH"))
@@ -275,22 +275,22 @@ Public Class Sign_Invoice_BySeller
                                         If isTT78 And isTT78_BTH = False Then
                                             Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN START", Util.CreateLogFile(Util.LogType.INFO), False)
                                             Dim resErr As String = ""
-                                            Dim tranState As String = ""
-                                            Dim idTranfer As String = ""
-                                            Dim m_xt As DataTable
-                                            Dim SyncMCQT As String = ""
-                                            Dim _InvcCode As String = ""
+                                            Dim tvanCode As String = ""
+                                            Dim mccqt As String = ""
+                                            Dim dtInvoice As DataTable
+                                            Dim tvanBaseURL As String = ""
+                                            Dim dbTVANConnStr As String = ""
                                             ' Rows(0) requires the signed invoice to exist in
                                             ' Norvaria_Invoices under this OID.
-                                            m_xt = Funtion.ConnectSQL_SR.getDataDs("select top(1) InvcCode,invcSign from Norvaria_Invoices with(nolock) where OID= '" & SqlText(_oID) & "'", strCn_NORVARIA, True).Tables(0)
+                                            dtInvoice = Funtion.ConnectSQL_SR.getDataDs("select top(1) InvcCode,invcSign from Norvaria_Invoices with(nolock) where OID= '" & SqlText(_oID) & "'", strCn_NORVARIA, True).Tables(0)
                                             retKey = ""
-                                            Dim mID As String = norsavanApplicationFunction.InsTVANRequest(_oID, m_xt.Rows(0)("InvcCode"), _SampleID, m_xt.Rows(0)("invcSign"), _CmpnID, "", "", resErr, _InvcCode, retKey, idTranfer, tranState, SyncMCQT, _signerToken)
+                                            Dim mID As String = norsavanApplicationFunction.InsTVANRequest(_oID, dtInvoice.Rows(0)("InvcCode"), _SampleID, dtInvoice.Rows(0)("invcSign"), _CmpnID, "", "", resErr, dbTVANConnStr, retKey, mccqt, tvanCode, tvanBaseURL, _signerToken)
                                             Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN - MTDiep>>" & mID, Util.CreateLogFile(Util.LogType.INFO), False)
                                             If resErr <> "" Then Util.WriteLogs(False, "NORVARIA_Sign", _oID & "-> TVAN - ERROR>>" & resErr, Util.CreateLogFile(Util.LogType.INFO), False)
 
                                             If mID IsNot Nothing AndAlso mID <> "" Then
-                                                If tranState.ToUpper <> "W.VAN" Then ReLoad_MCCQT(mID, _InvcCode, SyncMCQT)
-                                                Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN - OK: " & tranState.ToUpper, Util.CreateLogFile(Util.LogType.INFO), False)
+                                                If tvanCode.ToUpper <> "W.VAN" Then ReLoad_MCCQT(mID, dbTVANConnStr, tvanBaseURL)
+                                                Util.WriteLogs(True, "NORVARIA_Sign", _oID & "-> TVAN - OK: " & tvanCode.ToUpper, Util.CreateLogFile(Util.LogType.INFO), False)
                                             Else
                                                 ' Signing has already succeeded at this point. The
                                                 ' response row and the DONE or warning status below
@@ -302,7 +302,7 @@ Public Class Sign_Invoice_BySeller
 
                                         ' Norvaria_Response removes the queue row and records the
                                         ' response in one batch.
-                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
 
                                         ' A certificate-expiry warning still counts as a
                                         ' successful sign. "TOKEN_EXP_WARNING|5 days" is reported
@@ -318,7 +318,7 @@ Public Class Sign_Invoice_BySeller
                                     Else
                                         ' The request row is deleted even on failure. The request
                                         ' is not picked up again from the queue.
-                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(False, "NORVARIA_Sign", _oID & "-> FAIL: " & resDesc, Util.CreateLogFile(Util.LogType.ERROR), False)
 
                                         ' The first matching marker decides the status, so the
@@ -345,19 +345,19 @@ Public Class Sign_Invoice_BySeller
                                 Case 4, 6
                                     Dim retKey As String = ""
                                     If norsavanApplicationFunction.NORVARIA_Cancel(_oID, "Auto on server", _signerToken, retKey) Then
-                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(True, "NORVARIA_Cancel", _oID & "-> OK", Util.CreateLogFile(Util.LogType.INFO), False)
                                     Else
-                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(False, "NORVARIA_Cancel", _oID & "-> FAIL", Util.CreateLogFile(Util.LogType.ERROR), False)
                                     End If
                                 Case 5
                                     Dim retKey As String = ""
                                     If norsavanApplicationFunction.NORVARIA_Convert(_oID, "Auto on server", _signerToken, retKey) Then
-                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(True, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(True, "NORVARIA_Convert", _oID & "-> OK", Util.CreateLogFile(Util.LogType.INFO), False)
                                     Else
-                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, __OID, _Req_Date)
+                                        Norvaria_Response(False, _oID, _ValuExc, _CmpnID, _SampleID, _reqUser, _Req_Date)
                                         Util.WriteLogs(False, "NORVARIA_Convert", _oID & "-> FAIL", Util.CreateLogFile(Util.LogType.ERROR), False)
                                     End If
                             End Select
@@ -748,9 +748,9 @@ Public Class Sign_Invoice_BySeller
             Try
                 mXML.LoadXml(sXML)
 
-                Dim currentUnixSec As DateTime = get_res.returnDate
+                Dim returnDate As DateTime = get_res.returnDate
                 ' The date returned with the XML is passed to SignNPostXML, not the local clock.
-                get_res = mInvoice.SignNPostXML(mXML, currentUnixSec, Nothing)
+                get_res = mInvoice.SignNPostXML(mXML, returnDate, Nothing)
             Catch ex As Exception
                 Util.ReportSignStatus(mSession, apiURL, reportAction, keyID, "ERROR", Util.GetExMsg(ex), oRequest)
                 Continue For

@@ -15,8 +15,8 @@ Module Sign_TNCN
     ''' </summary>
     Public Sub SignProcess()
         Dim dec_key = ""
-        Dim job_code As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
-        Dim dataFolder As String = job_code & "\DATA"
+        Dim appFolder As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
+        Dim dataFolder As String = appFolder & "\DATA"
         DirExistsFolder(dataFolder)
 
         Dim files = Directory.GetFiles(dataFolder, "TNCN_*.log")
@@ -48,18 +48,18 @@ Module Sign_TNCN
 
         ' Field layout: 0 type, 1 template type, 2 "prefix:taxcode", 3 process name, 4 oid, 5
         ' report base URL, 6 report action, 7 connection parts, 8 merchant ID, 9 optional CANCEL.
-        Dim aver As String() = xmlDecData.Split(";"c)
+        Dim fields As String() = xmlDecData.Split(";"c)
 
         'minimal 9 partitions
         Try
             ' Short requests are deleted and logged without any status report.
-            If aver.Length < 9 Then
-                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & aver.Length & " / 9 fields", CreateLogFile(LogType.[ERROR]), True)
+            If fields.Length < 9 Then
+                WriteLogs(False, "LoadDataFile", "Missing partition data (only " & fields.Length & " / 9 fields", CreateLogFile(LogType.[ERROR]), True)
                 IO.File.Delete(fileName)
                 Exit Sub
             End If
 
-            Dim invType = aver(0)
+            Dim invType = fields(0)
             ' The type check ignores case; other types are deleted silently.
             If invType.ToUpper <> "TNCN" Then
                 File.Delete(fileName)
@@ -69,25 +69,25 @@ Module Sign_TNCN
             WriteLogs(False, "File.Delete", "Lỗi xóa file: " & fileName, CreateLogFile(LogType.[ERROR]), True)
         End Try
 
-        Dim tempType = aver(1)
-        Dim objTaxcodeInfo = aver(2).Split(":"c)
-        Dim processName As String = aver(3)
-        Dim oid = aver(4)
-        Dim reportBaseAPI = aver(5)
-        Dim reportAction = aver(6)
+        Dim tempType = fields(1)
+        Dim objTaxcodeInfo = fields(2).Split(":"c)
+        Dim processName As String = fields(3)
+        Dim oid = fields(4)
+        Dim reportBaseAPI = fields(5)
+        Dim reportAction = fields(6)
         ' Parts are separated by "(-_-)!" and read as server, user and password in that order;
         ' fewer than three parts deletes the request below.
-        Dim invDataRaw = aver(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
+        Dim loginParts = fields(7).Split(New String() {"(-_-)!"}, StringSplitOptions.None)
 
-        Dim merchantID = aver(8)
+        Dim merchantID = fields(8)
         Dim merchantName = ""
         Dim merchantTaxcode = ""
         Dim markCancel As Boolean = False
 
         'Optional
-        If aver.Length > 9 Then
+        If fields.Length > 9 Then
             'CANCEL
-            Dim tempCancel As String = aver(9)
+            Dim tempCancel As String = fields(9)
             ' Case-insensitive; cancelling changes the stored procedure flag, the update statement
             ' and the tChat value.
             If tempCancel.ToUpper = "CANCEL" Then
@@ -108,16 +108,16 @@ Module Sign_TNCN
             End If
         End If
 
-        If invDataRaw.Length < 3 Then
+        If loginParts.Length < 3 Then
             WriteLogs(False, "LoadDataFile", "Missing server, user or password", CreateLogFile(LogType.[ERROR]), True)
             IO.File.Delete(fileName)
             Exit Sub
         End If
-        Dim tempHSM = invDataRaw(0)
-        Dim tempACC = invDataRaw(1)
-        Dim tempPRS = invDataRaw(2)
+        Dim sqlServer = loginParts(0)
+        Dim sqlUser = loginParts(1)
+        Dim sqlPassword = loginParts(2)
 
-        _dbInvConnStr = "Data Source=" & tempHSM & ";Initial Catalog=NorsavanNORVARIA; User Id=" & tempACC & "; Password=" & tempPRS & ";"
+        _dbInvConnStr = "Data Source=" & sqlServer & ";Initial Catalog=NorsavanNORVARIA; User Id=" & sqlUser & "; Password=" & sqlPassword & ";"
 
         ' RECEIVE is sent before the taxcode field is validated, so a malformed field ends with
         ' only RECEIVE reported.
@@ -134,7 +134,7 @@ Module Sign_TNCN
             IsGetTokenViaDN = IIf(objTaxcodeInfo(0) = "DN", True, False)
 
         Else
-            WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & aver(2), CreateLogFile(LogType.[ERROR]), True)
+            WriteLogs(False, "File.Delete", "objTaxcodeInfo invalid format: " & fields(2), CreateLogFile(LogType.[ERROR]), True)
             File.Delete(fileName)
             Exit Sub
         End If
@@ -149,8 +149,8 @@ Module Sign_TNCN
 
 
         ' CreateXMLFile reads its data through strCn_NORVARIA, not through _dbInvConnStr.
-        strCn_NORVARIA = "Data Source=" & tempHSM.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & tempACC.Trim & "; Password=" & tempPRS.Trim & ";"
-        strCn_PVAT = "Data Source=" & tempHSM.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & tempACC.Trim & "; Password=" & tempPRS.Trim & ";"
+        strCn_NORVARIA = "Data Source=" & sqlServer.Trim & ";Initial Catalog=NorsavanNORVARIA; User Id= " & sqlUser.Trim & "; Password=" & sqlPassword.Trim & ";"
+        strCn_PVAT = "Data Source=" & sqlServer.Trim & ";Initial Catalog=NorsavanControlNORVARIA; User Id= " & sqlUser.Trim & "; Password=" & sqlPassword.Trim & ";"
 
         Dim dbHandler As New DBHelpEx(_dbInvConnStr, 36000, True)
 
@@ -223,7 +223,7 @@ Module Sign_TNCN
             Dim signFolder = ""
             ' CreateXMLFile overwrites this with the row's invoice date.
             Dim sendDate As Date = Now
-            Dim SendId = ""
+            Dim sampleID = ""
 
             Dim xmlFilePath As String = Path.Combine(signFolder, oid & ".xml")
 
@@ -231,7 +231,7 @@ Module Sign_TNCN
             ' and mailing.
             If Not CreateXMLFile(oid, merchantID, merchantName, merchantTaxcode,
                                  xmlFile, signFolder, isSigned,
-                                 SendId, Invccode, InvcSign, sendDate, PrivateCode,
+                                 sampleID, Invccode, InvcSign, sendDate, PrivateCode,
                                  buyerEmail, buyerCsID, buyerTaxCode, buyerDisplayName, ReferenNo, CmpnKey, govTaxcode, markCancel) Then
                 ' errorTvan is still empty here; the detail is in the SQL log written by
                 ' CreateXMLFile.
@@ -250,13 +250,13 @@ Module Sign_TNCN
             ' Uses the same slug as the raw file name, e.g. "tncn-" followed by CreateSlug(oid,
             ' "-", 32).
             Dim signID = "tncn" & "-" & CreateSlug(oid, "-", 32)
-            Dim sign3 As New SignTokenEx
+            Dim signer As New SignTokenEx
 
             If IsGetTokenViaDN = True Then
-                If Not sign3.SelectTokenForMerchant(taxcode, "", False, "") Then
+                If Not signer.SelectTokenForMerchant(taxcode, "", False, "") Then
 
                     WriteLogs(False, "SelectTokenForMerchant", "Không tìm thấy token cks, mst: " & taxcode, CreateLogFile(LogType.[ERROR]), True)
-                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", sign3.message)
+                    ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", signer.message)
                     Exit Sub
                 End If
             End If
@@ -270,13 +270,13 @@ Module Sign_TNCN
 
             ' The signature goes under //CTu/DSCKS/TCTTNhap and covers the //CTu/DLCTu node
             ' carrying signID.
-            Dim isTokenSignSuccess = sign3.SignXmlFile_Ex2(xmlFile,
+            Dim isTokenSignSuccess = signer.SignXmlFile_Ex2(xmlFile,
                                                        signedXmlFile, Now,
                                                        "//CTu/DSCKS/TCTTNhap",
                                                        "//CTu/DLCTu",
                                                        signID)
             If Not isTokenSignSuccess Then
-                WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & sign3.message, CreateLogFile(LogType.DEBUG), True)
+                WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & signer.message, CreateLogFile(LogType.DEBUG), True)
 
                 ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "TOKEN_FAIL")
                 Exit Sub
@@ -287,7 +287,7 @@ Module Sign_TNCN
             ' Nếu ko có file -> Gửi thông báo
             '-----------------------------------
             If Not File.Exists(signedXmlFile) Then
-                WriteLogs(True, "OK", requestID & "1.1.CHECK File SIGN  FAIL: " & sign3.message, CreateLogFile(LogType.DEBUG), True)
+                WriteLogs(True, "OK", requestID & "1.1.CHECK File SIGN  FAIL: " & signer.message, CreateLogFile(LogType.DEBUG), True)
 
                 ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", "NO_SIGNED_FILE")
                 Exit Sub
@@ -303,8 +303,7 @@ Module Sign_TNCN
 
             'Update_Sample_Signed
             Dim strUpdateQuery As String = ""
-            ' SendId holds the SampleID from the data row.
-            strUpdateQuery = " Update   Norvaria_Sample_Range set SampleActive = 1 where SampleID = '" & SendId.Replace("'", "''") & "' and SampleNo = '" & Invccode.Replace("'", "''") & "';" & vbCrLf
+            strUpdateQuery = " Update   Norvaria_Sample_Range set SampleActive = 1 where SampleID = '" & sampleID.Replace("'", "''") & "' and SampleNo = '" & Invccode.Replace("'", "''") & "';" & vbCrLf
             ' Date part comes from the invoice date and the time part from the current clock, to
             ' milliseconds.
             Dim strUPdate As String = "Invc_signedDate = '" & sendDate.ToString("yyyy-MM-dd") & " " & Now.ToString("HH:mm:ss.fff") & "',"
@@ -317,7 +316,7 @@ Module Sign_TNCN
                         " SignUser='APPCLIENT', Invc_signed = 1 where OID = '" & oid.Replace("'", "''") & "';"
 
             ' The update statements are handed to NORVARIA_ContentPublic_v22 rather than run here.
-            NORVARIA_ContentPublic_v22(merchantID, SendId, oid, base64Content, Invccode, InvcSign, sendDate, PrivateCode, buyerCsID, buyerTaxCode, buyerDisplayName, ReferenNo, CmpnKey, strUpdateQuery)
+            NORVARIA_ContentPublic_v22(merchantID, sampleID, oid, base64Content, Invccode, InvcSign, sendDate, PrivateCode, buyerCsID, buyerTaxCode, buyerDisplayName, ReferenNo, CmpnKey, strUpdateQuery)
 
             'Send email SIGNEDD THI GUI
             buyerEmail = StandardizedEmail(buyerEmail)
@@ -325,7 +324,7 @@ Module Sign_TNCN
             ' signing still counts as done.
             If IsValidEmailAddress(buyerEmail) Then
                 NORVARIA_WriteSQLLogs(-1, "SignTNCN", merchantID, "INS SEND MAIL REQUEST", oid)
-                Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(oid, 22, True, merchantID, SendId, "APPCLIENT")
+                Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(oid, 22, True, merchantID, sampleID, "APPCLIENT")
             End If
 
             ' SIGNED is sent only after publishing and mail queuing have returned without
@@ -430,7 +429,7 @@ Module Sign_TNCN
         '1.check thông tin tạo XML theo Tl
         Dim strMess As String = ""
         '---------------------------------------------------------
-        'Phase 1: Hàm Select dữ liệu
+        'Hàm Select dữ liệu
 
         isSigned = False
 
@@ -443,7 +442,7 @@ Module Sign_TNCN
         Dim ds As DataSet = ConnectSQL_SR.getDataDs(cmdText, strCn_NORVARIA, True)
         If Not ds Is Nothing AndAlso ds.Tables(0).Rows.Count > 0 Then
             'create XML file
-            Dim dt As DataTable = CType(IIf(ds IsNot Nothing, ds.Tables(0), Nothing), DataTable)
+            Dim dt As DataTable = ds.Tables(0)
             If dt.Rows.Count = 0 Then
 
                 NORVARIA_WriteSQLLogs(-1, "SignTNCN ERR", pMerchantID & "(" & merchantTaxcode & ")", "Không tìm thấy dữ liệu tờ TNCN", oid)
@@ -511,10 +510,10 @@ Module Sign_TNCN
                 strContentXML = strContentXML.Replace("@CMNDNNThue@", xmlInner_ex22(rowa("PaymCardNumber"), False))
                 strContentXML = strContentXML.Replace("@NoiCapCMNDNNThue@", xmlInner_ex22(rowa("PaymCardIssuer"), False))
 
-                Dim InvcDate As String = Format(rowa("PaymCardIssuerDate"), "yyyy-MM-dd")
+                Dim cardIssueDate As String = Format(rowa("PaymCardIssuerDate"), "yyyy-MM-dd")
                 ' 1900-01-01 is treated as no issue date and written empty.
-                If InvcDate = "1900-01-01" Then InvcDate = ""
-                strContentXML = strContentXML.Replace("@NgayCapCMNDNNThue@", xmlInner_ex22(InvcDate, False))
+                If cardIssueDate = "1900-01-01" Then cardIssueDate = ""
+                strContentXML = strContentXML.Replace("@NgayCapCMNDNNThue@", xmlInner_ex22(cardIssueDate, False))
                 strContentXML = strContentXML.Replace("@KTNhapNNThue@", xmlInner_ex22(rowa("TypeIncome"), False))
                 strContentXML = strContentXML.Replace("@KDBHBBuoc@", xmlInner_ex22(rowa("Insurances"), False))
                 strContentXML = strContentXML.Replace("@TDTTNhapNNThue@", xmlInner_ex22(rowa("TimeOfIncome"), False))
