@@ -209,9 +209,9 @@ Public Class Norvaria_DownloadInvFiles
 
         ' The caller passes "" when withPdf is False, which skips the PDF.
         If Not String.IsNullOrEmpty(pdfFilePath) Then
-            Dim useRtfHeaderFooter As Object = Nothing
+            Dim pdfBytes As Object = Nothing
             ' The PDF is built from the HTML string in memory, not from the written file.
-            norsavanApplicationFunction.NORVARIA_PdfFileOfInnerHtml(pdfFilePath, useRtfHeaderFooter, htmlContent, False)
+            norsavanApplicationFunction.NORVARIA_PdfFileOfInnerHtml(pdfFilePath, pdfBytes, htmlContent, False)
         End If
 
         Return True

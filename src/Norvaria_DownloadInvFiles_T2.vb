@@ -423,8 +423,8 @@ Public Class Norvaria_DownloadInvFiles_T2
 
         'Tạo pdf
         If Not String.IsNullOrEmpty(pdfFilePath) Then
-            Dim tVatRate As Object = Nothing
-            norsavanApplicationFunction.NORVARIA_PdfFileOfInnerHtml(pdfFilePath, tVatRate, sXML, False)
+            Dim pdfBytes As Object = Nothing
+            norsavanApplicationFunction.NORVARIA_PdfFileOfInnerHtml(pdfFilePath, pdfBytes, sXML, False)
         End If
 
         Return True
