@@ -37,7 +37,7 @@ Public Class Norvaria_DownloadInvFiles
         Dim otherXsltTable = dsInv.Tables(2)
 
         Dim totalInvs As Integer = invTable.Rows.Count
-        Dim sampleSign As String = sampleTable.Rows(0)("SampleID").ToString()
+        Dim sampleID As String = sampleTable.Rows(0)("SampleID").ToString()
         Dim merchantID As String = sampleTable.Rows(0)("MerchantID").ToString()
         Dim invcSign As String = sampleTable.Rows(0)("govInvcSign").ToString()
         Dim sampleXmlSign As String = sampleTable.Rows(0)("govSampleSign").ToString()
@@ -62,7 +62,7 @@ Public Class Norvaria_DownloadInvFiles
             Dim pdfFilePath As String = Path.Combine(invFolderPath, folderName & "signed.pdf")
 
             ' Quotes are doubled so each value stays inside its T-SQL string literal.
-            Dim sqlGetInvcewithContent = "exec GetInvoiceSignedContent '" & OID.Replace("'", "''") & "', '" & sampleSign.Replace("'", "''") & "', '" & merchantID.Replace("'", "''") & "', '" & invcCode.Replace("'", "''") & "'"
+            Dim sqlGetInvcewithContent = "exec GetInvoiceSignedContent '" & OID.Replace("'", "''") & "', '" & sampleID.Replace("'", "''") & "', '" & merchantID.Replace("'", "''") & "', '" & invcCode.Replace("'", "''") & "'"
             Dim tblGetInvcewithContent = Funtion.ConnectSQL_SR.getData(sqlGetInvcewithContent, connStr, True)
             If tblGetInvcewithContent.Rows.Count = 0 Then
                 '<Thất bại - Lỗi truy cập dữ liệu hóa đơn>

@@ -97,7 +97,7 @@ Public Class Norvaria_DownloadInvFiles_T2
     Private Sub DownloadInvFiles(sessionID As Integer)
         Dim sampleID As String = _rowSampleInfo("SampleID").ToString()
         Dim merchantID As String = _rowSampleInfo("MerchantID").ToString()
-        Dim angSampleSign As String = _rowSampleInfo("govInvcSign").ToString()
+        Dim invcSign As String = _rowSampleInfo("govInvcSign").ToString()
         Dim govSampleSign As String = _rowSampleInfo("govSampleSign").ToString()
         Dim isUsingNewXmlTemplate As Boolean = Funtion.retBoolean(_rowSampleInfo("IsUsingNewXmlTemplate"))
 
@@ -120,7 +120,7 @@ Public Class Norvaria_DownloadInvFiles_T2
 
             ' Slashes are replaced so the name stays a single folder and file name. For example,
             ' "ab/12" and "0005" give "AB_12_0005".
-            Dim invFileName As String = (angSampleSign & "_" & invCompleteNo).Replace("/", "_").ToUpper
+            Dim invFileName As String = (invcSign & "_" & invCompleteNo).Replace("/", "_").ToUpper
             Dim thStorePath As String = Path.Combine(storePath, invFileName)
             Funtion.DirExistsFolder(thStorePath)
 
@@ -225,22 +225,22 @@ Public Class Norvaria_DownloadInvFiles_T2
         Dim rowSampleInfo As DataRow = dsInv.Tables(1).Rows(0)
         Dim tbOtherSampleContent As DataTable = dsInv.Tables(2)
 
-        Dim sID As Integer = tbInv.Rows.Count
+        Dim totalInvs As Integer = tbInv.Rows.Count
         Dim sampleID As String = rowSampleInfo("SampleID").ToString()
         Dim merchantID As String = rowSampleInfo("MerchantID").ToString()
-        Dim angSampleSign As String = rowSampleInfo("govInvcSign").ToString()
+        Dim invcSign As String = rowSampleInfo("govInvcSign").ToString()
         Dim govSampleSign As String = rowSampleInfo("govSampleSign").ToString()
         Dim isUsingNewXmlTemplate As Boolean = Funtion.retBoolean(rowSampleInfo("IsUsingNewXmlTemplate"))
 
         ' Progress 0 resets the bar. Later reports use 50 only as a tag, and the real position
         ' travels in UserState.
         bgwDownloadFiles.ReportProgress(0)
-        For myIndex As Integer = 0 To sID - 1
+        For myIndex As Integer = 0 To totalInvs - 1
             Dim rowInv = tbInv.Rows(myIndex)
             Dim id As String = rowInv("OID").ToString() 'dung de query content!
             Dim invCompleteNo As String = rowInv("Invccode").ToString()
 
-            Dim invFileName As String = (angSampleSign & "_" & invCompleteNo).Replace("/", "_").ToUpper
+            Dim invFileName As String = (invcSign & "_" & invCompleteNo).Replace("/", "_").ToUpper
             Dim thStorePath As String = Path.Combine(storePath, invFileName)
             Funtion.DirExistsFolder(thStorePath)
 
@@ -298,7 +298,7 @@ Public Class Norvaria_DownloadInvFiles_T2
 
             ' The payload order is invoice number | zero-based index | total. ProgressChanged
             ' depends on that order.
-            bgwDownloadFiles.ReportProgress(50, String.Join("|", invCompleteNo, myIndex, sID))
+            bgwDownloadFiles.ReportProgress(50, String.Join("|", invCompleteNo, myIndex, totalInvs))
         Next
     End Sub
 
@@ -311,13 +311,13 @@ Public Class Norvaria_DownloadInvFiles_T2
 
         ' For example, index 4 of 10 gives Ceiling(400 / 10) = 40.
         If e.ProgressPercentage = 50 Then
-            Dim arrT() As String = e.UserState.ToString.Split("|"c)
-            Dim C_INVCOMPLETENO As String = arrT(0)
-            Dim C_ID As Integer = CInt(arrT(1))
-            Dim C_COUNT As Integer = CInt(arrT(2))
+            Dim userState() As String = e.UserState.ToString.Split("|"c)
+            Dim invCompleteNo As String = userState(0)
+            Dim currentIndex As Integer = CInt(userState(1))
+            Dim totalRows As Integer = CInt(userState(2))
 
             'update percent
-            ProgressBar1.Value = CInt(Math.Ceiling((C_ID * 100) / C_COUNT))
+            ProgressBar1.Value = CInt(Math.Ceiling((currentIndex * 100) / totalRows))
 
             Exit Sub
         End If
@@ -370,13 +370,13 @@ Public Class Norvaria_DownloadInvFiles_T2
         Dim mainXmlNode As String = ""
 
         For Each drXsltVersion As DataRow In tblOtherXsltVersion.Rows
-            Dim xmlNode As String() = Funtion.retString(drXsltVersion("IdentXmlNode")).Split(","c)
-            If xmlNode.Length = 0 Then Continue For
+            Dim identXmlNodes As String() = Funtion.retString(drXsltVersion("IdentXmlNode")).Split(","c)
+            If identXmlNodes.Length = 0 Then Continue For
 
             'kiem tra du lieu co chua
             Dim isOK As Boolean = True
 
-            For Each strNode In xmlNode
+            For Each strNode In identXmlNodes
                 ' Entries may be written as tags. For example, "<TTKhac/>" becomes "TTKhac" before
                 ' the lookup.
                 strNode = strNode.Replace("<", "").Replace("/>", "").Trim
@@ -414,8 +414,8 @@ Public Class Norvaria_DownloadInvFiles_T2
         Dim xr As XmlReader = XmlReader.Create(xmlFilePath)
 
         xslt.Transform(xr, args, sw)
-        Dim sXML As String = sb.ToString
-        File.WriteAllText(htmlFilePath, sXML)
+        Dim htmlContent As String = sb.ToString
+        File.WriteAllText(htmlFilePath, htmlContent)
         sw.Close()
         sb.Clear()
 
@@ -424,7 +424,7 @@ Public Class Norvaria_DownloadInvFiles_T2
         'Tạo pdf
         If Not String.IsNullOrEmpty(pdfFilePath) Then
             Dim pdfBytes As Object = Nothing
-            norsavanApplicationFunction.NORVARIA_PdfFileOfInnerHtml(pdfFilePath, pdfBytes, sXML, False)
+            norsavanApplicationFunction.NORVARIA_PdfFileOfInnerHtml(pdfFilePath, pdfBytes, htmlContent, False)
         End If
 
         Return True
