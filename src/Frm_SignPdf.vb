@@ -226,7 +226,7 @@ Public Class Frm_SignPdf
                 Dim signPargaph = New Paragraph(signText) _
             .SetFont(font) _
             .SetMargin(0) _
-            .SetMultipliedLeading(CType(0.9F, Single)) _
+            .SetMultipliedLeading(0.9F) _
             .SetFontSize(Convert.ToSingle(numFontSize.Value)) _
             .SetFontColor(ColorConstants.BLUE)
                 Dim nameTextDiv = New Div() _
@@ -256,7 +256,7 @@ Public Class Frm_SignPdf
                 Dim text_date_sign = New Paragraph(dateSignText) _
             .SetFont(font) _
             .SetMargin(0) _
-            .SetMultipliedLeading(CType(0.9F, Single)) _
+            .SetMultipliedLeading(0.9F) _
             .SetFontSize(Convert.ToSingle(numFontSize.Value - 2)) _
             .SetFontColor(ColorConstants.BLUE)
                 text_date_sign.SetTextAlignment(TextAlignment.CENTER)

@@ -144,7 +144,7 @@ Public Class Norvaria_DownloadInvFiles
         Dim zipPath = IO.Path.Combine(storePath, "content_zip" & ".zip")
         ' FileMode.Create overwrites the archive left by the previous invoice.
         Dim zipFileStream As FileStream = New FileStream(zipPath, FileMode.Create, FileAccess.Write)
-        zipFileStream.Write(invContent, 0, Convert.ToInt32(invContent.Length))
+        zipFileStream.Write(invContent, 0, invContent.Length)
         zipFileStream.Close()
         Funtion.ExtractZipFile(zipPath, "")
         Try

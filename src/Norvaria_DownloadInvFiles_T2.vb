@@ -216,7 +216,7 @@ Public Class Norvaria_DownloadInvFiles_T2
             ' first.
             If percent > 100 Then percent = 100
 
-            processBar.Value = CInt(percent)
+            processBar.Value = percent
         End If
     End Sub
     'XU LY DOWNLOAD FILE
@@ -338,7 +338,7 @@ Public Class Norvaria_DownloadInvFiles_T2
     Public Function CreateXmlFileFromContent(ByVal invContent() As Byte, ByVal storePath As String) As Boolean
         Dim contentZipFilePath As String = Path.Combine(storePath, "content_zip.zip")
         Dim fsWrite As New FileStream(contentZipFilePath, FileMode.Create, IO.FileAccess.Write)
-        fsWrite.Write(invContent, 0, Convert.ToInt32(invContent.Length))
+        fsWrite.Write(invContent, 0, invContent.Length)
         fsWrite.Close()
 
         Call Funtion.ExtractZipFile(contentZipFilePath, "")

@@ -105,7 +105,7 @@ Public Class Sign_XML_All
                 Util.ReportSignStatus(objRequestFileData.KeyID, objRequestFileData.BaseURL, objRequestFileData.ChangeStatusAction, objRequestFileData.KeyID, "ERROR", "No object", item)
                 Return
             End If
-            Dim xmlSC As XMLSignRequest = CType(apiResult.exJData, JToken).ToObject(Of XMLSignRequest)()
+            Dim xmlSC As XMLSignRequest = apiResult.exJData.ToObject(Of XMLSignRequest)()
             'check is signed
             If xmlSC.isSigned Then
                 Util.ReportSignStatus(objRequestFileData.KeyID, objRequestFileData.BaseURL, objRequestFileData.ChangeStatusAction, objRequestFileData.KeyID, "ERROR", "Dữ liệu đã ký số trước đó.", item)
