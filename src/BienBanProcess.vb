@@ -116,7 +116,7 @@ Public Class BienBanProcess
             End If
             ' Both signatures must reference the same signed content, so the second signer keeps
             ' the Id already set by the first.
-            If signedParty <> 0 Then
+            If signedParty <> SignerParty.None Then
                 signedNodeID = xmlDoc.SelectSingleNode(signedContentPath).Attributes("Id").Value
             End If
             Dim xmlSigned = signerToken.SignXmlContent(xmlDoc, _dateNow, signingNodePath, signedContentPath, signedNodeID, False, False, False)
