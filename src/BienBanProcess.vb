@@ -29,13 +29,13 @@ Public Class BienBanProcess
         Dim signed_B As Boolean = False
         Dim bb_type As Int16 = 0 'chọn type scan
         ' check xem có gạch chéo không
-        Dim b = oid.Split("|"c)
-        If b.Length > 1 Then
-            If b(0).Length = 0 Then 'dùng private code
-                oid = b(1)
+        Dim oidParts = oid.Split("|"c)
+        If oidParts.Length > 1 Then
+            If oidParts(0).Length = 0 Then 'dùng private code
+                oid = oidParts(1)
                 bb_type = 1
             Else 'dùng tpcs
-                oid = b(0)
+                oid = oidParts(0)
             End If
         End If
 
@@ -66,10 +66,10 @@ Public Class BienBanProcess
             ExtractExtendData(rs)
             If retBoolean(rs.GetValue("isSuccess")) Then
                 Dim rsData As JObject = rs.GetValue("data")
-                Dim xmlB64To_ = retString(rsData.GetValue("xmlContentBase64"))
+                Dim xmlContentBase64 = retString(rsData.GetValue("xmlContentBase64"))
                 signed_A = retBoolean(rsData.GetValue("signedA"))
                 signed_B = retBoolean(rsData.GetValue("signedB"))
-                rsStr = DecodeBase64(xmlB64To_)
+                rsStr = DecodeBase64(xmlContentBase64)
             Else
                 _errorMessage = retString(rs.GetValue("errorMessage"))
                 Return New W_API_Result(False, _errorMessage, "ERROR", DateTime.MinValue, Nothing)
