@@ -83,7 +83,7 @@ Public Class SignBienBanHoaDon
 
 
                     If taxcodeToSign <> "" Then
-                        Dim serial As String = ""
+                        Dim retSign As String = ""
 
                         If _signerToken.SelectTokenForMerchant(taxcodeToSign, "", False, "") = False Then
                             _signerToken.TaxNumber = "" 'Dummy fill in NewRequest
@@ -111,7 +111,7 @@ Public Class SignBienBanHoaDon
                                 Dim jsonData = CType(JsonConvert.DeserializeObject(jsonObj.GetValue("data").ToString), JObject)
                                 Dim total = Integer.Parse(jsonData.GetValue("total").Value(Of String)().ToString())
                                 If total > 0 Then
-                                    serial = SignBienBan(l_partyly, taxcodeToSign, l_sectionid, l_privatecode, strEncrypted, pstrCN)
+                                    retSign = SignBienBan(l_partyly, taxcodeToSign, l_sectionid, l_privatecode, strEncrypted, pstrCN)
                                 End If
                             Else
                                 Util.WriteLogs(False, "/api/bienban/get_request_counter ", "RESPONSE FAIL: " & jsonObj.GetValue("errorMessage").ToString & vbNewLine & "Response RAW: " & oRes.Content, Util.CreateLogFile(Util.LogType.RESPONSE), False)
@@ -200,12 +200,12 @@ Public Class SignBienBanHoaDon
         Return Nothing
     End Function
     Private Function SignXml_BienBan(ByRef xmlContent As String, customerTaxCode As String, privateCode As String, Optional signID As String = "buyer", Optional SessID As String = "", Optional pstrCN As String = "") As String
-        Dim df As String = Util.CreateSafeStr(privateCode)
-        If df = "" Then df = Date.Now.ToString("yyyyMMddHis")
+        Dim fileName As String = Util.CreateSafeStr(privateCode)
+        If fileName = "" Then fileName = Date.Now.ToString("yyyyMMddHis")
 
         Dim tempPath As String = IO.Path.Combine(Application.StartupPath, "temp")
         IO.Directory.CreateDirectory(tempPath)
-        tempPath = IO.Path.Combine(tempPath, df & ".xml")
+        tempPath = IO.Path.Combine(tempPath, fileName & ".xml")
         IO.File.WriteAllText(tempPath, xmlContent)
         Dim xmlDoc As New Xml.XmlDocument()
         xmlDoc.PreserveWhitespace = True

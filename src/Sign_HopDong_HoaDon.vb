@@ -124,7 +124,7 @@ Public Class Sign_HopDong_HoaDon
                         }
                         Dim response = client.Execute(postReq)
 
-                        Dim fileContent As String = response.Content
+                        Dim responseContent As String = response.Content
                         'reading response JSON
                         Try
                             Dim jsonObjRes As JObject = JsonConvert.DeserializeObject(response.Content)
@@ -147,7 +147,7 @@ Public Class Sign_HopDong_HoaDon
                             End If
 
                         Catch ex As Exception
-                            Util.WriteLogs(False, "get_request_counter contract", ex.Message + vbNewLine & "RAW: " & fileContent, Util.CreateLogFile(Util.LogType.ERROR), True)
+                            Util.WriteLogs(False, "get_request_counter contract", ex.Message + vbNewLine & "RAW: " & responseContent, Util.CreateLogFile(Util.LogType.ERROR), True)
                         End Try
 
                     End If
@@ -295,12 +295,12 @@ Public Class Sign_HopDong_HoaDon
     ''' session.
     ''' </summary>
     Private Function SignXml_ECtr(ByRef xmlContent As String, customerTaxCode As String, invCode As String, Optional signID As String = "buyer", Optional SessID As String = "", Optional pstrCN As String = "", Optional invDate As String = "") As String
-        Dim files As String = Util.CreateSafeStr(invCode)
-        If files = "" Then files = DateTime.Now.ToString("yyyyMMddHis")
+        Dim fileName As String = Util.CreateSafeStr(invCode)
+        If fileName = "" Then fileName = DateTime.Now.ToString("yyyyMMddHis")
 
         Dim tmpPath As String = System.IO.Path.Combine(Application.StartupPath, "temp")
         Directory.CreateDirectory(tmpPath)
-        Dim tmpFile As String = System.IO.Path.Combine(tmpPath, files & ".xml")
+        Dim tmpFile As String = System.IO.Path.Combine(tmpPath, fileName & ".xml")
         File.WriteAllText(tmpFile, xmlContent)
 
         Dim xmlDoc As XmlDocument = New XmlDocument() With {
