@@ -37,7 +37,7 @@ Public Class EContractProcess
         _action = "/api/ectr/get_xml"
 
         Dim xmlHDon = ""
-        Dim isSignedA As Boolean = False
+        Dim isPartySigned As Boolean = False
         Dim ext As New JObject
         '-----------------------------
         Try
@@ -83,9 +83,9 @@ Public Class EContractProcess
                 Dim xmlContentBase64 As String = Funtion.retString(joData.GetValue("xmlContentBase64"))
 
                 If party = "a" Then
-                    isSignedA = Funtion.retBoolean(joData.GetValue("party_a_signed"))
+                    isPartySigned = Funtion.retBoolean(joData.GetValue("party_a_signed"))
                 Else
-                    isSignedA = Funtion.retBoolean(joData.GetValue("party_b_signed"))
+                    isPartySigned = Funtion.retBoolean(joData.GetValue("party_b_signed"))
                 End If
 
                 xmlHDon = Util.DecodeBase64(xmlContentBase64)
@@ -105,7 +105,7 @@ Public Class EContractProcess
             Return New W_API_Result(False, _errorMessage, "Exception")
         End Try
         ' The signed flag is the string "1" or "0" here, while KTT_TNCNProcess returns a Boolean.
-        Return New W_API_Result(True, xmlHDon, IIf(isSignedA, "1", "0"), _dateNow, ext)
+        Return New W_API_Result(True, xmlHDon, IIf(isPartySigned, "1", "0"), _dateNow, ext)
     End Function
 
     'SIGN AND POST BACK TO SERVER.
@@ -281,10 +281,10 @@ Public Class EContractProcess
         'POST SIGNED XML TO SERVER SIDE FOR UPDATE.
         'POST SIGNED XML TO SERVER SIDE FOR UPDATE.
         'POST SIGNED XML TO SERVER SIDE FOR UPDATE.
-        Dim ktt_xml As String = xmlDoc.InnerXml
+        Dim signedXmlContent As String = xmlDoc.InnerXml
         ' Posts the whole document, signatures included, as Base64. The server identifies it by
         ' keyID, the value that was sent as "sectionid" when fetching.
-        Dim ktt_xml_b64 As String = Util.EncodeBase64(ktt_xml)
+        Dim signedXmlBase64 As String = Util.EncodeBase64(signedXmlContent)
 
         _action = "/api/ectr/set_xml"
         Try
@@ -295,7 +295,7 @@ Public Class EContractProcess
             }
 
             Dim body = New JObject From {
-                New JProperty("invContent", ktt_xml_b64),
+                New JProperty("invContent", signedXmlBase64),
                 New JProperty("taxcode", signerTaxcode),
                 New JProperty("keyID", keyID)
             }
