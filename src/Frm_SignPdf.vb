@@ -215,14 +215,14 @@ Public Class Frm_SignPdf
             ' Layer 2 coordinates start at the field's lower-left corner. With the default
             ' "20,20,150,40,45,20" and padding 2, the date box is (2, 2, 43, 20) and this icon box
             ' starts at (2, 22) and is 43 wide and 20 high.
-            Dim textImage1Rect As iText.Kernel.Geom.Rectangle = New iText.Kernel.Geom.Rectangle(padding, heightRectText + padding, paddingText - padding, signatureFieldRect.GetHeight() - heightRectText)
-            Dim textImage2Rect As iText.Kernel.Geom.Rectangle = New iText.Kernel.Geom.Rectangle(padding, padding, paddingText - padding, heightRectText)
+            Dim iconRect As iText.Kernel.Geom.Rectangle = New iText.Kernel.Geom.Rectangle(padding, heightRectText + padding, paddingText - padding, signatureFieldRect.GetHeight() - heightRectText)
+            Dim dateRect As iText.Kernel.Geom.Rectangle = New iText.Kernel.Geom.Rectangle(padding, padding, paddingText - padding, heightRectText)
             ' With the same defaults the signer name gets the right-hand box (49, 2, 101, 36):
             ' field width minus the left column and two paddings.
-            Dim iconImageRect As iText.Kernel.Geom.Rectangle = New iText.Kernel.Geom.Rectangle(paddingText + padding * 2, padding, signatureFieldRect.GetWidth() - paddingText - 2 * padding, signatureFieldRect.GetHeight() - 2 * padding)
+            Dim nameRect As iText.Kernel.Geom.Rectangle = New iText.Kernel.Geom.Rectangle(paddingText + padding * 2, padding, signatureFieldRect.GetWidth() - paddingText - 2 * padding, signatureFieldRect.GetHeight() - 2 * padding)
 
             Try
-                Dim nameCanvas As iText.Layout.Canvas = New iText.Layout.Canvas(pdfCanvas, iconImageRect)
+                Dim nameCanvas As iText.Layout.Canvas = New iText.Layout.Canvas(pdfCanvas, nameRect)
                 Dim signPargaph = New Paragraph(signText) _
             .SetFont(font) _
             .SetMargin(0) _
@@ -230,20 +230,20 @@ Public Class Frm_SignPdf
             .SetFontSize(Convert.ToSingle(numFontSize.Value)) _
             .SetFontColor(ColorConstants.BLUE)
                 Dim nameTextDiv = New Div() _
-                    .SetHeight(iconImageRect.GetHeight()) _
-                    .SetWidth(iconImageRect.GetWidth()) _
+                    .SetHeight(nameRect.GetHeight()) _
+                    .SetWidth(nameRect.GetWidth()) _
                     .SetVerticalAlignment(VerticalAlignment.TOP) _
                     .SetHorizontalAlignment(HorizontalAlignment.CENTER)
 
                 nameTextDiv.Add(signPargaph)
                 nameCanvas.Add(nameTextDiv)
-                Dim imageCanvas As iText.Layout.Canvas = New iText.Layout.Canvas(pdfCanvas, textImage1Rect)
+                Dim imageCanvas As iText.Layout.Canvas = New iText.Layout.Canvas(pdfCanvas, iconRect)
                 'Icon Image
                 Dim iconImage As iText.Layout.Element.Image = New iText.Layout.Element.Image(signIconImage)
                 iconImage.SetAutoScale(True)
                 Dim iconImageDiv = New Div() _
-                    .SetHeight(textImage1Rect.GetHeight()) _
-                    .SetWidth(textImage1Rect.GetWidth()) _
+                    .SetHeight(iconRect.GetHeight()) _
+                    .SetWidth(iconRect.GetWidth()) _
                     .SetVerticalAlignment(VerticalAlignment.MIDDLE) _
                     .SetHorizontalAlignment(HorizontalAlignment.CENTER)
 
@@ -251,7 +251,7 @@ Public Class Frm_SignPdf
                 iconImageDiv.SetTextAlignment(TextAlignment.CENTER)
                 imageCanvas.Add(iconImageDiv)
 
-                Dim textImageCanvas As iText.Layout.Canvas = New iText.Layout.Canvas(pdfCanvas, textImage2Rect)
+                Dim textImageCanvas As iText.Layout.Canvas = New iText.Layout.Canvas(pdfCanvas, dateRect)
                 'Text Image
                 Dim text_date_sign = New Paragraph(dateSignText) _
             .SetFont(font) _
@@ -262,8 +262,8 @@ Public Class Frm_SignPdf
                 text_date_sign.SetTextAlignment(TextAlignment.CENTER)
 
                 Dim textImageDiv = New Div() _
-                    .SetHeight(textImage2Rect.GetHeight()) _
-                    .SetWidth(textImage2Rect.GetWidth()) _
+                    .SetHeight(dateRect.GetHeight()) _
+                    .SetWidth(dateRect.GetWidth()) _
                     .SetVerticalAlignment(VerticalAlignment.TOP) _
                     .SetHorizontalAlignment(HorizontalAlignment.CENTER)
 
