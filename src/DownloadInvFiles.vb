@@ -25,12 +25,12 @@ Public Class DownloadInvFiles
         Dim xFile = files(0)
 
         Util.WriteLogs(True, "DownloadInvFile-> LoadDataFile START", xFile, Util.CreateLogFile(Util.LogType.INFO), True)
-        Dim xStr = ""
+        Dim encryptedText = ""
         Dim allDataLog = ""
         ' A file that cannot be read or decrypted is deleted so it is not picked up again.
         Try
-            xStr = File.ReadAllText(xFile)
-            allDataLog = Util.DecryptNORSAVAN(xStr, xorkey)
+            encryptedText = File.ReadAllText(xFile)
+            allDataLog = Util.DecryptNORSAVAN(encryptedText, xorkey)
         Catch ex As Exception
 
             Util.WriteLogs(False, "LoadDataFile", ex.Message, Util.CreateLogFile(Util.LogType.ERROR), True)

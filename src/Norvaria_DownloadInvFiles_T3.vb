@@ -48,9 +48,9 @@ Public Class Norvaria_DownloadInvFiles_T3
         Dim rowInvList() = _tbInv.Select("ID % " & _totalTask & "=" & sessionID)
         Dim totalInv As Integer = rowInvList.Count()
         For idx = 0 To totalInv - 1
-            Dim row1 = rowInvList(idx)
-            Dim oid = row1("OID").ToString
-            Dim invccode = row1("Invccode").ToString
+            Dim invRow = rowInvList(idx)
+            Dim oid = invRow("OID").ToString
+            Dim invccode = invRow("Invccode").ToString
             SetProcessStatusLabel(String.Format("Đang tải hóa đơn {0}  (còn lại {1} / {2} )", invccode, totalInv - idx, totalInv), sessionID)
             ' The percent is taken before the current invoice is done, so it stays below 100 in
             ' the loop. For example, idx 2 of 8 gives 25. The 100 is set after the loop.

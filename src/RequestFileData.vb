@@ -117,8 +117,8 @@ Public Class RequestFileData
         Dim lastFileSeconds As Long = 200
         Dim nowTime = Now
         For Each strFileName As String In fileLst
-            Dim file1 As New System.IO.FileInfo(strFileName)
-            Dim fileSeconds = DateDiff(DateInterval.Second, file1.LastWriteTime, nowTime)
+            Dim logFileInfo As New System.IO.FileInfo(strFileName)
+            Dim fileSeconds = DateDiff(DateInterval.Second, logFileInfo.LastWriteTime, nowTime)
             If fileSeconds < lastFileSeconds Then
                 lastFileSeconds = fileSeconds
                 lastFile = strFileName

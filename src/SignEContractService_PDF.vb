@@ -94,9 +94,9 @@ Public Class SignEContractService_PDF
 
     End Sub
 
-    Private Function GetPDFTotalPage(pdfPage As String) As Integer
+    Private Function GetPDFTotalPage(pdfPath As String) As Integer
         Dim totalPage As Integer = 1
-        Dim pdfReader As New iText.Kernel.Pdf.PdfReader(pdfPage)
+        Dim pdfReader As New iText.Kernel.Pdf.PdfReader(pdfPath)
         Dim pdfDoc As New iText.Kernel.Pdf.PdfDocument(pdfReader)
         totalPage = pdfDoc.GetNumberOfPages
         pdfDoc.Close()
