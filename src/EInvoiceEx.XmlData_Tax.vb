@@ -20,7 +20,7 @@ Partial Public Class EInvoiceEx
             Dim data = GetXmlDataTemplate(folderTemplate)
             If data Is Nothing Then
                 Me.errorMessage = "Missing XMl Template file."
-                Util.WriteLogs(False, "CreateXmlData_Tax", Me.errorMessage, CStr(Util.CreateLogFile(Util.LogType.ERROR)), True)
+                Util.WriteLogs(False, "CreateXmlData_Tax", Me.errorMessage, Util.CreateLogFile(Util.LogType.ERROR), True)
                 Return False
             End If
 

@@ -52,7 +52,7 @@ Module InvContentHelper
         Dim zipFile As New FileStream(zipPath, FileMode.Create, FileAccess.Write)
 
         Try
-            zipFile.Write(invContent, 0, Convert.ToInt32(invContent.Length))
+            zipFile.Write(invContent, 0, invContent.Length)
         Finally
             zipFile.Close()
         End Try
