@@ -215,7 +215,6 @@ Partial Public Class EInvoiceEx
         Dim So As Double
         Dim pl, Cach_Doc_So As String
         So = ps_nSo
-        So = ps_nSo
         tu_bon = " four"
         If ps_bSoBon = True Then tu_bon = "four"
 
@@ -486,11 +485,10 @@ Partial Public Class EInvoiceEx
 
     Private Function xmlInner(input As String, Optional alwayAddCdata As Boolean = False) As String
         If String.IsNullOrEmpty(input) Then Return String.Empty
-        Dim output = input.Trim()
 
         ' The input is trimmed first, then < > & " and ' are replaced with entities. Null or empty
         ' input gives an empty string.
-        Return SecurityElement.Escape(output)
+        Return SecurityElement.Escape(input.Trim())
     End Function
     Private Function createXMLNode(ByVal tagNode As String, ByVal value As String,
                                    Optional newLine As Boolean = True,

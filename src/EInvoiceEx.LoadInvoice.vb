@@ -196,7 +196,6 @@ Partial Public Class EInvoiceEx
                 ' example, 1,000,000 and 1,010,000 give "đã giảm 10,000".
                 If Norvaria_SampleName.ToUpper.Contains("GTTT") And isDiscoutVAT406 Then
                     Dim somoneyminigia As Decimal = Math.Abs(CDbl(Norvaria_totalAmountWithoutVAT) - CDbl(Norvaria_totalAmountWithVAT))
-                    Dim formattedNumberToText = somoneyminigia.ToString("#,##0")
                     sum1 = sum1 & " (đã giảm " & somoneyminigia.ToString("#,##0") & " tương ứng 30% mức tỉ lệ để tính thuế giá trị gia tăng theo Nghị quyết số 406/NQ-UBTVQH15)"
                 End If
                 Norvaria_totalAmountWithVATInWords = sum1
