@@ -167,38 +167,38 @@ Partial Public Class EInvoiceEx
                 Norvaria_TotalVATAmount = IIf(data("VAT_Rate") = "*", "X", Funtion.retNumericToString(data("VAT_Amnt").ToString)) 'Tổng tiền thuế GTGT. Happy: Tiền thuế GTGT có thuế suất cụ thể + tiền thuế GTGT áp dụng thuế suất không hợp lý
                 Norvaria_totalAmountWithoutVAT = Funtion.retNumericToString(data("PrdcAmnt").ToString) 'đã gồm giảm trừ
                 Norvaria_totalAmountWithVAT = Funtion.retNumericToString(data("Sum_Amnt").ToString)
-                Dim sum1 As String = DocSoTien_Ex(data("Sum_Amnt"), Norvaria_MoneyType, Norvaria_MoneyUnit, Norvaria_MoneySubUnit, Norvaria_MoneyDecimalNo)
+                Dim amountInWords As String = DocSoTien_Ex(data("Sum_Amnt"), Norvaria_MoneyType, Norvaria_MoneyUnit, Norvaria_MoneySubUnit, Norvaria_MoneyDecimalNo)
 
                 ' For these two seller tax numbers only, a comma is added after a magnitude word
                 ' when a smaller magnitude follows it. For example, "... tỷ ... triệu ..." becomes
                 ' "... tỷ, ... triệu ...". Replace affects every occurrence of the word.
                 If {"0300460907", "0312187868"}.Contains(MerchantInfo.Norvaria_TaxNumber) Then
-                    If sum1.Contains("tỷ") Then
-                        Dim before = sum1.Split(New String() {"tỷ"}, StringSplitOptions.None)
-                        If before(1).Contains("triệu") Or before(1).Contains("nghìn") Then
-                            sum1 = sum1.Replace("tỷ", "tỷ, ")
+                    If amountInWords.Contains("tỷ") Then
+                        Dim parts = amountInWords.Split(New String() {"tỷ"}, StringSplitOptions.None)
+                        If parts(1).Contains("triệu") Or parts(1).Contains("nghìn") Then
+                            amountInWords = amountInWords.Replace("tỷ", "tỷ, ")
                         End If
                     End If
-                    If sum1.Contains("triệu") Then
-                        Dim before = sum1.Split(New String() {"triệu"}, StringSplitOptions.None)
-                        If before(1).Contains("nghìn") Then
-                            sum1 = sum1.Replace("triệu", "triệu, ")
+                    If amountInWords.Contains("triệu") Then
+                        Dim parts = amountInWords.Split(New String() {"triệu"}, StringSplitOptions.None)
+                        If parts(1).Contains("nghìn") Then
+                            amountInWords = amountInWords.Replace("triệu", "triệu, ")
                         End If
                     End If
-                    If sum1.Contains("nghìn") Then
-                        Dim before = sum1.Split(New String() {"nghìn"}, StringSplitOptions.None)
-                        If before(1).Contains("trăm") Then
-                            sum1 = sum1.Replace("nghìn", "nghìn, ")
+                    If amountInWords.Contains("nghìn") Then
+                        Dim parts = amountInWords.Split(New String() {"nghìn"}, StringSplitOptions.None)
+                        If parts(1).Contains("trăm") Then
+                            amountInWords = amountInWords.Replace("nghìn", "nghìn, ")
                         End If
                     End If
                 End If
                 ' The amount in brackets is the absolute difference between the two totals. For
                 ' example, 1,000,000 and 1,010,000 give "đã giảm 10,000".
                 If Norvaria_SampleName.ToUpper.Contains("GTTT") And isDiscoutVAT406 Then
-                    Dim somoneyminigia As Decimal = Math.Abs(CDbl(Norvaria_totalAmountWithoutVAT) - CDbl(Norvaria_totalAmountWithVAT))
-                    sum1 = sum1 & " (đã giảm " & somoneyminigia.ToString("#,##0") & " tương ứng 30% mức tỉ lệ để tính thuế giá trị gia tăng theo Nghị quyết số 406/NQ-UBTVQH15)"
+                    Dim discountAmount As Decimal = Math.Abs(CDbl(Norvaria_totalAmountWithoutVAT) - CDbl(Norvaria_totalAmountWithVAT))
+                    amountInWords = amountInWords & " (đã giảm " & discountAmount.ToString("#,##0") & " tương ứng 30% mức tỉ lệ để tính thuế giá trị gia tăng theo Nghị quyết số 406/NQ-UBTVQH15)"
                 End If
-                Norvaria_totalAmountWithVATInWords = sum1
+                Norvaria_totalAmountWithVATInWords = amountInWords
                 Norvaria_readAmountWithVATInWordsENG = DOI_SO_CHU_ENG(Funtion.retNumericToString(data("Sum_Amnt")), " decimals", True)
                 Norvaria_ServiceChargeAmnt = Funtion.retNumericToString(data("Service_Amnt"))
                 Norvaria_ServiceChargePercent = Funtion.retNumericToString(data("Service_Percent"))
@@ -533,7 +533,7 @@ Partial Public Class EInvoiceEx
             ' Tables(6) must exist. Unlike tables 7 and 8, it has no local Try, so a missing fee
             ' table fails the load.
             Dim dataFee As DataTable = getInforVAT.Tables(6)
-            Dim Norvaria_Fees_List1 As New List(Of InvFee)
+            Dim feeList As New List(Of InvFee)
             Dim totalFee As Double = 0
             If dataFee IsNot Nothing Then
                 For Each dr As DataRow In dataFee.Rows
@@ -558,11 +558,11 @@ Partial Public Class EInvoiceEx
                     End With
 
 
-                    Norvaria_Fees_List1.Add(fee)
+                    feeList.Add(fee)
                 Next
             End If
             totalFeeAmount = Funtion.retNumericToString(totalFee)
-            Norvaria_Fees_List = Norvaria_Fees_List1
+            Norvaria_Fees_List = feeList
 
             otherInfo_List = New List(Of InvOtherInfor)
             ' Table 8 is optional. An error stops reading silently, and entries already added stay
