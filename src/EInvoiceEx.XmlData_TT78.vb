@@ -81,7 +81,7 @@ Partial Public Class EInvoiceEx
 
             ' them ten hoa don
             Dim invoiceName As String = "HÓA ĐƠN GIÁ TRỊ GIA TĂNG"
-            Dim VexeTicket As Boolean = False
+            Dim isMTTSample As Boolean = False
             Select Case Norvaria_SampleType
                 Case InvSampleType.XKNB
                     invoiceName = "PHIẾU XUẤT KHO KIÊM VẬN CHUYỂN NỘI BỘ"
@@ -91,13 +91,13 @@ Partial Public Class EInvoiceEx
                     invoiceName = "PHIẾU XUẤT KHO HÀNG GỬI BÁN ĐẠI LÝ"
                 Case InvSampleType.MTT_BHANG
                     invoiceName = "HÓA ĐƠN BÁN HÀNG KHỞI TẠO TỪ MÁY TÍNH TIỀN"
-                    VexeTicket = True
+                    isMTTSample = True
                 Case InvSampleType.MTT_GTGT
                     invoiceName = "HÓA ĐƠN GIÁ TRỊ GIA TĂNG KHỞI TẠO TỪ MÁY TÍNH TIỀN"
-                    VexeTicket = True
+                    isMTTSample = True
                 Case InvSampleType.MTT_VEXE
                     invoiceName = "HÓA ĐƠN KHÁC KHỞI TẠO TỪ MÁY TÍNH TIỀN"
-                    VexeTicket = True
+                    isMTTSample = True
                 Case InvSampleType.KHAC
                     invoiceName = "HOÁ ĐƠN KHÁC"
             End Select
@@ -409,7 +409,7 @@ Partial Public Class EInvoiceEx
             XmlDataTemplate = XmlDataTemplate.Replace("@buyerName@", Util.xmlInner_Ex(buyerNameAtSign))
 
             ' MTT_GenCode
-            If VexeTicket Then
+            If isMTTSample Then
                 XmlDataTemplate = XmlDataTemplate.Replace("@MCCQT@", Util.xmlInner_Ex(Me.MTT_GenCode))
             Else
                 XmlDataTemplate = XmlDataTemplate.Replace("@MCCQT@", "")

@@ -151,8 +151,8 @@ Partial Public Class EInvoiceEx
             data = data.Replace("<DSHHDVu>", "<DSHHDVu>" & itemsxml & "</DSHHDVu>")
 
             data = Util.RemoveSubString(data, "<THTTLTSuat>", "</THTTLTSuat>", "<THTTLTSuat>")
-            Dim taxtasksxml As String = Me.CreateTaxBreakXMLTag_Tax(Me.Norvaria_TaxBreak_List)
-            data = data.Replace("<THTTLTSuat>", "<THTTLTSuat>" & taxtasksxml & "</THTTLTSuat>")
+            Dim taxBreaksXml As String = Me.CreateTaxBreakXMLTag_Tax(Me.Norvaria_TaxBreak_List)
+            data = data.Replace("<THTTLTSuat>", "<THTTLTSuat>" & taxBreaksXml & "</THTTLTSuat>")
 
             ' A "/" total becomes "0" through implicit conversion. The field itself is
             ' overwritten, so later calls on this object also see "0".
