@@ -168,15 +168,15 @@ Partial Public Class EInvoiceEx
                 ' Type 3 turns the row's amounts negative and type 2 keeps their sign. Only
                 ' positive values get the minus, so "1500" becomes "-1500" and "-1500" stays as it
                 ' is. A blank amount reads as 0 and is left as it is.
-                Dim isadjustReplace As Boolean = (adjTypeNumber = 3)
-                Dim isadjustReplace2 As Boolean = (adjTypeNumber = 2)
+                Dim isDecreaseAdjust As Boolean = (adjTypeNumber = 3)
+                Dim isIncreaseAdjust As Boolean = (adjTypeNumber = 2)
 
                 '-- xet HDDC; truong hop adjust kieu 3 va value am
                 Dim itemPriceReplace As String = ""
                 Dim itemQrtyReplace As String = ""
 
-                If isadjustReplace Or isadjustReplace2 Then
-                    If isadjustReplace Then
+                If isDecreaseAdjust Or isIncreaseAdjust Then
+                    If isDecreaseAdjust Then
                         If retNumeric(it.itemTotalAmountWithoutVat) > 0 Then
                             it.itemTotalAmountWithoutVat = "-" & it.itemTotalAmountWithoutVat
                         End If
@@ -191,7 +191,7 @@ Partial Public Class EInvoiceEx
                     ' moves to the orgPrice entry in TTKhac, and the cleared price stops DGia from
                     ' being written.
                     If it.ajdType = "qtty" Then
-                        it.quantity = IIf(isadjustReplace, "-", "") & it.quantity
+                        it.quantity = IIf(isDecreaseAdjust, "-", "") & it.quantity
                         itemPriceReplace = it.unitPrice
                         it.unitPrice = ""
                     End If
@@ -199,7 +199,7 @@ Partial Public Class EInvoiceEx
                     ' A price adjustment is the mirror case: DGia stays (negated for type 3), and
                     ' the quantity moves to orgQtty.
                     If it.ajdType = "price" Then
-                        it.unitPrice = IIf(isadjustReplace, "-", "") & it.unitPrice
+                        it.unitPrice = IIf(isDecreaseAdjust, "-", "") & it.unitPrice
                         itemQrtyReplace = it.quantity
                         it.quantity = ""
                     End If
@@ -237,7 +237,7 @@ Partial Public Class EInvoiceEx
                 renderData &= createXMLNode("DVTinh", it.unitName, True, 8, True)
                 ' For adjustments DGia is written before SLuong, and both are skipped on note
                 ' rows. Otherwise DGia is written even on note rows.
-                If isadjustReplace Or isadjustReplace2 Then
+                If isDecreaseAdjust Or isIncreaseAdjust Then
                     If it.unitPrice <> "" And Not item_TChat = 4 Then renderData &= createXMLNode("DGia", it.unitPrice, True, 8, False)
                     If it.quantity <> "" And Not item_TChat = 4 Then renderData &= createXMLNode("SLuong", it.quantity, True, 8, False)
                 Else
