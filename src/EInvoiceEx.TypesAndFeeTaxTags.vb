@@ -210,7 +210,7 @@ Partial Public Class EInvoiceEx
             Dim taxB As New InvTaxBreak
             Dim pNode As String = ""
             Dim codeN As New List(Of String)
-            Dim tTaxable As String = ""
+            Dim rateLabel As String = ""
 
             For i = 0 To taxList.Count - 1
                 taxB = taxList(i)
@@ -219,28 +219,28 @@ Partial Public Class EInvoiceEx
                 If taxB.vatTaxableAmount = "0" Or taxB.vatTaxableAmount = "/" Then Continue For
                 ' Example: rate 10 gives Id vat10 and label 10%; exempt rates give vatKCT and KCT.
                 pNode = "vat" & IIf(taxB.vatPercentage = "*" Or taxB.vatPercentage = "-", "KCT", taxB.vatPercentage)
-                tTaxable = IIf(taxB.vatPercentage = "*" Or taxB.vatPercentage = "-", "KCT", taxB.vatPercentage & "%")
+                rateLabel = IIf(taxB.vatPercentage = "*" Or taxB.vatPercentage = "-", "KCT", taxB.vatPercentage & "%")
 
                 'Thay doi code cac loai thue GTGT bat dau tu 15/02/2023
                 'Bo sung ma moi cho thue 0%
                 If taxB.vatTaxType = "VAT2-00" Then
                     pNode = "vatKKKNT"
-                    tTaxable = "KKKNT"
+                    rateLabel = "KKKNT"
                 End If
 
                 'Bo sung ma moi cho thue 8%, 5.26%
                 If taxB.vatTaxType = "VAT1-X" Then
                     pNode = "KHACABCD"
-                    tTaxable = "KHAC:5.26%"
+                    rateLabel = "KHAC:5.26%"
                 End If
 
                 'Bo sung ma tam thoi de phan biet cac loai thue GTGT khac thue suat 8% va 5.26%
                 If taxB.vatTaxType = "VAT-KHAC" Then
                     pNode = "KHACABCD"
-                    tTaxable = "KHAC:" + Funtion.retNumeric(taxB.vatPercentage).ToString("##.##", CultureInfo.InvariantCulture) & "%"
+                    rateLabel = "KHAC:" + Funtion.retNumeric(taxB.vatPercentage).ToString("##.##", CultureInfo.InvariantCulture) & "%"
                 End If
 
-                codeN.Add(tTaxable)
+                codeN.Add(rateLabel)
 
                 ' These writes change the caller's InvTaxBreak objects; "/" becomes the text "0".
                 If taxB.vatTaxAmount = "/" Then taxB.vatTaxAmount = 0
@@ -261,15 +261,15 @@ Partial Public Class EInvoiceEx
                 ' unreduced.
                 If isDiscoutVAT406 Then
                     If taxB.vatPercentage = "5" Then
-                        tTaxable = "KHAC:3.5%"
+                        rateLabel = "KHAC:3.5%"
                     ElseIf taxB.vatPercentage = "10" Then
-                        tTaxable = "KHAC:7%"
+                        rateLabel = "KHAC:7%"
                     End If
                 End If
 
 
                 xml &= "<LTSuat Id=""" & pNode & """>"
-                xml &= createXMLNode("TSuat", tTaxable, True, 4, False)
+                xml &= createXMLNode("TSuat", rateLabel, True, 4, False)
                 ' A single-rate invoice takes its amounts from the invoice totals and returns
                 ' after the first kept row, so later rows are never written.
                 If Not isMultiTax Then
@@ -306,23 +306,23 @@ Partial Public Class EInvoiceEx
             Dim taxB As New InvTaxBreak
             Dim pNode As String = ""
             Dim codeN As New List(Of String)
-            Dim tTaxable As String = ""
+            Dim rateLabel As String = ""
 
             For i = 0 To taxList.Count - 1
                 taxB = taxList(i)
                 If taxB.vatTaxableAmount = "0" Or taxB.vatTaxableAmount = "/" Then Continue For
                 pNode = "vat" & IIf(taxB.vatPercentage = "*" Or taxB.vatPercentage = "-", "None", taxB.vatPercentage)
-                tTaxable = IIf(taxB.vatPercentage = "*" Or taxB.vatPercentage = "-", "KCT", taxB.vatPercentage & "%")
+                rateLabel = IIf(taxB.vatPercentage = "*" Or taxB.vatPercentage = "-", "KCT", taxB.vatPercentage & "%")
                 If taxB.vatTaxType = "VAT1-X" Then
                     pNode = "KHAC"
-                    tTaxable = "KHAC"
+                    rateLabel = "KHAC"
                 End If
-                codeN.Add(tTaxable)
+                codeN.Add(rateLabel)
                 If taxB.vatTaxAmount = "/" Then taxB.vatTaxAmount = 0
                 If taxB.TotalAmount = "/" Then taxB.TotalAmount = 0
                 xml &= "<LTSuat Id=""" & pNode & """>"
                 ' Example: a rate of 10 with the reduction gives the label "10% x 70%".
-                xml &= createXMLNode("TSuat", tTaxable & IIf((taxB.vatPercentage = "5" Or taxB.vatPercentage = "10") And Me.isDiscoutVAT406, " x 70%", ""), True, 4, False)
+                xml &= createXMLNode("TSuat", rateLabel & IIf((taxB.vatPercentage = "5" Or taxB.vatPercentage = "10") And Me.isDiscoutVAT406, " x 70%", ""), True, 4, False)
                 xml &= createXMLNode("TThue", taxB.vatTaxAmount, True, 4, False)
                 xml &= createXMLNode("ThTien", taxB.vatTaxableAmount, True, 4, False)
                 xml &= "</LTSuat>" + vbNewLine
