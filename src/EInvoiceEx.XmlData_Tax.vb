@@ -20,7 +20,7 @@ Partial Public Class EInvoiceEx
             Dim data = GetXmlDataTemplate(folderTemplate)
             If data Is Nothing Then
                 Me.errorMessage = "Missing XMl Template file."
-                Util.WriteLogs(False, "CreateXmlData_Tax", Me.errorMessage, CStr(Util.CreateLogFile(Util.LogType.ERROR)), True)
+                Util.WriteLogs(False, "CreateXmlData_Tax", Me.errorMessage, Util.CreateLogFile(Util.LogType.ERROR), True)
                 Return False
             End If
 
@@ -151,8 +151,8 @@ Partial Public Class EInvoiceEx
             data = data.Replace("<DSHHDVu>", "<DSHHDVu>" & itemsxml & "</DSHHDVu>")
 
             data = Util.RemoveSubString(data, "<THTTLTSuat>", "</THTTLTSuat>", "<THTTLTSuat>")
-            Dim taxtasksxml As String = Me.CreateTaxBreakXMLTag_Tax(Me.Norvaria_TaxBreak_List)
-            data = data.Replace("<THTTLTSuat>", "<THTTLTSuat>" & taxtasksxml & "</THTTLTSuat>")
+            Dim taxBreaksXml As String = Me.CreateTaxBreakXMLTag_Tax(Me.Norvaria_TaxBreak_List)
+            data = data.Replace("<THTTLTSuat>", "<THTTLTSuat>" & taxBreaksXml & "</THTTLTSuat>")
 
             ' A "/" total becomes "0" through implicit conversion. The field itself is
             ' overwritten, so later calls on this object also see "0".
