@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 Imports System.Text.Encoding
 Imports System.Security.Cryptography
 
-Module norsavanApplicationFunction
+Partial Module norsavanApplicationFunction
     '08/07/2015: BEGIN
     Public Sub sysCalc_SplitVATofItem(ByVal pdbl_ItemQtty As Double, _
                                         ByRef pdbl_ItemPrice As Double, _
