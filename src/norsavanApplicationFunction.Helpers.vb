@@ -220,9 +220,9 @@ Partial Module norsavanApplicationFunction
 
     '22/06/2013: BEGIN
     Public Function FileExists(ByVal OrigFile As String) As Boolean
-        Dim obj As Object
-        obj = CreateObject("Scripting.FileSystemObject")
-        FileExists = obj.fileexists(OrigFile)
+        Dim fso As Object
+        fso = CreateObject("Scripting.FileSystemObject")
+        FileExists = fso.fileexists(OrigFile)
     End Function
 
     Public Sub copyfile(ByVal sourceFile As String, ByVal targetFile As String)
@@ -306,9 +306,9 @@ Partial Module norsavanApplicationFunction
         'chi can tao mang ten hang nghin co de duoc nhu the nay la Ok.
         'Dat ten = ("", "ngàn", "triệu", "tỉ", "ngàn", "triệu")...xai nhu the nay
 
-        Dim Temp As String = ""
+        Dim signPrefix As String = ""
         If Baonhieu < 0 Then
-            Temp = "Âm "
+            signPrefix = "Âm "
             Baonhieu = Math.Abs(Baonhieu)
         End If
         Dim iSoTien As String = retNumericToString(Baonhieu)
@@ -339,7 +339,7 @@ Partial Module norsavanApplicationFunction
         Loop
         Tien = UCase(Left(iSoDoc, 1))
         If Not iSoDoc.Trim() = "" Then
-            Return Temp + Tien + Right(iSoDoc, Len(iSoDoc) - 1) + LoaiTien + "."
+            Return signPrefix + Tien + Right(iSoDoc, Len(iSoDoc) - 1) + LoaiTien + "."
         Else
             Return "Không " + LoaiTien + "."
         End If
@@ -365,7 +365,7 @@ Partial Module norsavanApplicationFunction
     Private Function setNum(ByVal sSoTien As String) As String
         'Hàm chuyển đổi số tiền có 1 hoặc 2 hoặc 3 chữ số ra chữ
         Dim iChu As String = ""
-        Dim iDociHBDP As Boolean
+        Dim isTensZero As Boolean
         Dim iDoiChuc As Boolean
 
         Dim iTM As String = sSoTien
@@ -384,7 +384,7 @@ Partial Module norsavanApplicationFunction
                 If Not Right(sSoTien, 1) = 0 Then
                     iChu += "lẻ "
                 End If
-                iDociHBDP = True
+                isTensZero = True
             Else
                 If Left(sSoTien, 1) = 1 Then
                     iChu += "mười "
@@ -398,7 +398,7 @@ Partial Module norsavanApplicationFunction
         If Not Right(sSoTien, 1) = 0 Then  'Xét hàng đơn vị
             ' Unit 5 reads "lăm" after a nonzero tens digit (15 "mười lăm", 25 "hai mươi lăm"). It
             ' reads "năm" when it stands alone ("5") or follows "lẻ" ("105" "một trăm lẻ năm").
-            If Left(sSoTien, 1) = 5 And iDociHBDP = False Then 'xet truong hop dac biet
+            If Left(sSoTien, 1) = 5 And isTensZero = False Then 'xet truong hop dac biet
                 If iTM.Length = 1 Then
                     iChu += "năm "
                 Else
@@ -407,7 +407,7 @@ Partial Module norsavanApplicationFunction
             Else
                 ' Unit 1 reads "mốt" only after a tens digit of 2 or more (21 "hai mươi mốt").
                 ' After "mười" or "lẻ" it stays "một" (11 "mười một", 101 "một trăm lẻ một").
-                If Left(sSoTien, 1) = 1 And Not (iDoiChuc = False Or iDociHBDP = True) And Not iChu = "" Then
+                If Left(sSoTien, 1) = 1 And Not (iDoiChuc = False Or isTensZero = True) And Not iChu = "" Then
                     iChu += "mốt "
                 Else
                     iChu += DocSo(Left(sSoTien, 1)) & ""
