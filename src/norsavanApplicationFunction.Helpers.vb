@@ -355,11 +355,9 @@ Partial Module norsavanApplicationFunction
     End Function
 
     Public Function RoundUp(ByVal dblNumber As Double, ByVal dblDivisor As Double) As Integer
-        Dim retVal As Integer
         ' Example: 25 over 10 gives 3. A zero divisor yields Infinity or NaN, and CInt throws on
         ' both.
-        retVal = CInt(Math.Ceiling(dblNumber / dblDivisor))
-        Return retVal
+        Return CInt(Math.Ceiling(dblNumber / dblDivisor))
     End Function
 
     Private Function setNum(ByVal sSoTien As String) As String
@@ -437,8 +435,7 @@ Partial Module norsavanApplicationFunction
         Dim asciiBytes As Byte() = System.Text.Encoding.Convert(unicodeEncoding, asciiEncoding, unicodeBytes)
         Dim chars(asciiEncoding.GetCharCount(asciiBytes, 0, asciiBytes.Length) - 1) As Char
         asciiEncoding.GetChars(asciiBytes, 0, asciiBytes.Length, chars, 0)
-        Dim asciiString As New String(chars)
-        Return asciiString
+        Return New String(chars)
     End Function
 
 
