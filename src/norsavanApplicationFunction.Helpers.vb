@@ -526,9 +526,9 @@ Partial Module norsavanApplicationFunction
             Dim dbHelp As DBHelpEx
             dbHelp = New DBHelpEx(dbBaseName, 36000, True)
             Dim dtst As DataTable = dbHelp.SelectQuery("Exec Get_UsingCKS '" & taxCode.Replace("'", "''") & "'", Nothing, CommandType.Text).Tables(0)
-            Dim dt As DataRow
-            For Each dt In dtst.Rows
-                lstToken.Add(dt("Seri"))
+            Dim row As DataRow
+            For Each row In dtst.Rows
+                lstToken.Add(row("Seri"))
             Next
             Return lstToken
         Catch ex As Exception
