@@ -324,10 +324,10 @@ Partial Module norsavanApplicationFunction
             Return False
         End If
 
-        Dim isFb247 As Boolean = Funtion.retBoolean(dtAppBasic.Rows(0)("IsTT78")), sampleID As String = dtAppBasic.Rows(0)("SampleID"), invcCode As String = dtAppBasic.Rows(0)("InvcCode")
+        Dim isTT78 As Boolean = Funtion.retBoolean(dtAppBasic.Rows(0)("IsTT78")), sampleID As String = dtAppBasic.Rows(0)("SampleID"), invcCode As String = dtAppBasic.Rows(0)("InvcCode")
 
         Dim Sql As String = ""
-        If isFb247 Then
+        If isTT78 Then
             '#4227
             If RequestServType = 4 Or RequestServType = 6 Then
                 Sql = " Update Norvaria_Sample_Range set SampleActive = 1, Invc_IsDelete = 1, Invc_DescripDelete = N'" & Replace(descripChange, "'", "''") & "' where SampleID = '" & Replace(sampleID, "'", "''") & "' and SampleNo = '" & Replace(invcCode, "'", "''") & "'; " & vbCrLf
