@@ -15,15 +15,15 @@ Partial Module norsavanApplicationFunction
                                    Optional ByVal sampleSign As String = "", Optional ByVal appvSite As String = "", Optional ByRef errMessage As String = "", Optional ByRef dbTVANConnStr As String = "", _
                                     Optional ByRef pcsEmail As String = "", Optional ByRef pMCCQT As String = "", Optional ByRef TvanCode As String = "", Optional ByRef baseURL As String = "", Optional _signerToken As SignTokenEx = Nothing) As String
         Dim act As String = ""
-        Dim disID As String = ""
-        Dim pid As String = ""
+        Dim gvanSiteID As String = ""
+        Dim gvanTaxCode As String = ""
         Dim ParentWinSectionID As String = ""
         Dim dtb As DataSet = ConnectSQL_SR.getDataDs("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID.Replace("'", "''") & "'", strCn_NORVARIA, True)
         If Not dtb Is Nothing AndAlso dtb.Tables.Count <> 0 AndAlso dtb.Tables(0).Rows.Count <> 0 Then
             With dtb.Tables(0).Rows(0)
                 TvanCode = retString(.Item("TvanCode")).ToUpper
-                disID = retString(.Item("GvanSiteID"))
-                pid = retString(.Item("GvanTaxCode"))
+                gvanSiteID = retString(.Item("GvanSiteID"))
+                gvanTaxCode = retString(.Item("GvanTaxCode"))
                 ParentWinSectionID = retString(.Item("TvanTaxCode"))
                 dbTVANConnStr = retString(.Item("BaseDbCn"))
                 baseURL = retString(.Item("BaseLink"))
@@ -112,7 +112,7 @@ Partial Module norsavanApplicationFunction
                 End Try
 
                 'Nội dung xml ----------------
-                Dim MNGui As String = pid 'Mã doanh nghiệp bên G.VAN
+                Dim MNGui As String = gvanTaxCode 'Mã doanh nghiệp bên G.VAN
                 Dim MNNhan As String = "V" & ParentWinSectionID 'Mã doanh nghiệp bên FTVAN_bridge
                 Dim MTDiep As String = Guid.NewGuid.ToString.ToUpper
                 Dim MTDiepVAN As String = MNGui & MTDiep.Replace("-", "")
@@ -125,7 +125,7 @@ Partial Module norsavanApplicationFunction
                 Dim errMsg As String = ""
                 Dim querry As String = ""
                 If (TvanCode.ToUpper) = "W.VAN" Then
-                    MNGui = pid 'Mã doanh nghiệp bên G.VAN
+                    MNGui = gvanTaxCode 'Mã doanh nghiệp bên G.VAN
                     MNNhan = "V" & ParentWinSectionID 'Mã doanh nghiệp bên FTVAN_bridge
                     MTDiepVAN = MNGui & MTDiep.Replace("-", "")
                     ' The code is the intermediary tax code followed by 32 hex digits, which is 42
@@ -218,7 +218,7 @@ Partial Module norsavanApplicationFunction
                                           FTVAN_DBHelper.CreateSqlParam("@SLuong", SqlDbType.Int, 0, 1), _
                                           FTVAN_DBHelper.CreateSqlParam("@xmlTDiepBase64", SqlDbType.VarChar, -1, xmlNoiDungHDonBaseSigned), _
                                           FTVAN_DBHelper.CreateSqlParam("@TNNT", SqlDbType.NVarChar, 500, TNNT), _
-                                          FTVAN_DBHelper.CreateSqlParam("@SessionID", SqlDbType.VarChar, 50, disID)
+                                          FTVAN_DBHelper.CreateSqlParam("@SessionID", SqlDbType.VarChar, 50, gvanSiteID)
                                          }
                     FTVAN_DBHelper.ExeQuery(postAct, sqlParams, CommandType.StoredProcedure)
                     querry = "update norvaria_invoices set MTDiep='" & Replace(MTDiepVAN, "'", "''") & "' where oid='" & Replace(oid, "'", "''") & "' ;"
@@ -271,7 +271,7 @@ Partial Module norsavanApplicationFunction
                                                 FTVAN_DBHelper.CreateSqlParam("@MST", SqlDbType.VarChar, 20, MST), _
                                                 FTVAN_DBHelper.CreateSqlParam("@SLuong", SqlDbType.Int, 0, 1),
                                                 FTVAN_DBHelper.CreateSqlParam("@XmlContent", SqlDbType.NVarChar, -1, signedContent),
-                                                    FTVAN_DBHelper.CreateSqlParam("@module", SqlDbType.NVarChar, 500, disID),
+                                                    FTVAN_DBHelper.CreateSqlParam("@module", SqlDbType.NVarChar, 500, gvanSiteID),
                                                             FTVAN_DBHelper.CreateSqlParam("@DGiai", SqlDbType.NVarChar, 500, ""),
                                                                         FTVAN_DBHelper.CreateSqlParam("@IsFromVAN", SqlDbType.Int, 0, 0)
                                          }
