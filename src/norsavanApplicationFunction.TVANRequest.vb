@@ -17,14 +17,14 @@ Partial Module norsavanApplicationFunction
         Dim act As String = ""
         Dim gvanSiteID As String = ""
         Dim gvanTaxCode As String = ""
-        Dim ParentWinSectionID As String = ""
+        Dim tvanTaxCode As String = ""
         Dim dtb As DataSet = ConnectSQL_SR.getDataDs("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID.Replace("'", "''") & "'", strCn_NORVARIA, True)
         If Not dtb Is Nothing AndAlso dtb.Tables.Count <> 0 AndAlso dtb.Tables(0).Rows.Count <> 0 Then
             With dtb.Tables(0).Rows(0)
                 TvanCode = retString(.Item("TvanCode")).ToUpper
                 gvanSiteID = retString(.Item("GvanSiteID"))
                 gvanTaxCode = retString(.Item("GvanTaxCode"))
-                ParentWinSectionID = retString(.Item("TvanTaxCode"))
+                tvanTaxCode = retString(.Item("TvanTaxCode"))
                 dbTVANConnStr = retString(.Item("BaseDbCn"))
                 baseURL = retString(.Item("BaseLink"))
                 act = retString(.Item("BaseLinkPortList"))
@@ -113,7 +113,7 @@ Partial Module norsavanApplicationFunction
 
                 'Nội dung xml ----------------
                 Dim MNGui As String = gvanTaxCode 'Mã doanh nghiệp bên G.VAN
-                Dim MNNhan As String = "V" & ParentWinSectionID 'Mã doanh nghiệp bên FTVAN_bridge
+                Dim MNNhan As String = "V" & tvanTaxCode 'Mã doanh nghiệp bên FTVAN_bridge
                 Dim MTDiep As String = Guid.NewGuid.ToString.ToUpper
                 Dim MTDiepVAN As String = MNGui & MTDiep.Replace("-", "")
                 Dim MTDiep_Gui As String = ""
@@ -126,12 +126,12 @@ Partial Module norsavanApplicationFunction
                 Dim querry As String = ""
                 If (TvanCode.ToUpper) = "W.VAN" Then
                     MNGui = gvanTaxCode 'Mã doanh nghiệp bên G.VAN
-                    MNNhan = "V" & ParentWinSectionID 'Mã doanh nghiệp bên FTVAN_bridge
+                    MNNhan = "V" & tvanTaxCode 'Mã doanh nghiệp bên FTVAN_bridge
                     MTDiepVAN = MNGui & MTDiep.Replace("-", "")
                     ' The code is the intermediary tax code followed by 32 hex digits, which is 42
                     ' characters for a 10-digit tax code. It is stored on the invoice before
                     ' posting, so the record points at the message even if the post fails.
-                    MTDiep_Gui = ParentWinSectionID & Guid.NewGuid.ToString.ToUpper.Replace("-", "")
+                    MTDiep_Gui = tvanTaxCode & Guid.NewGuid.ToString.ToUpper.Replace("-", "")
                     errMsg = ""
                     Try
                         querry = "update norvaria_invoices set MTDiep='" & Replace(MTDiep_Gui, "'", "''") & "' where oid='" & Replace(oid, "'", "''") & "' ;"
