@@ -50,7 +50,6 @@ Partial Module norsavanApplicationFunction
             End Try
         End If
 
-        Dim invXML As String = invSign
         Try
             Dim keyLog = "merchantID=" & merchantID & ";OID=" & oid & ";SampleID:=" & sampleID
             Dim dt As DataTable = ConnectSQL_SR.getData("exec GetInvoiceSignedContent '" & Replace(oid, "'", "''") & "', '" & Replace(sampleID, "'", "''") & "', '" & Replace(merchantID, "'", "''") & "', '" & Replace(invccode, "'", "''") & "'", strCn_NORVARIA, True)
@@ -171,7 +170,7 @@ Partial Module norsavanApplicationFunction
 
                     ' When this post fails, errMessage is set, pMCCQT is cleared and Nothing is
                     ' returned, so the caller reports the failed send.
-                    If Not PostTCT(oid, invccode, sampleID, invXML, merchantID, API_Link, api_newPath, xmlNoiDungHDonBaseSigned, MTDiep_Gui, "DA", MST, pBan_Ref, 1, act_Ref, TNNT, MNGui, MNNhan, errMsg, _signerToken) Then
+                    If Not PostTCT(oid, invccode, sampleID, invSign, merchantID, API_Link, api_newPath, xmlNoiDungHDonBaseSigned, MTDiep_Gui, "DA", MST, pBan_Ref, 1, act_Ref, TNNT, MNGui, MNNhan, errMsg, _signerToken) Then
                         errMessage = errMsg
                         WriteLogs(False, "PostTCT", "ERROR: " & errMessage, CreateLogFile(LogType.ERROR), False)
                         pMCCQT = ""
