@@ -239,7 +239,7 @@ Partial Module norsavanApplicationFunction
                         typeInv = 203
                     End If
                     If (Ftvan_Rs.isSuccess = False) Then
-                        Dim fkErr = CType(Ftvan_Rs.dataStr & vbNewLine & Ftvan_Rs.rawResponse, String).Replace("fpt", "<tvan>")
+                        Dim fkErr = (Ftvan_Rs.dataStr & vbNewLine & Ftvan_Rs.rawResponse).Replace("fpt", "<tvan>")
                         errMessage = "Lỗi chuyển hóa đơn đến TCTN: " & vbNewLine & fkErr
                         Return Nothing
                     Else
