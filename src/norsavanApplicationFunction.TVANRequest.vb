@@ -404,7 +404,6 @@ Partial Module norsavanApplicationFunction
                 MSoHDon &= "/" & sysRetInnerTextOfXMLnode(doc.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/KHHDon"))
                 MSoHDon &= " - SHĐ:" & sysRetInnerTextOfXMLnode(doc.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/SHDon"))
 
-                Dim isPostSian8 As Boolean = True
                 Dim postData As New PostDataStruct
                 postData.xmlContent = pXml
                 postData.MLTDiep = MLTDiep
