@@ -369,7 +369,7 @@ Partial Module norsavanApplicationFunction
         Dim prefixedMTDiep As String = IIf(mTDiepVAN.StartsWith("V"), mTDiepVAN, "V" & mTDiepVAN)
         Dim client As RestClient
         Dim apipost As RestRequest
-        Dim reponseStr = ""
+        Dim requestJson = ""
         Try
             If xmlTDiepBase64 <> "" Then
                 Dim doc As New XmlDocument
@@ -416,12 +416,12 @@ Partial Module norsavanApplicationFunction
                 postData.SVRSite = winSectionID
 
 
-                reponseStr = JsonConvert.SerializeObject(postData)
+                requestJson = JsonConvert.SerializeObject(postData)
 
                 Try
                     client = New RestClient(BaseLink)
                     apipost = New RestRequest(actTVAN_postTDiep, Method.POST)
-                    apipost.AddJsonBody(reponseStr)
+                    apipost.AddJsonBody(requestJson)
                     Dim response = client.Execute(apipost)
 
                     ' Only HTTP 200 counts as success; the body of a 200 reply is not inspected.
