@@ -111,7 +111,6 @@ Partial Module norsavanApplicationFunction
                 Dim invSign As String = sysRetInnerTextOfXMLnode(xmlTemp.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/KHMSHDon")) & "/" &
                         sysRetInnerTextOfXMLnode(xmlTemp.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/KHHDon")) & " - SHĐ:" &
                         sysRetInnerTextOfXMLnode(xmlTemp.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/SHDon"))
-                Dim nopValidate As Boolean = True
                 Dim objData As New PostDataStruct With {
                     .xmlContent = invoiceXmlNewDOC,
                     .MLTDiep = MLTDiep,
