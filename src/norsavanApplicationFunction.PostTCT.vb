@@ -76,8 +76,8 @@ Partial Module norsavanApplicationFunction
                     ' The signature is written into CKSNNT, so the element is created as the last
                     ' child of TDiep when the template lacks it.
                     If xmlTemp.SelectSingleNode("//TDiep/CKSNNT") Is Nothing Then
-                        Dim oedesc As XmlElement = xmlTemp.CreateElement("CKSNNT") 'e_inv:ChuKySoNNhanThue
-                        xmlTemp.SelectSingleNode("//TDiep").AppendChild(oedesc)
+                        Dim cksnntNode As XmlElement = xmlTemp.CreateElement("CKSNNT") 'e_inv:ChuKySoNNhanThue
+                        xmlTemp.SelectSingleNode("//TDiep").AppendChild(cksnntNode)
                     End If
                     Dim oxmlSign As XmlDocument = _signerToken.SignXmlContent(xmlTemp, _signerToken.dateNow, "//TDiep/CKSNNT", "//TDiep/DLieu", newid, False)
                     If oxmlSign Is Nothing Then
@@ -198,9 +198,9 @@ Partial Module norsavanApplicationFunction
             Dim clientGet As New RestClient(_strPath)
             ' Wait blocks the calling thread until the response arrives. Errors raised here come
             ' before the Try and reach the caller.
-            Dim responseHDImg As Object = clientGet.ExecuteTaskAsync(requestGet)
-            responseHDImg.Wait()
-            Dim httpResponseMessage As Object = responseHDImg.Result
+            Dim responseTask As Object = clientGet.ExecuteTaskAsync(requestGet)
+            responseTask.Wait()
+            Dim httpResponseMessage As Object = responseTask.Result
             Try
                 If (httpResponseMessage.StatusCode = HttpStatusCode.OK) Then
                     Dim objRespon As JObject
