@@ -298,14 +298,12 @@ Partial Module norsavanApplicationFunction
 
     Public Sub RequestToServer_IntegrateTVAN(ByVal OID As String)
         Dim strsql As String = "EXEC Ins_Request_IntegrateTVAN '" & SqlLiteral(OID) & "'"
-        Dim sqlComm = strsql
-        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, sqlComm, Nothing, CommandType.Text, "", 0)
+        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, strsql, Nothing, CommandType.Text, "", 0)
     End Sub
 
     Public Sub RequestToServer_IntegrateTVAN_Other(ByVal OID As String, ByVal MTDiep As String, ByVal MLTDiep As String)
         Dim strsql As String = "EXEC Ins_Request_IntegrateTVAN_Other '" & SqlLiteral(OID) & "','" & SqlLiteral(MTDiep) & "','" & SqlLiteral(MLTDiep) & "'"
-        Dim sqlComm = strsql
-        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, sqlComm, Nothing, CommandType.Text, "", 0)
+        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, strsql, Nothing, CommandType.Text, "", 0)
     End Sub
 
 #End Region
