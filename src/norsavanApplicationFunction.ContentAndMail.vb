@@ -234,10 +234,10 @@ Partial Module norsavanApplicationFunction
 
                     Dim sqlCmd As String
                     '--Create PDF --                     
-                    Dim _Error As Object = Nothing
+                    Dim pdfBytes As Object = Nothing
 
                     ' If the PDF fails, the mail is still sent, only without an attachment.
-                    If Not NORVARIA_PdfFileOfInnerHtml(pPDFfile, _Error, invoice.Norvaria_InvoiceHtml, False) Then
+                    If Not NORVARIA_PdfFileOfInnerHtml(pPDFfile, pdfBytes, invoice.Norvaria_InvoiceHtml, False) Then
                         pPDFfile = ""
                     End If
 
@@ -293,8 +293,8 @@ Partial Module norsavanApplicationFunction
                 invoice.CreateXMLData(pXmlfile, pRootxsl, EInvoiceEx.InvStatus.RAW, "")
                 invoice.GenHtml(pXmlfile, pXslfile, pHtmlfile, invoice.Norvaria_InvoiceHtml, invoice.Norvaria_InvoiceXslt, invoice.Norvaria_InvoiceXml)
                 ''----- Create Pdf
-                Dim _Error As Object = Nothing
-                If Not NORVARIA_PdfFileOfInnerHtml(pPDFfile, _Error, invoice.Norvaria_InvoiceHtml, False) Then
+                Dim pdfBytes As Object = Nothing
+                If Not NORVARIA_PdfFileOfInnerHtml(pPDFfile, pdfBytes, invoice.Norvaria_InvoiceHtml, False) Then
                     pPDFfile = ""
                 End If
                 If pPDFfile <> "" AndAlso File.Exists(pPDFfile) Then
