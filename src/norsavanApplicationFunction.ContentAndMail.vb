@@ -171,7 +171,7 @@ Partial Module norsavanApplicationFunction
         Dim invcSign As String = ""
         Dim CourseType As String = ""
         Dim CmpnId As String = ""
-        Dim norvariaAddress As String = ""
+        Dim mailTitle As String = ""
         Dim PaymObjcName As String = ""
         Dim closeDate As String = ""
         Dim IsJob As Boolean = False
@@ -191,7 +191,7 @@ Partial Module norsavanApplicationFunction
         ' on every call.
         Funtion.Norvaria_IsSigned = Funtion.retBoolean(_dsInforAtt.Tables(0).Rows(0).Item("Invc_signed"))
         Funtion.Norvaria_MerchantName = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("MerchantName"))
-        norvariaAddress = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("Title"))
+        mailTitle = Funtion.retString(_dsInforAtt.Tables(0).Rows(0).Item("Title"))
         Dim rootStoreFolder As String = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "NORVARIA", CmpnId, SampleID)
         Dim invoice As New EInvoiceEx
         invoice.LoadInvoice(_dsInforAtt)
@@ -220,7 +220,7 @@ Partial Module norsavanApplicationFunction
                 End If
 
                 If invoice.Norvaria_InvoiceHtml <> "" AndAlso invoice.Norvaria_InvoiceXml <> "" Then
-                    Dim pStrTitleInvoice = Funtion.retString(norvariaAddress)
+                    Dim pStrTitleInvoice = Funtion.retString(mailTitle)
 
                     pStrTitleInvoice = pStrTitleInvoice.ToString.Replace("@Cong_ty_Ban", invoice.MerchantInfo.Norvaria_MerchantName)
                     pStrTitleInvoice = pStrTitleInvoice.ToString.Replace("@So_Hoa_Don", invoice.Norvaria_InvcCode)
@@ -287,7 +287,7 @@ Partial Module norsavanApplicationFunction
                     File.Copy(Path.Combine(pRootxsl, invoice.Norvaria_XsltFile), pXslfile, True)
                 End If
 
-                norvariaAddress = "HÓA ĐƠN XEM TRƯỚC - " & invoice.MerchantInfo.Norvaria_MerchantName
+                mailTitle = "HÓA ĐƠN XEM TRƯỚC - " & invoice.MerchantInfo.Norvaria_MerchantName
                 ' The XML is built with RAW status, so the mailed document is a preview and not a
                 ' signed invoice.
                 invoice.CreateXMLData(pXmlfile, pRootxsl, EInvoiceEx.InvStatus.RAW, "")
@@ -299,7 +299,7 @@ Partial Module norsavanApplicationFunction
                 End If
                 If pPDFfile <> "" AndAlso File.Exists(pPDFfile) Then
                     '-----Send mail
-                    If Funtion.SendMail_System(invoice.Norvaria_buyerEmail, invoice.Norvaria_buyerDisplayName & " " & invoice.Norvaria_buyerLegalName, invoice.MerchantInfo.Norvaria_MerchantName, norvariaAddress, "", invoice.sendMailConfig.Norvaria_UserEmail, invoice.sendMailConfig.Norvaria_PassEmail, invoice.sendMailConfig.Norvaria_IsSSLEmail, invoice.sendMailConfig.Norvaria_PortEmail, invoice.sendMailConfig.Norvaria_ServerMail, False, "",
+                    If Funtion.SendMail_System(invoice.Norvaria_buyerEmail, invoice.Norvaria_buyerDisplayName & " " & invoice.Norvaria_buyerLegalName, invoice.MerchantInfo.Norvaria_MerchantName, mailTitle, "", invoice.sendMailConfig.Norvaria_UserEmail, invoice.sendMailConfig.Norvaria_PassEmail, invoice.sendMailConfig.Norvaria_IsSSLEmail, invoice.sendMailConfig.Norvaria_PortEmail, invoice.sendMailConfig.Norvaria_ServerMail, False, "",
                                                  IIf(pPDFfile <> "", New String() {pPDFfile}, Nothing),
                                                  _OID, sendMailConfig.Norvaria_SenderEmail, sendMailConfig.Norvaria_CCMail, sendMailConfig.Norvaria_BCCMail, pStrCn_NORVARIA) Then
 
@@ -307,7 +307,7 @@ Partial Module norsavanApplicationFunction
 
                     End If
                 Else
-                    If Funtion.SendMail_System(invoice.Norvaria_buyerEmail, invoice.Norvaria_buyerDisplayName & " " & invoice.Norvaria_buyerLegalName, invoice.MerchantInfo.Norvaria_MerchantName, norvariaAddress, "", invoice.sendMailConfig.Norvaria_UserEmail, invoice.sendMailConfig.Norvaria_PassEmail, invoice.sendMailConfig.Norvaria_IsSSLEmail, invoice.sendMailConfig.Norvaria_PortEmail, invoice.sendMailConfig.Norvaria_ServerMail, False, "",
+                    If Funtion.SendMail_System(invoice.Norvaria_buyerEmail, invoice.Norvaria_buyerDisplayName & " " & invoice.Norvaria_buyerLegalName, invoice.MerchantInfo.Norvaria_MerchantName, mailTitle, "", invoice.sendMailConfig.Norvaria_UserEmail, invoice.sendMailConfig.Norvaria_PassEmail, invoice.sendMailConfig.Norvaria_IsSSLEmail, invoice.sendMailConfig.Norvaria_PortEmail, invoice.sendMailConfig.Norvaria_ServerMail, False, "",
                                                 Nothing,
                                                  _OID, sendMailConfig.Norvaria_SenderEmail, sendMailConfig.Norvaria_CCMail, sendMailConfig.Norvaria_BCCMail, pStrCn_NORVARIA) Then
 
