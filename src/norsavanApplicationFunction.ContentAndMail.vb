@@ -222,8 +222,8 @@ Partial Module norsavanApplicationFunction
                 If invoice.Norvaria_InvoiceHtml <> "" AndAlso invoice.Norvaria_InvoiceXml <> "" Then
                     Dim pStrTitleInvoice = Funtion.retString(mailTitle)
 
-                    pStrTitleInvoice = pStrTitleInvoice.ToString.Replace("@Cong_ty_Ban", invoice.MerchantInfo.Norvaria_MerchantName)
-                    pStrTitleInvoice = pStrTitleInvoice.ToString.Replace("@So_Hoa_Don", invoice.Norvaria_InvcCode)
+                    pStrTitleInvoice = pStrTitleInvoice.Replace("@Cong_ty_Ban", invoice.MerchantInfo.Norvaria_MerchantName)
+                    pStrTitleInvoice = pStrTitleInvoice.Replace("@So_Hoa_Don", invoice.Norvaria_InvcCode)
                     ' The title template may contain @Cong_ty_Ban and @So_Hoa_Don. If the result
                     ' is blank, a default title built from the invoice code and the merchant name
                     ' is used.

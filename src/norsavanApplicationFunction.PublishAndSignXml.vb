@@ -234,7 +234,7 @@ Partial Module norsavanApplicationFunction
             ' _strSql is reassigned, so the caller's prefix is not run against the PVAT database.
             _strSql = " exec [InsertNorvariaPulic_v22] @CustomerID='" & Replace(Norvaria_buyerTaxCode, "'", "''") & "',"
             _strSql &= vbNewLine & "@CmpnKey=N'" & Replace(Norvaria_CmpnKey, "'", "''") & "',@CmpnID='" & Replace(Norvaria_MerchantID, "'", "''") & "', "
-            _strSql &= vbNewLine & "@CsName=N'" & Funtion.retString(Norvaria_buyerDisplayName).ToString.Replace("'", "''") & "', "
+            _strSql &= vbNewLine & "@CsName=N'" & Funtion.retString(Norvaria_buyerDisplayName).Replace("'", "''") & "', "
             _strSql &= vbNewLine & "@InvcDate='" & Format(Norvaria_InvcDate, "yyyy-MM-dd") & "',@InvcSign='" & Replace(Norvaria_InvcSign, "'", "''") & "', "
             _strSql &= vbNewLine & "@InvcCode='" & Replace(Norvaria_InvcCode, "'", "''") & "',@LinkHtml=N'', "
             _strSql &= vbNewLine & "@PrivateCode='" & Replace(PrivateCode, "'", "''") & "',"
@@ -285,7 +285,7 @@ Partial Module norsavanApplicationFunction
         Try
             _strSql = " exec [InsertNorvariaPulic] @CustomerID='" & Replace(invoice.Norvaria_buyerTaxCode, "'", "''") & "',"
             _strSql &= vbNewLine & "@CmpnKey=N'" & Replace(invoice.MerchantInfo.Norvaria_CmpnKey, "'", "''") & "',@CmpnID='" & Replace(invoice.MerchantInfo.Norvaria_MerchantID, "'", "''") & "', "
-            _strSql &= vbNewLine & "@CsName=N'" & Funtion.retString(invoice.Norvaria_buyerDisplayName).ToString.Replace("'", "''") & "', "
+            _strSql &= vbNewLine & "@CsName=N'" & Funtion.retString(invoice.Norvaria_buyerDisplayName).Replace("'", "''") & "', "
             _strSql &= vbNewLine & "@InvcDate='" & Format(invoice.Norvaria_InvcDate, "yyyy-MM-dd") & "',@InvcSign='" & Replace(invoice.Norvaria_InvcSign, "'", "''") & "', "
             _strSql &= vbNewLine & "@InvcCode='" & Replace(invoice.Norvaria_InvcCode, "'", "''") & "',@LinkHtml=N'" & Replace(invoice.Norvaria_FileNameHtml, "'", "''") & "', "
             _strSql &= vbNewLine & "@PrivateCode='" & Replace(invoice.PrivateCode, "'", "''") & "',"
@@ -395,10 +395,10 @@ lblNextRow:
     Public Function TiengVietKhongDau(ByVal mystr As String) As String
         ' The groups are matched by index against myKhongDauArr, so both arrays must keep the same
         ' length and order. The first group containing the character wins.
-        Dim myVietArr() As String = {"aàáảãạăằắẳẵặâầấẩẫậ".ToString,
-        "AÀÁẢÃẠĂẰẮẲẴẶÂẦẤẨẪẬ".ToString, "ÒÒÓỎÕỌÔỒỐỔỖỘƠỜỚỞỠỢ".ToString,
-        "EÈÉẺẼẸÊỀẾỂỄỆ".ToString, "UÙÚỦŨỤƯỪỨỬỮỰ".ToString,
-        "IÌÍỈĨỊ".ToString, "YỲÝỶỸỴ".ToString, "Đ".ToString,
+        Dim myVietArr() As String = {"aàáảãạăằắẳẵặâầấẩẫậ",
+        "AÀÁẢÃẠĂẰẮẲẴẶÂẦẤẨẪẬ", "ÒÒÓỎÕỌÔỒỐỔỖỘƠỜỚỞỠỢ",
+        "EÈÉẺẼẸÊỀẾỂỄỆ", "UÙÚỦŨỤƯỪỨỬỮỰ",
+        "IÌÍỈĨỊ", "YỲÝỶỸỴ", "Đ",
         "oòóỏõọôồốổỗộơờớởỡợ", "eèéẻẽẹêềếểễệ",
         "uùúủũụưừứửữự", "iìíỉĩị", "yỳýỷỹỵ", "đ"}
         Dim myKhongDauArr() As String = {"a", "A", "O", "E", "U", "I", "Y", "D", "o", "e", "u", "i", "y", "d"}
