@@ -97,8 +97,8 @@ Partial Module norsavanApplicationFunction
                     Call New SignInvoice With {.norvariaConnectionStr = strCn_NORVARIA}.RequestToServer(newOID, 44, True, cmpnID_SELLER, Norvaria_SampleID, "21025")
                 Else
                     Norvaria_TaxNumber = EInvoice.MerchantInfo.Norvaria_TaxNumber
-                    Dim newd As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "NORVARIA", "Template")
-                    DirExistsFolder(newd)
+                    Dim folderTemplate As String = Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "NORVARIA", "Template")
+                    DirExistsFolder(folderTemplate)
                     Dim numberInvoice As String = EInvoice.CreateStoreName()
                     Dim fld As String = System.IO.Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "NORVARIA", EInvoice.MerchantInfo.Norvaria_MerchantID, EInvoice.Norvaria_SampleCode, numberInvoice)
                     DirExistsFolder(fld)
@@ -107,7 +107,7 @@ Partial Module norsavanApplicationFunction
                     Dim pathXSLT As String = System.IO.Path.Combine(fld, numberInvoice & "signed.xslt")
                     Dim pathPDF As String = System.IO.Path.Combine(fld, numberInvoice & "convert_signed.pdf")
                     Dim pathHTML As String = System.IO.Path.Combine(fld, numberInvoice & "signed.html")
-                    Call EInvoice.CreateXMLData(pathXML, newd, EInvoiceEx.InvStatus.CANCELED, "")
+                    Call EInvoice.CreateXMLData(pathXML, folderTemplate, EInvoiceEx.InvStatus.CANCELED, "")
                     Dim errContent As String = ""
                     Dim newDate = EInvoice.Norvaria_InvcDate
                     ' Keeps the invoice's own date but uses the current clock time. For example,
