@@ -76,8 +76,8 @@ Partial Module norsavanApplicationFunction
                     ' The signature is written into CKSNNT, so the element is created as the last
                     ' child of TDiep when the template lacks it.
                     If xmlTemp.SelectSingleNode("//TDiep/CKSNNT") Is Nothing Then
-                        Dim oedesc As XmlElement = xmlTemp.CreateElement("CKSNNT") 'e_inv:ChuKySoNNhanThue
-                        xmlTemp.SelectSingleNode("//TDiep").AppendChild(oedesc)
+                        Dim cksnntNode As XmlElement = xmlTemp.CreateElement("CKSNNT") 'e_inv:ChuKySoNNhanThue
+                        xmlTemp.SelectSingleNode("//TDiep").AppendChild(cksnntNode)
                     End If
                     Dim oxmlSign As XmlDocument = _signerToken.SignXmlContent(xmlTemp, _signerToken.dateNow, "//TDiep/CKSNNT", "//TDiep/DLieu", newid, False)
                     If oxmlSign Is Nothing Then
@@ -111,7 +111,6 @@ Partial Module norsavanApplicationFunction
                 Dim invSign As String = sysRetInnerTextOfXMLnode(xmlTemp.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/KHMSHDon")) & "/" &
                         sysRetInnerTextOfXMLnode(xmlTemp.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/KHHDon")) & " - SHĐ:" &
                         sysRetInnerTextOfXMLnode(xmlTemp.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/SHDon"))
-                Dim nopValidate As Boolean = True
                 Dim objData As New PostDataStruct With {
                     .xmlContent = invoiceXmlNewDOC,
                     .MLTDiep = MLTDiep,
@@ -199,9 +198,9 @@ Partial Module norsavanApplicationFunction
             Dim clientGet As New RestClient(_strPath)
             ' Wait blocks the calling thread until the response arrives. Errors raised here come
             ' before the Try and reach the caller.
-            Dim responseHDImg As Object = clientGet.ExecuteTaskAsync(requestGet)
-            responseHDImg.Wait()
-            Dim httpResponseMessage As Object = responseHDImg.Result
+            Dim responseTask As Object = clientGet.ExecuteTaskAsync(requestGet)
+            responseTask.Wait()
+            Dim httpResponseMessage As Object = responseTask.Result
             Try
                 If (httpResponseMessage.StatusCode = HttpStatusCode.OK) Then
                     Dim objRespon As JObject
@@ -299,14 +298,12 @@ Partial Module norsavanApplicationFunction
 
     Public Sub RequestToServer_IntegrateTVAN(ByVal OID As String)
         Dim strsql As String = "EXEC Ins_Request_IntegrateTVAN '" & SqlLiteral(OID) & "'"
-        Dim sqlComm = strsql
-        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, sqlComm, Nothing, CommandType.Text, "", 0)
+        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, strsql, Nothing, CommandType.Text, "", 0)
     End Sub
 
     Public Sub RequestToServer_IntegrateTVAN_Other(ByVal OID As String, ByVal MTDiep As String, ByVal MLTDiep As String)
         Dim strsql As String = "EXEC Ins_Request_IntegrateTVAN_Other '" & SqlLiteral(OID) & "','" & SqlLiteral(MTDiep) & "','" & SqlLiteral(MLTDiep) & "'"
-        Dim sqlComm = strsql
-        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, sqlComm, Nothing, CommandType.Text, "", 0)
+        Funtion.ConnectSQL_SR.ExeQuery(Funtion.strCn_NORVARIA, strsql, Nothing, CommandType.Text, "", 0)
     End Sub
 
 #End Region

@@ -15,16 +15,16 @@ Partial Module norsavanApplicationFunction
                                    Optional ByVal sampleSign As String = "", Optional ByVal appvSite As String = "", Optional ByRef errMessage As String = "", Optional ByRef dbTVANConnStr As String = "", _
                                     Optional ByRef pcsEmail As String = "", Optional ByRef pMCCQT As String = "", Optional ByRef TvanCode As String = "", Optional ByRef baseURL As String = "", Optional _signerToken As SignTokenEx = Nothing) As String
         Dim act As String = ""
-        Dim disID As String = ""
-        Dim pid As String = ""
-        Dim ParentWinSectionID As String = ""
+        Dim gvanSiteID As String = ""
+        Dim gvanTaxCode As String = ""
+        Dim tvanTaxCode As String = ""
         Dim dtb As DataSet = ConnectSQL_SR.getDataDs("EXEC norsavanConfigure.dbo.norsavanGetCompanyInfo '" & merchantID.Replace("'", "''") & "'", strCn_NORVARIA, True)
         If Not dtb Is Nothing AndAlso dtb.Tables.Count <> 0 AndAlso dtb.Tables(0).Rows.Count <> 0 Then
             With dtb.Tables(0).Rows(0)
                 TvanCode = retString(.Item("TvanCode")).ToUpper
-                disID = retString(.Item("GvanSiteID"))
-                pid = retString(.Item("GvanTaxCode"))
-                ParentWinSectionID = retString(.Item("TvanTaxCode"))
+                gvanSiteID = retString(.Item("GvanSiteID"))
+                gvanTaxCode = retString(.Item("GvanTaxCode"))
+                tvanTaxCode = retString(.Item("TvanTaxCode"))
                 dbTVANConnStr = retString(.Item("BaseDbCn"))
                 baseURL = retString(.Item("BaseLink"))
                 act = retString(.Item("BaseLinkPortList"))
@@ -50,7 +50,6 @@ Partial Module norsavanApplicationFunction
             End Try
         End If
 
-        Dim invXML As String = invSign
         Try
             Dim keyLog = "merchantID=" & merchantID & ";OID=" & oid & ";SampleID:=" & sampleID
             Dim dt As DataTable = ConnectSQL_SR.getData("exec GetInvoiceSignedContent '" & Replace(oid, "'", "''") & "', '" & Replace(sampleID, "'", "''") & "', '" & Replace(merchantID, "'", "''") & "', '" & Replace(invccode, "'", "''") & "'", strCn_NORVARIA, True)
@@ -112,8 +111,8 @@ Partial Module norsavanApplicationFunction
                 End Try
 
                 'Nội dung xml ----------------
-                Dim MNGui As String = pid 'Mã doanh nghiệp bên G.VAN
-                Dim MNNhan As String = "V" & ParentWinSectionID 'Mã doanh nghiệp bên FTVAN_bridge
+                Dim MNGui As String = gvanTaxCode 'Mã doanh nghiệp bên G.VAN
+                Dim MNNhan As String = "V" & tvanTaxCode 'Mã doanh nghiệp bên FTVAN_bridge
                 Dim MTDiep As String = Guid.NewGuid.ToString.ToUpper
                 Dim MTDiepVAN As String = MNGui & MTDiep.Replace("-", "")
                 Dim MTDiep_Gui As String = ""
@@ -125,13 +124,13 @@ Partial Module norsavanApplicationFunction
                 Dim errMsg As String = ""
                 Dim querry As String = ""
                 If (TvanCode.ToUpper) = "W.VAN" Then
-                    MNGui = pid 'Mã doanh nghiệp bên G.VAN
-                    MNNhan = "V" & ParentWinSectionID 'Mã doanh nghiệp bên FTVAN_bridge
+                    MNGui = gvanTaxCode 'Mã doanh nghiệp bên G.VAN
+                    MNNhan = "V" & tvanTaxCode 'Mã doanh nghiệp bên FTVAN_bridge
                     MTDiepVAN = MNGui & MTDiep.Replace("-", "")
                     ' The code is the intermediary tax code followed by 32 hex digits, which is 42
                     ' characters for a 10-digit tax code. It is stored on the invoice before
                     ' posting, so the record points at the message even if the post fails.
-                    MTDiep_Gui = ParentWinSectionID & Guid.NewGuid.ToString.ToUpper.Replace("-", "")
+                    MTDiep_Gui = tvanTaxCode & Guid.NewGuid.ToString.ToUpper.Replace("-", "")
                     errMsg = ""
                     Try
                         querry = "update norvaria_invoices set MTDiep='" & Replace(MTDiep_Gui, "'", "''") & "' where oid='" & Replace(oid, "'", "''") & "' ;"
@@ -171,7 +170,7 @@ Partial Module norsavanApplicationFunction
 
                     ' When this post fails, errMessage is set, pMCCQT is cleared and Nothing is
                     ' returned, so the caller reports the failed send.
-                    If Not PostTCT(oid, invccode, sampleID, invXML, merchantID, API_Link, api_newPath, xmlNoiDungHDonBaseSigned, MTDiep_Gui, "DA", MST, pBan_Ref, 1, act_Ref, TNNT, MNGui, MNNhan, errMsg, _signerToken) Then
+                    If Not PostTCT(oid, invccode, sampleID, invSign, merchantID, API_Link, api_newPath, xmlNoiDungHDonBaseSigned, MTDiep_Gui, "DA", MST, pBan_Ref, 1, act_Ref, TNNT, MNGui, MNNhan, errMsg, _signerToken) Then
                         errMessage = errMsg
                         WriteLogs(False, "PostTCT", "ERROR: " & errMessage, CreateLogFile(LogType.ERROR), False)
                         pMCCQT = ""
@@ -218,7 +217,7 @@ Partial Module norsavanApplicationFunction
                                           FTVAN_DBHelper.CreateSqlParam("@SLuong", SqlDbType.Int, 0, 1), _
                                           FTVAN_DBHelper.CreateSqlParam("@xmlTDiepBase64", SqlDbType.VarChar, -1, xmlNoiDungHDonBaseSigned), _
                                           FTVAN_DBHelper.CreateSqlParam("@TNNT", SqlDbType.NVarChar, 500, TNNT), _
-                                          FTVAN_DBHelper.CreateSqlParam("@SessionID", SqlDbType.VarChar, 50, disID)
+                                          FTVAN_DBHelper.CreateSqlParam("@SessionID", SqlDbType.VarChar, 50, gvanSiteID)
                                          }
                     FTVAN_DBHelper.ExeQuery(postAct, sqlParams, CommandType.StoredProcedure)
                     querry = "update norvaria_invoices set MTDiep='" & Replace(MTDiepVAN, "'", "''") & "' where oid='" & Replace(oid, "'", "''") & "' ;"
@@ -240,7 +239,7 @@ Partial Module norsavanApplicationFunction
                         typeInv = 203
                     End If
                     If (Ftvan_Rs.isSuccess = False) Then
-                        Dim fkErr = CType(Ftvan_Rs.dataStr & vbNewLine & Ftvan_Rs.rawResponse, String).Replace("fpt", "<tvan>")
+                        Dim fkErr = (Ftvan_Rs.dataStr & vbNewLine & Ftvan_Rs.rawResponse).Replace("fpt", "<tvan>")
                         errMessage = "Lỗi chuyển hóa đơn đến TCTN: " & vbNewLine & fkErr
                         Return Nothing
                     Else
@@ -271,7 +270,7 @@ Partial Module norsavanApplicationFunction
                                                 FTVAN_DBHelper.CreateSqlParam("@MST", SqlDbType.VarChar, 20, MST), _
                                                 FTVAN_DBHelper.CreateSqlParam("@SLuong", SqlDbType.Int, 0, 1),
                                                 FTVAN_DBHelper.CreateSqlParam("@XmlContent", SqlDbType.NVarChar, -1, signedContent),
-                                                    FTVAN_DBHelper.CreateSqlParam("@module", SqlDbType.NVarChar, 500, disID),
+                                                    FTVAN_DBHelper.CreateSqlParam("@module", SqlDbType.NVarChar, 500, gvanSiteID),
                                                             FTVAN_DBHelper.CreateSqlParam("@DGiai", SqlDbType.NVarChar, 500, ""),
                                                                         FTVAN_DBHelper.CreateSqlParam("@IsFromVAN", SqlDbType.Int, 0, 0)
                                          }
@@ -370,7 +369,7 @@ Partial Module norsavanApplicationFunction
         Dim prefixedMTDiep As String = IIf(mTDiepVAN.StartsWith("V"), mTDiepVAN, "V" & mTDiepVAN)
         Dim client As RestClient
         Dim apipost As RestRequest
-        Dim reponseStr = ""
+        Dim requestJson = ""
         Try
             If xmlTDiepBase64 <> "" Then
                 Dim doc As New XmlDocument
@@ -405,7 +404,6 @@ Partial Module norsavanApplicationFunction
                 MSoHDon &= "/" & sysRetInnerTextOfXMLnode(doc.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/KHHDon"))
                 MSoHDon &= " - SHĐ:" & sysRetInnerTextOfXMLnode(doc.SelectSingleNode("//TDiep/DLieu/HDon/DLHDon/TTChung/SHDon"))
 
-                Dim isPostSian8 As Boolean = True
                 Dim postData As New PostDataStruct
                 postData.xmlContent = pXml
                 postData.MLTDiep = MLTDiep
@@ -418,12 +416,12 @@ Partial Module norsavanApplicationFunction
                 postData.SVRSite = winSectionID
 
 
-                reponseStr = JsonConvert.SerializeObject(postData)
+                requestJson = JsonConvert.SerializeObject(postData)
 
                 Try
                     client = New RestClient(BaseLink)
                     apipost = New RestRequest(actTVAN_postTDiep, Method.POST)
-                    apipost.AddJsonBody(reponseStr)
+                    apipost.AddJsonBody(requestJson)
                     Dim response = client.Execute(apipost)
 
                     ' Only HTTP 200 counts as success; the body of a 200 reply is not inspected.
