@@ -246,20 +246,20 @@ Public Class Norvaria_Check
 
                 Dim invElements As XmlNodeList = doc.GetElementsByTagName("inv:invoice")
                 Dim invElement As XmlNode = invElements.Item(0).ChildNodes(0)
-                Me._sellerTaxCode = CType(invElement.Item("inv:sellerTaxCode"), XmlElement).InnerText.ToString()
-                Me._buyerTaxCode = CType(invElement.Item("inv:buyerTaxCode"), XmlElement).InnerText.ToString()
+                Me._sellerTaxCode = invElement.Item("inv:sellerTaxCode").InnerText
+                Me._buyerTaxCode = invElement.Item("inv:buyerTaxCode").InnerText
 
-                Me._invFullName = CType(invElement.Item("inv:invoiceSeries"), XmlElement).InnerText.ToString().Replace("/", "_").Replace("\", "_") & "_" & CType(invElement.Item("inv:invoiceNumber"), XmlElement).InnerText.ToString() & _suffixName
-                Dim invtype As String = CType(invElement.Item("inv:invoiceType"), XmlElement).InnerText.ToString()
+                Me._invFullName = invElement.Item("inv:invoiceSeries").InnerText.Replace("/", "_").Replace("\", "_") & "_" & invElement.Item("inv:invoiceNumber").InnerText & _suffixName
+                Dim invtype As String = invElement.Item("inv:invoiceType").InnerText
                 If invtype.Contains("|") Then
                     Me._merchantID = invtype.Split("|")(0)
                     Me._sampleID = invtype.Split("|")(1)
                 Else
                     _noAllowSignMsg = "File hóa đơn phát sinh thuộc phiên bản cũ của hệ thống, không đủ thông tin để khách hàng ký số."
                 End If
-                Me._oid = CType(invElement.Item("inv:invoiceAppRecordId"), XmlElement).InnerText.ToString()
-                Me._invcode = CType(invElement.Item("inv:invoiceNumber"), XmlElement).InnerText.ToString()
-                Me._privateCode = CType(invElement.Item("inv:privateCode"), XmlElement).InnerText.ToString()
+                Me._oid = invElement.Item("inv:invoiceAppRecordId").InnerText
+                Me._invcode = invElement.Item("inv:invoiceNumber").InnerText
+                Me._privateCode = invElement.Item("inv:privateCode").InnerText
             Catch ex As Exception
                 Util.ShowMessage(Util.MessageType.Error, "FILE DỮ LIỆU KHÔNG ĐÚNG ĐỊNH DẠNG | HOẶC KHÔNG PHẢI CỦA HỆ THỐNG WELMENO BOSEVAT PHÁT HÀNH", "")
                 Return
@@ -392,10 +392,10 @@ Public Class Norvaria_Check
 
             Dim invElements As XmlNodeList = doc.GetElementsByTagName("invoice")
             Dim invElement As XmlNode = invElements.Item(0).ChildNodes(0)
-            Me._sellerTaxCode = CType(invElement.Item("TaxCode"), XmlElement).InnerText.ToString()
-            Me._buyerTaxCode = CType(invElement.Item("CusTax"), XmlElement).InnerText.ToString()
+            Me._sellerTaxCode = invElement.Item("TaxCode").InnerText
+            Me._buyerTaxCode = invElement.Item("CusTax").InnerText
             Me._invFullName = ""
-            Me._oid = CType(invElement.Item("OID"), XmlElement).InnerText.ToString()
+            Me._oid = invElement.Item("OID").InnerText
             Me._invcode = ""
             Me._privateCode = ""
 
@@ -539,7 +539,7 @@ Public Class Norvaria_Check
                 If tmpNode Is Nothing Then
                     Me._sellerTaxCode = ""
                 Else
-                    Me._sellerTaxCode = tmpNode.InnerText.ToString()
+                    Me._sellerTaxCode = tmpNode.InnerText
                 End If
 
 
@@ -547,10 +547,10 @@ Public Class Norvaria_Check
                 If tmpNode Is Nothing Then
                     Me._buyerTaxCode = ""
                 Else
-                    Me._buyerTaxCode = tmpNode.InnerText.ToString()
+                    Me._buyerTaxCode = tmpNode.InnerText
                 End If
 
-                Me._invFullName = doc.SelectSingleNode("//HDon/DLHDon/TTChung/KHMSHDon").InnerText.ToString() & " " & doc.SelectSingleNode("//HDon/DLHDon/TTChung/KHHDon").InnerText.ToString() & " " & doc.SelectSingleNode("//HDon/DLHDon/TTChung/SHDon").InnerText.ToString()
+                Me._invFullName = doc.SelectSingleNode("//HDon/DLHDon/TTChung/KHMSHDon").InnerText & " " & doc.SelectSingleNode("//HDon/DLHDon/TTChung/KHHDon").InnerText & " " & doc.SelectSingleNode("//HDon/DLHDon/TTChung/SHDon").InnerText
 
 
             Catch ex As Exception
@@ -703,9 +703,9 @@ Public Class Norvaria_Check
                 Dim doc As New XmlDocument()
                 doc.Load(xmlFile)
 
-                Me._sellerTaxCode = doc.SelectSingleNode("//CTu/DLCTu/NDCTu/TCTTNhap/MST").InnerText.ToString()
-                Me._buyerTaxCode = doc.SelectSingleNode("//CTu/DLCTu/NDCTu/NNThue/MST").InnerText.ToString()
-                Me._invFullName = doc.SelectSingleNode("//CTu/DLCTu/TTChung/KHMSHDon").InnerText.ToString() & " " & doc.SelectSingleNode("//CTu/DLCTu/TTChung/KHHDon").InnerText.ToString() & " " & doc.SelectSingleNode("//CTu/DLCTu/TTChung/SHDon").InnerText.ToString()
+                Me._sellerTaxCode = doc.SelectSingleNode("//CTu/DLCTu/NDCTu/TCTTNhap/MST").InnerText
+                Me._buyerTaxCode = doc.SelectSingleNode("//CTu/DLCTu/NDCTu/NNThue/MST").InnerText
+                Me._invFullName = doc.SelectSingleNode("//CTu/DLCTu/TTChung/KHMSHDon").InnerText & " " & doc.SelectSingleNode("//CTu/DLCTu/TTChung/KHHDon").InnerText & " " & doc.SelectSingleNode("//CTu/DLCTu/TTChung/SHDon").InnerText
 
 
             Catch ex As Exception
@@ -859,7 +859,7 @@ Public Class Norvaria_Check
                     Try
                         Dim signElements As XmlNodeList = doc.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)
                         For i = 0 To signElements.Count - 1
-                            If CType(signElements(i), XmlElement).OuterXml.Contains(buyerSignElement.OuterXml) Then
+                            If signElements(i).OuterXml.Contains(buyerSignElement.OuterXml) Then
                                 signElements(i).ParentNode.RemoveChild(signElements(i))
                                 Exit For
                             End If
