@@ -176,8 +176,7 @@ Public Class Norvaria_Check
                 xsltFile = Path.Combine(Application.StartupPath, "NORVARIA", "Template", "dcv_einvoice_template.xslt")
             End If
         End If
-        Dim IsFileExist As Boolean = File.Exists(xsltFile)
-        If Not IsFileExist Then
+        If Not File.Exists(xsltFile) Then
             Util.ShowMessage(Util.MessageType.Warning, "Không tìm thấy file mẫu xsl: " & xsltFile, "")
             Return
         End If
