@@ -965,7 +965,7 @@ Public Class Norvaria_Check
     Private Sub btnBuyerSign_Click(sender As Object, e As EventArgs)
 
     End Sub
-    Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Norvaria_Check_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.GroupBoxBuyerSign1.Visible = False
         Me.GroupBoxBuyerSign2.Visible = True
         Me.GroupBoxBuyerSign2.Location = Me._groupBuyerLocation
