@@ -694,9 +694,9 @@ Public NotInheritable Class GarlaRen
     Private Sub mnuDeleteTempDataToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles mnuDeleteTempDataToolStripMenuItem.Click
         'Xóa file data tạm
         Dim folderPath As String = System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
-        Dim __TempPath As String = System.IO.Path.Combine(folderPath, "DATA")
-        If (IO.Directory.Exists(__TempPath)) Then
-            Dim folderInfo As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(__TempPath)
+        Dim dataFolder As String = System.IO.Path.Combine(folderPath, "DATA")
+        If (IO.Directory.Exists(dataFolder)) Then
+            Dim folderInfo As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(dataFolder)
 
             For Each tempFile As IO.FileInfo In folderInfo.GetFiles()
                 Try
@@ -708,9 +708,9 @@ Public NotInheritable Class GarlaRen
         End If
 
         'xóa file  trong thư mục temp
-        Dim __tempFolder As String = System.IO.Path.Combine(folderPath, "temp")
-        If (IO.Directory.Exists(__tempFolder)) Then
-            Dim folderInfo As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(__tempFolder)
+        Dim tempFolder As String = System.IO.Path.Combine(folderPath, "temp")
+        If (IO.Directory.Exists(tempFolder)) Then
+            Dim folderInfo As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(tempFolder)
 
             For Each tempFile As IO.FileInfo In folderInfo.GetFiles()
                 Try
@@ -719,7 +719,7 @@ Public NotInheritable Class GarlaRen
 
                 End Try
             Next
-            Dim directorylist() As String = System.IO.Directory.GetDirectories(__tempFolder)
+            Dim directorylist() As String = System.IO.Directory.GetDirectories(tempFolder)
             For Each subFolder As String In directorylist
                 Try
                     IO.Directory.Delete(subFolder, True)
