@@ -608,7 +608,7 @@ Public NotInheritable Class GarlaRen
         frm.ShowDialog()
         frm = Nothing
     End Sub
-    Private Sub Button1_Click(sender As Object, e As EventArgs)
+    Private Sub SignSecuredPdfSample(sender As Object, e As EventArgs)
 
         Dim pdfSignManager As New SelectPdf.PdfSecurityManager()
         pdfSignManager.Load("D:\Software\DemoContract.pdf")
@@ -644,7 +644,7 @@ Public NotInheritable Class GarlaRen
         pdfSignManager.Close()
 
     End Sub
-    Private Sub AA()
+    Private Sub AddPdfSignatureSample()
         Dim pdfDocument As SelectPdf.PdfDocument = New SelectPdf.PdfDocument("D:\Software\DemoContract.pdf")
 
         Dim pdfPage As SelectPdf.PdfPage = pdfDocument.Pages.Item(pdfDocument.Pages.Count - 1)
