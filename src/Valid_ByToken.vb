@@ -82,15 +82,14 @@ Public Class Valid_ByToken
             WriteLogs(False, "LoadConf API File", "Config Decrypt FAIL>" & APIConfig, CreateLogFile(LogType.ERROR), True)
             Exit Sub
         End If
-        Dim ProcessID As String = requestID
 
         Dim _signerToken As New SignTokenEx
         If Not _signerToken.SelectTokenForMerchant(nationalTaxCode, "", False, "") Then
             WriteLogs(False, "SelectTokenForMerchant", "Không tìm thấy token cks, mst: " & nationalTaxCode, CreateLogFile(LogType.ERROR), True)
-            ReportSignStatus(ProcessID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", _signerToken.message)
+            ReportSignStatus(requestID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", _signerToken.message)
             Exit Sub
         End If
-        WriteLogs(True, "OK", ProcessID & "0.GET TOKEN DONE", CreateLogFile(LogType.DEBUG), True)
+        WriteLogs(True, "OK", requestID & "0.GET TOKEN DONE", CreateLogFile(LogType.DEBUG), True)
 
 
         Dim curDir2 = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
@@ -105,12 +104,12 @@ Public Class Valid_ByToken
         Dim oid = "t" & nationalTaxCode & "_" & RandomString(10, False).ToLower
         Dim signResult = _signerToken.SignXmlFile_Ex2(FileToSign, SignedFile, Now, "//HDon/DSCKS/NBan", "//HDon/DLHDon", oid)
         If Not signResult Then
-            WriteLogs(True, "OK", ProcessID & "1.SIGN  FAIL: " & _signerToken.message, CreateLogFile(LogType.DEBUG), True)
-            ReportSignStatus(ProcessID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", "TOKEN_FAIL|" & _signerToken.message)
+            WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & _signerToken.message, CreateLogFile(LogType.DEBUG), True)
+            ReportSignStatus(requestID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", "TOKEN_FAIL|" & _signerToken.message)
             Exit Sub
         Else
-            ReportSignStatus(ProcessID, _baseAPIURL, _updateProcessAction, _processID, _processName, "OK", "OK")
-            WriteLogs(True, "OK", ProcessID & "1.SIGN  DONE", CreateLogFile(LogType.DEBUG), True)
+            ReportSignStatus(requestID, _baseAPIURL, _updateProcessAction, _processID, _processName, "OK", "OK")
+            WriteLogs(True, "OK", requestID & "1.SIGN  DONE", CreateLogFile(LogType.DEBUG), True)
         End If
     End Sub
 
