@@ -92,10 +92,9 @@ Public Class Valid_ByToken
         WriteLogs(True, "OK", requestID & "0.GET TOKEN DONE", CreateLogFile(LogType.DEBUG), True)
 
 
-        Dim curDir2 = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
-        Dim dirToSign As String = Path.Combine(curDir2, "NORVARIA", Now.ToString("ddMMyyyy"))
+        Dim dirToSign As String = Path.Combine(curdir, "NORVARIA", Now.ToString("ddMMyyyy"))
         System.IO.Directory.CreateDirectory(dirToSign)
-        Dim tempFilePath As String = Path.Combine(curDir2, "NORVARIA", "Template", "einvoice_template_tax78.xml")
+        Dim tempFilePath As String = Path.Combine(curdir, "NORVARIA", "Template", "einvoice_template_tax78.xml")
         Dim FileToSign As String = Path.Combine(dirToSign, nationalTaxCode & "_" & RandomStringByGuid() & ".xml")
         System.IO.File.Copy(tempFilePath, FileToSign, True)
 
