@@ -116,14 +116,10 @@ Public Class Valid_ByToken
     Private Sub ReportSignStatus(requestID As String, baseAPI As String, action As String, processID As String, ' might be blank
                                  processName As String, status As String, ' Processing, OK, ERROR
                                  message As String) ' OK hoặc mô tả message lối
-        Dim apiUser = _apiUser
-        Dim apiKey = _apiKey
-        Dim apiPass = _apiPass
-
         Dim fRequest As RestSharp.RestRequest = New RestSharp.RestRequest(action, RestSharp.Method.POST)
         fRequest.AddJsonBody(New With {processID, processName, status, message})
         Dim _restClient As RestSharp.RestClient = New RestSharp.RestClient(baseAPI)
-        _restClient.Authenticator = New RestSharp.Authenticators.HttpBasicAuthenticator(apiUser, EncryptNORSAVAN(RandomString(10, True) & apiPass, apiKey))
+        _restClient.Authenticator = New RestSharp.Authenticators.HttpBasicAuthenticator(_apiUser, EncryptNORSAVAN(RandomString(10, True) & _apiPass, _apiKey))
         Dim rsP As RestSharp.IRestResponse = _restClient.Execute(fRequest)
         Dim RsContentP As String = rsP.Content
         If String.IsNullOrEmpty(RsContentP) Then
