@@ -95,9 +95,9 @@ Public Class Sign_SelectTokenSetting
         End Try
 
         ' Query 
-        Dim ztsql = "EXEC W_Listening_InitSelectToken '" & reqCmpnID.Replace("'", "''") & "', '" & merchantTaxNumber.Replace("'", "''") & "'"
+        Dim sql = "EXEC W_Listening_InitSelectToken '" & reqCmpnID.Replace("'", "''") & "', '" & merchantTaxNumber.Replace("'", "''") & "'"
         Dim dt As DataTable
-        dt = ConnectSQL_SR.getData(ztsql, strCn_NORVARIA, True)
+        dt = ConnectSQL_SR.getData(sql, strCn_NORVARIA, True)
         If dt Is Nothing OrElse dt.Rows.Count = 0 Then
             WriteLogs(False, "SelectTokenSetting", "CmpnID Not Found: " & reqCmpnID, CreateLogFile(LogType.ERROR), True)
             ' The merchant tax number from the request is passed in the sessionID position.
