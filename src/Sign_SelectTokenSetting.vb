@@ -14,15 +14,13 @@ Public Class Sign_SelectTokenSetting
     Public Sub SelectTokenSetting()
         Dim _keyAppName As String = ""
         Dim _dataDir As String
-        Dim _inputDir As String
         Dim _prefix As String = "select_token_"
 
         Dim appPath As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
         _dataDir = appPath & "\DATA"
         DirExistsFolder(_dataDir)
 
-        _inputDir = _dataDir
-        Dim fileList As String() = IO.Directory.GetFiles(_inputDir, _prefix & "*.log")
+        Dim fileList As String() = IO.Directory.GetFiles(_dataDir, _prefix & "*.log")
         ' With no request file the call returns without touching the database or showing the
         ' dialog. When several exist, only the first is handled per call.
         If fileList.Length = 0 Then Exit Sub
