@@ -45,9 +45,9 @@ Public Class DownloadHelper
         Try
             Dim URL As String
             URL = _baseURL & "/" & serverFilePath.TrimStart("/"c)
-            Dim FTP_SITE As New WebClient
-            FTP_SITE.Credentials = (New NetworkCredential(_username, _password))
-            With FTP_SITE
+            Dim client As New WebClient
+            client.Credentials = (New NetworkCredential(_username, _password))
+            With client
                 'Thực hiện downloafd vào các file tạm
                 'Nếu không có lỗi download - rename file về đúng tên là OK xong.
                 Dim tempfilename As String = saveAs & ".temp"
