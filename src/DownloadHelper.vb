@@ -23,14 +23,14 @@ Public Class DownloadHelper
         If Not IO.File.Exists(appFileInfo) Then
             errMessage = "Không tìm thấy file cài đặt: " & appFileInfo
         End If
-        Dim i As New IniFile
-        i.Load(appFileInfo)
+        Dim ini As New IniFile
+        ini.Load(appFileInfo)
         Dim section As String = "update"
-        _baseURL = i.GetKeyValue(section, "updateURL")
+        _baseURL = ini.GetKeyValue(section, "updateURL")
         Dim enc As String
-        enc = i.GetKeyValue(section, "U1")
+        enc = ini.GetKeyValue(section, "U1")
         _username = Decrypt(enc)
-        enc = i.GetKeyValue(section, "P1")
+        enc = ini.GetKeyValue(section, "P1")
         _password = Decrypt(enc)
     End Sub
 
