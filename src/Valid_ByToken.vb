@@ -9,7 +9,7 @@ Public Class Valid_ByToken
     Sub New()
     End Sub
     Sub Exec()
-        Dim pass As String = ""
+        Dim key As String = ""
         Dim curdir = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
         Dim datadir = $"{curdir}\DATA"
         DirExistsFolder(datadir)
@@ -30,7 +30,7 @@ Public Class Valid_ByToken
         Dim DataStr As String = "", DeCryptDataStr As String = ""
         Try
             DataStr = File.ReadAllText(datafile)
-            DeCryptDataStr = DecryptNORSAVAN(DataStr, pass)
+            DeCryptDataStr = DecryptNORSAVAN(DataStr, key)
         Catch ex As Exception
             WriteLogs(False, "LoadDataFile", ex.Message, CreateLogFile(LogType.ERROR), True)
             File.Delete(datafile)
