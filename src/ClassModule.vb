@@ -25,8 +25,8 @@ End Class
 Public Class CounterRequestData
     Public taxcode As String
     Public type As String
-    Public Sub New(intTaxCode As String, intType As String)
-        taxcode = intTaxCode
-        type = intType
+    Public Sub New(inpTaxCode As String, inpType As String)
+        taxcode = inpTaxCode
+        type = inpType
     End Sub
 End Class
