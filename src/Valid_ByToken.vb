@@ -9,7 +9,7 @@ Public Class Valid_ByToken
     Sub New()
     End Sub
     Sub Exec()
-        Dim pass As String = ""
+        Dim key As String = ""
         Dim curdir = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
         Dim datadir = $"{curdir}\DATA"
         DirExistsFolder(datadir)
@@ -30,7 +30,7 @@ Public Class Valid_ByToken
         Dim DataStr As String = "", DeCryptDataStr As String = ""
         Try
             DataStr = File.ReadAllText(datafile)
-            DeCryptDataStr = DecryptNORSAVAN(DataStr, pass)
+            DeCryptDataStr = DecryptNORSAVAN(DataStr, key)
         Catch ex As Exception
             WriteLogs(False, "LoadDataFile", ex.Message, CreateLogFile(LogType.ERROR), True)
             File.Delete(datafile)
@@ -82,21 +82,19 @@ Public Class Valid_ByToken
             WriteLogs(False, "LoadConf API File", "Config Decrypt FAIL>" & APIConfig, CreateLogFile(LogType.ERROR), True)
             Exit Sub
         End If
-        Dim ProcessID As String = requestID
 
         Dim _signerToken As New SignTokenEx
         If Not _signerToken.SelectTokenForMerchant(nationalTaxCode, "", False, "") Then
             WriteLogs(False, "SelectTokenForMerchant", "Không tìm thấy token cks, mst: " & nationalTaxCode, CreateLogFile(LogType.ERROR), True)
-            ReportSignStatus(ProcessID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", _signerToken.message)
+            ReportSignStatus(requestID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", _signerToken.message)
             Exit Sub
         End If
-        WriteLogs(True, "OK", ProcessID & "0.GET TOKEN DONE", CreateLogFile(LogType.DEBUG), True)
+        WriteLogs(True, "OK", requestID & "0.GET TOKEN DONE", CreateLogFile(LogType.DEBUG), True)
 
 
-        Dim curDir2 = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
-        Dim dirToSign As String = Path.Combine(curDir2, "NORVARIA", Now.ToString("ddMMyyyy"))
+        Dim dirToSign As String = Path.Combine(curdir, "NORVARIA", Now.ToString("ddMMyyyy"))
         System.IO.Directory.CreateDirectory(dirToSign)
-        Dim tempFilePath As String = Path.Combine(curDir2, "NORVARIA", "Template", "einvoice_template_tax78.xml")
+        Dim tempFilePath As String = Path.Combine(curdir, "NORVARIA", "Template", "einvoice_template_tax78.xml")
         Dim FileToSign As String = Path.Combine(dirToSign, nationalTaxCode & "_" & RandomStringByGuid() & ".xml")
         System.IO.File.Copy(tempFilePath, FileToSign, True)
 
@@ -105,12 +103,12 @@ Public Class Valid_ByToken
         Dim oid = "t" & nationalTaxCode & "_" & RandomString(10, False).ToLower
         Dim signResult = _signerToken.SignXmlFile_Ex2(FileToSign, SignedFile, Now, "//HDon/DSCKS/NBan", "//HDon/DLHDon", oid)
         If Not signResult Then
-            WriteLogs(True, "OK", ProcessID & "1.SIGN  FAIL: " & _signerToken.message, CreateLogFile(LogType.DEBUG), True)
-            ReportSignStatus(ProcessID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", "TOKEN_FAIL|" & _signerToken.message)
+            WriteLogs(True, "OK", requestID & "1.SIGN  FAIL: " & _signerToken.message, CreateLogFile(LogType.DEBUG), True)
+            ReportSignStatus(requestID, _baseAPIURL, _updateProcessAction, _processID, _processName, "ERROR", "TOKEN_FAIL|" & _signerToken.message)
             Exit Sub
         Else
-            ReportSignStatus(ProcessID, _baseAPIURL, _updateProcessAction, _processID, _processName, "OK", "OK")
-            WriteLogs(True, "OK", ProcessID & "1.SIGN  DONE", CreateLogFile(LogType.DEBUG), True)
+            ReportSignStatus(requestID, _baseAPIURL, _updateProcessAction, _processID, _processName, "OK", "OK")
+            WriteLogs(True, "OK", requestID & "1.SIGN  DONE", CreateLogFile(LogType.DEBUG), True)
         End If
     End Sub
 
@@ -118,14 +116,10 @@ Public Class Valid_ByToken
     Private Sub ReportSignStatus(requestID As String, baseAPI As String, action As String, processID As String, ' might be blank
                                  processName As String, status As String, ' Processing, OK, ERROR
                                  message As String) ' OK hoặc mô tả message lối
-        Dim apiUser = _apiUser
-        Dim apiKey = _apiKey
-        Dim apiPass = _apiPass
-
         Dim fRequest As RestSharp.RestRequest = New RestSharp.RestRequest(action, RestSharp.Method.POST)
         fRequest.AddJsonBody(New With {processID, processName, status, message})
         Dim _restClient As RestSharp.RestClient = New RestSharp.RestClient(baseAPI)
-        _restClient.Authenticator = New RestSharp.Authenticators.HttpBasicAuthenticator(apiUser, EncryptNORSAVAN(RandomString(10, True) & apiPass, apiKey))
+        _restClient.Authenticator = New RestSharp.Authenticators.HttpBasicAuthenticator(_apiUser, EncryptNORSAVAN(RandomString(10, True) & _apiPass, _apiKey))
         Dim rsP As RestSharp.IRestResponse = _restClient.Execute(fRequest)
         Dim RsContentP As String = rsP.Content
         If String.IsNullOrEmpty(RsContentP) Then
