@@ -162,7 +162,7 @@ Module Sign_BTH
         End If
 
         ' The seconds count is passed as the task ID that picks the port of the sign API link.
-        Dim taskID = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
+        Dim taskID = norsavanApplicationFunction.SecondsOfDay.ToString
         Dim linkErrMsg As String = ""
 
         Dim signApiLink As String = norsavanApplicationFunction.RetnAPILink(taskID, bossignApiLink, bossignApiLinkPortList, linkErrMsg)

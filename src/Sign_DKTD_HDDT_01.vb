@@ -144,7 +144,7 @@ Module Sign_DKTD_HDDT_01
             ReportSignStatus(requestID, reportBaseAPI, reportAction, processName, "ERROR", msgError, "")
             Exit Sub
         End If
-        Dim epochTime As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
+        Dim epochTime As String = norsavanApplicationFunction.SecondsOfDay.ToString
         Dim link_api As String
         link_api = norsavanApplicationFunction.RetnAPILink(epochTime, baseLink, baseLinkAPI, "")
         Dim fileName As String
@@ -231,7 +231,7 @@ Module Sign_DKTD_HDDT_01
 
                     Dim GUID_VALUE As String = taxvanTaxCode & System.Guid.NewGuid.ToString.ToUpper.Replace("-", "")
 
-                    Dim epochTimePost As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
+                    Dim epochTimePost As String = norsavanApplicationFunction.SecondsOfDay.ToString
                     link_api = norsavanApplicationFunction.RetnAPILink(epochTimePost, baseLink, baseLinkAPI, "")
 
                     If Not norsavanApplicationFunction.PostTCT_Other(OID, link_api, norsavanApplicationFunction._actTVAN_postToKhai, base64Content, GUID_VALUE, taxvanSiteID, taxCode, "2.0.0", 1, "100", companyName, GTGT_SITEID, GTGT_TaxCode, msgError, "NNT gửi tờ khai") Then
@@ -242,7 +242,7 @@ Module Sign_DKTD_HDDT_01
 
                     ' Update Claim Guid
                     strSQL = " Update TVAN_Declaration set Guid='" & GUID_VALUE & "', OID_Process='" & GUID_VALUE & "' where oid='" & Funtion.SafeSqlStr(OID, True) & "'"
-                    Dim epochTime1 As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
+                    Dim epochTime1 As String = norsavanApplicationFunction.SecondsOfDay.ToString
                     Dim link_api1_1 As String
                     link_api1_1 = norsavanApplicationFunction.RetnAPILink(epochTime1, baseLink, baseLinkAPI, "")
 
@@ -273,7 +273,7 @@ Module Sign_DKTD_HDDT_01
             strSQL &= " @xmlTDiepBase64= '" & base64Content & "',"
             strSQL &= " @TNNT= N'" & Funtion.SafeSqlStr(companyName, True) & "'"
 
-            Dim epochTime2 As String = norsavanApplicationFunction.ConvertToUnixTimestamp.ToString
+            Dim epochTime2 As String = norsavanApplicationFunction.SecondsOfDay.ToString
             Dim link_api1_2 As String
             link_api1_2 = norsavanApplicationFunction.RetnAPILink(epochTime2, baseLink, baseLinkAPI, "")
 

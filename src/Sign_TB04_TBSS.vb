@@ -164,7 +164,7 @@ Module Sign_TB04_TBSS
             Exit Sub
         End If
 
-        Dim ts = norsavanApplicationFunction.ConvertToUnixTimestamp()
+        Dim ts = norsavanApplicationFunction.SecondsOfDay()
         Dim reqLink = norsavanApplicationFunction.RetnAPILink(ts.ToString, baseLink, baseLinkPortList, "")
         Try
             Dim fYyyyMMdd As String = Date.Now.ToString("yyyyMMdd")

@@ -202,7 +202,7 @@ Module Sign_TNCN
         Dim buyerDisplayName As String = ""
         Dim buyerEmail As String = ""
 
-        Dim timestamp = ConvertToUnixTimestamp()
+        Dim timestamp = SecondsOfDay()
 
         tVANAPI = RetnAPILink(timestamp.ToString, TVanAPILink, TVanAPIPort, "")
 

@@ -151,7 +151,7 @@ Public Class TVANTranfer
                             }
 
         ' ::: Khởi tạo api connect
-        Dim apiLink As String = Me.RetnAPILink(Me.ConvertToUnixTimestamp.ToString, MTT_BaseLink, MTT_PortList, "")
+        Dim apiLink As String = Me.RetnAPILink(Me.SecondsOfDay.ToString, MTT_BaseLink, MTT_PortList, "")
         ' The route already starts with "api/", so a trailing "/api" is stripped from the base to
         ' avoid doubling it, e.g. "host:8081/api/" becomes "host:8081".
         Dim postRequestLink As String = "api/" & _actTVAN_postDLHoaDon_MTT
@@ -432,7 +432,7 @@ Public Class TVANTranfer
                         Return ""
                     End Try
 
-                    Dim apiLink As String = Me.RetnAPILink(Me.ConvertToUnixTimestamp.ToString, baseURL, baseLinkPortList, "")
+                    Dim apiLink As String = Me.RetnAPILink(Me.SecondsOfDay.ToString, baseURL, baseLinkPortList, "")
 
                     Dim postRequestLink As String = ""
                     Dim MLTDiep As String = ""
@@ -591,13 +591,13 @@ Public Class TVANTranfer
     End Function
 
     ''' <summary>
-    ''' Counts seconds since midnight of today's local date read as UTC, not since the Unix epoch;
+    ''' Counts seconds since midnight of today's local date read as UTC;
     ''' at 00:10:05 UTC on the same date it returns 605. Abs keeps the value non-negative when the
     ''' two dates differ. Its only use here is picking a port.
     ''' </summary>
-    Private Function ConvertToUnixTimestamp() As Integer
-        Dim unixStartTime As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, 0, 0, 0, 0, DateTimeKind.Utc)
-        Dim timeSpan As TimeSpan = Now.ToUniversalTime - unixStartTime
+    Private Function SecondsOfDay() As Integer
+        Dim dayStart As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, 0, 0, 0, 0, DateTimeKind.Utc)
+        Dim timeSpan As TimeSpan = Now.ToUniversalTime - dayStart
         Return Math.Abs(Math.Floor(timeSpan.TotalSeconds))
     End Function
 

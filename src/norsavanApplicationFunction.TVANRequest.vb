@@ -148,7 +148,7 @@ Partial Module norsavanApplicationFunction
                     ' The seconds value only picks a port, so successive sends rotate over the
                     ' configured ports. For example, ports "8001|8002|8003" at 3700 seconds give
                     ' 3700 Mod 3 = 1, which yields BaseLink:8002/api/.
-                    Dim API_Link As String = RetnAPILink(ConvertToUnixTimestamp().ToString, baseURL, act)
+                    Dim API_Link As String = RetnAPILink(SecondsOfDay().ToString, baseURL, act)
                     Dim act_Ref As String = ""
                     Dim api_newPath As String = "" 'Đường dẫn api mới cho nghị định 70
                     Dim pBan_Ref As String = "2.0.0" 'Phiên bản api mới cho nghị định 70
@@ -347,9 +347,9 @@ Partial Module norsavanApplicationFunction
     ''' <summary>
     ''' Chuyển đổi DateTime sang Timestamp.
     ''' </summary>
-    Function ConvertToUnixTimestamp() As Int32
-        ' The origin is today's local date stamped as UTC midnight, so the result is seconds from
-        ' that point, not Unix time. Math.Abs keeps it non-negative when the UTC date lags the
+    Function SecondsOfDay() As Int32
+        ' The origin is today's local date stamped as UTC midnight, so the result counts seconds from
+        ' that point. Math.Abs keeps it non-negative when the UTC date lags the
         ' local date: at 06:00 local in UTC+7 the difference is -3600 and 3600 is returned.
         Dim origin As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, 0, 0, 0, 0, DateTimeKind.Utc)
         Dim diff As TimeSpan = Now.ToUniversalTime - origin
