@@ -115,6 +115,7 @@ Public Class Frm_SignPdf
         Funtion.selectedTokenSerialNumber = ""
         Dim picker = New Norvaria_TokenSelect()
         picker.ShowDialog()
+        picker.Dispose()
         picker = Nothing
         If (Funtion.selectedTokenSerialNumber = "") Then
             Util.ShowMessage(Util.MessageType.Warning, "Bạn chưa chọn chữ ký số để ký", "")
@@ -131,6 +132,7 @@ Public Class Frm_SignPdf
         Funtion.selectedTokenSerialNumber = ""
         Dim picker = New Norvaria_TokenSelect()
         picker.ShowDialog()
+        picker.Dispose()
         picker = Nothing
         If (Funtion.selectedTokenSerialNumber = "") Then
             Util.ShowMessage(Util.MessageType.Warning, "Bạn chưa chọn chữ ký số để ký", "")

@@ -42,6 +42,7 @@ Public Class Frm_SignXML
         Funtion.selectedTokenSerialNumber = ""
         Dim picker = New Norvaria_TokenSelect()
         picker.ShowDialog()
+        picker.Dispose()
         picker = Nothing
         If (Funtion.selectedTokenSerialNumber = "") Then
             Util.ShowMessage(Util.MessageType.Warning, "Bạn chưa chọn chữ ký số để ký", "")

@@ -46,6 +46,7 @@ Public Class Norvaria_Check
         Dim fOpen As New Norvaria_OpenFile()
         fOpen.delegOK = New Norvaria_OpenFile.TriggerOKClick(AddressOf ProcessType)
         fOpen.ShowDialog()
+        fOpen.Dispose()
         fOpen = Nothing
 
     End Sub

@@ -1,7 +1,8 @@
 ' The start (the update fetched by DownloadHelper and DownloadOuter) and the tray menu's
-' "Kiểm tra hóa đơn" (Norvaria_Check) and "Cấu hình khác" (AppSetting). The forms are made but never
-' shown: the code behind their buttons is called as the buttons call it.
+' "Kiểm tra hóa đơn" (Norvaria_Check) and "Cấu hình khác" (AppSetting). The forms are made but not
+' shown (but for the one whose button opens a dialog): the code behind their buttons is called as the buttons call it.
 Imports System.Reflection
+Imports System.Windows.Forms
 Imports System.Xml
 
 <Collection("jobs")>
@@ -118,6 +119,27 @@ Public Class StartAndMenuTests
         Assert.Contains("01GTKT0/001 - AA/17E - 123", html)
         Assert.Contains("777000", html)
         Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub Check_disposes_the_file_dialog_once_it_is_closed()
+        ' A closed dialog left undisposed is disposed later on the finalizer thread, where Mono lays out its owner form and the program ends.
+        Dim seen As Form = Nothing
+        Dim closeDialog As EventHandler = Sub(s, e)
+                                              seen = Application.OpenForms.OfType(Of Norvaria_OpenFile)().FirstOrDefault()
+                                              seen?.Close()
+                                          End Sub
+        Using f As New Norvaria_Check()
+            f.Show()
+            Application.DoEvents()
+            AddHandler Application.Idle, closeDialog
+            Try
+                CType(f.Controls.Find("btnView", True)(0), Button).PerformClick()
+            Finally
+                RemoveHandler Application.Idle, closeDialog
+            End Try
+            Assert.True(seen.IsDisposed, "the closed dialog is left to the finalizer")
+        End Using
     End Sub
 
     <Fact>
